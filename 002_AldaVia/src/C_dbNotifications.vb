@@ -1,0 +1,61 @@
+''' <summary>
+''' List of every Notification row, and Charge replaces its contents.
+''' </summary>
+Public Class C_dbNotifications : Inherits List(Of C_dbNotification)
+    Private _MaBaseSql As C_dbLocal
+
+    Public Sub New()
+
+    End Sub
+
+#Region "Methodes"
+    Public Function Charge() As Boolean
+        Dim Cmd As SqlClient.SqlCommand
+        Charge = False
+        Using MaConnection As New SqlClient.SqlConnection(MaConnectionString)
+            MaConnection.Open()
+            ' Cleared first so that repeated loads don't duplicate entries.
+            Me.Clear()
+            ' There is no ORDER BY, so the list order is whatever SQL Server returns.
+            Dim Sql As String = "Select * FROM Notification"
+            Cmd = New SqlClient.SqlCommand(Sql, MaConnection)
+            Charge = _Charge(Cmd)
+            MaConnection.Close()
+        End Using
+    End Function
+
+#End Region
+
+#Region "Fonctions Private "
+    ''' <summary>
+    ''' Returns False for an empty table as well as on error. Rows added before an exception stay in
+    ''' the list.
+    ''' </summary>
+    Private Function _Charge(ByVal Cmd As SqlClient.SqlCommand) As Boolean
+        Dim Reader As SqlClient.SqlDataReader
+        _Charge = False
+        Try
+            Reader = MaBaseSQL.GetDataReader(Cmd, CommandBehavior.Default)
+            If Reader IsNot Nothing AndAlso Reader.HasRows Then
+                While Reader.Read()
+                    Dim Notitication As New C_dbNotification
+                    Notitication.UniqueID = If(Convert.IsDBNull(Reader("UniqueID")), 0, Reader("UniqueID"))
+                    Notitication.ProductID = If(Convert.IsDBNull(Reader("ProduitID")), String.Empty, Reader("ProduitID"))
+                    Notitication.Notification = If(Convert.IsDBNull(Reader("Notification")), 0, Reader("Notification"))
+                    Notitication.DateNotification = If(Convert.IsDBNull(Reader("DateNotification")), "", (Reader("DateNotification")))
+                    Notitication.Etat = If(Convert.IsDBNull(Reader("Etat")), False, Reader("Etat"))
+                    Me.Add(Notitication)
+                End While
+                Reader.Close()
+                Return True
+            End If
+        Catch ex As SqlClient.SqlException
+
+        Catch ex As Exception
+
+        End Try
+    End Function
+
+#End Region
+
+End Class
