@@ -123,7 +123,7 @@ Public Class C_Udap
         Dim i As Integer = 0
         Dim adapters As NetworkInterface() = NetworkInterface.GetAllNetworkInterfaces()
         Dim rs() As String
-        ReDim rs(adapters.Length)
+        ReDim rs(adapters.Length - 1)
 
         For Each adapter As NetworkInterface In adapters
             rs(i) = adapter.GetPhysicalAddress().ToString
@@ -142,7 +142,7 @@ Public Class C_Udap
         Dim i As Integer = 0
         Dim hostName As String = System.Net.Dns.GetHostName()
         Dim rs() As String
-        ReDim rs(System.Net.Dns.GetHostEntry(hostName).AddressList.Length)
+        ReDim rs(System.Net.Dns.GetHostEntry(hostName).AddressList.Length - 1)
 
         For Each ipAddress As System.Net.IPAddress In System.Net.Dns.GetHostEntry(hostName).AddressList
             rs(i) = ipAddress.ToString()

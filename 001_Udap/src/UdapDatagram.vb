@@ -275,16 +275,16 @@ Public Class UdapDatagram
 
             Case AdrEncoding.RAW
 
+                ReDim prt(5)
                 If Adresse <> "" Then
                     separator = Adresse.Split(New Char() {"."c})
-                    ReDim prt(5)
                     For j = 0 To separator.Count - 1
                         prt(j) = CByte(separator(j))
                     Next
                 End If
 
                 For j = 0 To 5
-                    Buffer.DestinationAdresse(i) = 0
+                    Buffer.DestinationAdresse(i + j) = prt(j)
                 Next
 
 
