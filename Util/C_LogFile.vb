@@ -1,5 +1,3 @@
-Imports System.IO
-
 '----------------------------------------------------------------------------------------------------
 '   C_LogFile
 '
@@ -10,10 +8,10 @@ Public Class C_LogFile
     Private Shared _lock As New Object
 
     Public Shared Sub Log(ByVal Level As Integer, ByVal Message As String)
-        Dim Repertoire As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Log")
+        Dim Repertoire As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Log")
         SyncLock _lock
-            Directory.CreateDirectory(Repertoire)
-            File.AppendAllText(Path.Combine(Repertoire, "Log.txt"), Now.ToString("yyyy-MM-dd HH:mm:ss") & vbTab & Level.ToString & vbTab & Message & Environment.NewLine)
+            IO.Directory.CreateDirectory(Repertoire)
+            IO.File.AppendAllText(IO.Path.Combine(Repertoire, "Log.txt"), Now.ToString("yyyy-MM-dd HH:mm:ss") & vbTab & Level.ToString & vbTab & Message & Environment.NewLine)
         End SyncLock
     End Sub
 

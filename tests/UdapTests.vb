@@ -1,8 +1,3 @@
-Imports System.Net
-Imports System.Net.Sockets
-Imports Udap
-Imports Xunit
-
 Public Class UdapTests
 
     ' U1 : trame SET_IP, puis sur le meme C_Udap une decouverte vers une IP (GetMAC)

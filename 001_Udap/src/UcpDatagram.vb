@@ -1,5 +1,3 @@
-Imports System
-
 ''' <summary>
 ''' The method payload that follows the 20-byte UdapDatagram header. Wire format, big-endian like
 ''' the header:
