@@ -1141,7 +1141,7 @@ Public Class C_Snmp
                     ' is the row instance. For root.2.5 the column is 2 and the row key is built
                     ' from 5.
                     oidInstance = SnmpSharpNet.Oid.GetChildIdentifiers(rootOid, vb.Oid)
-                    ReDim oidInstanceDel(oidInstance.Length - 1)
+                    ReDim oidInstanceDel(oidInstance.Length - 2)
                     Array.Copy(oidInstance, 1, oidInstanceDel, 0, oidInstance.Length - 1) ' on supprime l index de la colonnes
                     Dim SImpleOidInstance As String = InstanceToString(oidInstanceDel)  ' On crée un oid simple sous forme de String
                     Dim SindCol As UInteger = oidInstance(0) ' on récupere l'Index de la colonnes
