@@ -86,10 +86,6 @@ Public Class SnmpV1Packet
     Public Sub New()
         MyBase.New(SnmpVersion.Ver1)
     End Sub
-    Public Sub New(ByVal Community As String)
-        Me.New()
-        Me.Community = New OctetString(Community)
-    End Sub
 End Class
 
 <Serializable>
@@ -97,10 +93,6 @@ Public Class SnmpV2Packet
     Inherits SnmpPacket
     Public Sub New()
         MyBase.New(SnmpVersion.Ver2)
-    End Sub
-    Public Sub New(ByVal Community As String)
-        Me.New()
-        Me.Community = New OctetString(Community)
     End Sub
     ' Reponse a un Inform : meme communaute, meme identifiant, memes varbinds
     Public Function BuildInformResponse() As SnmpV2Packet

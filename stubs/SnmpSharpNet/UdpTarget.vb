@@ -7,17 +7,15 @@
 
 Public Enum AsyncRequestResult
     NoError = 0
-    RequestInProgress = 1
-    Timeout = 2
-    SocketSendError = 3
-    SocketReceiveError = 4
-    Terminated = 5
-    NoDataReceived = 6
-    AuthenticationError = 7
-    PrivacyError = 8
-    EncodeError = 9
-    DecodeError = 10
-    TerminatedByUser = 11
+    Timeout = 1
+    SocketSendError = 2
+    SocketReceiveError = 3
+    Terminated = 4
+    NoDataReceived = 5
+    AuthenticationError = 6
+    PrivacyError = 7
+    EncodeError = 8
+    TerminatedByUser = 9
 End Enum
 
 ' Valeurs numeriques des reglages SNMPv3 de C_Snmp (AuthenticationType, PrivacyType)
@@ -33,7 +31,6 @@ Public Enum PrivacyProtocols
     AES128 = 2
     AES192 = 3
     AES256 = 4
-    TripleDES = 5
 End Enum
 
 Public Delegate Sub SnmpAsyncResponse(ByVal Result As AsyncRequestResult, ByVal Packet As SnmpPacket)

@@ -182,11 +182,6 @@ Public Class OctetString
         MyBase.New(Tag)
         _data = CType(If(Value, New Byte() {}).Clone, Byte())
     End Sub
-    Public ReadOnly Property Length As Integer
-        Get
-            Return _data.Length
-        End Get
-    End Property
     Public Function ToArray() As Byte()
         Return CType(_data.Clone, Byte())
     End Function
@@ -342,11 +337,6 @@ Public Class Oid
     Private Shared Function Analyse(ByVal Value As String) As UInteger()
         Return If(Value, "").Split(New Char() {"."c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(s) UInteger.Parse(s.Trim)).ToArray
     End Function
-    Public ReadOnly Property Length As Integer
-        Get
-            Return _arcs.Length
-        End Get
-    End Property
     ' Ajoute un ou plusieurs arcs ("1" ou "5.1")
     Public Sub Add(ByVal Arcs As String)
         _arcs = _arcs.Concat(Analyse(Arcs)).ToArray
