@@ -9,6 +9,7 @@ Imports System.Data.SqlClient
 ''' and closes its own connection from MaConnectionString, so an instance holds no open connection
 ''' between calls.
 ''' </summary>
+<Serializable>
 Public Class C_dbFonction
 
     ''' <summary>
@@ -1016,9 +1017,9 @@ Public Class C_dbFonction
             Select Case Gamme
                 Case "g"
                     Select Case dbElement.Type
-                        Case C_dbElementType.Point_accès
+                        Case TypeElement.Radio
                             Select Case _role
-                                Case ProduitReseau.C_Fonction_LibelleRole.AccessPoint, ProduitReseau.C_Fonction_LibelleRole.AccessPoint_Isolated, ProduitReseau.C_Fonction_LibelleRole.mesh
+                                Case ProduitReseau.TypeRole.AccessPoint, ProduitReseau.TypeRole.AccessPointIsolated, ProduitReseau.TypeRole.mesh
 
                                     ' Access-point style roles read only the association count.
                                     ' Their BSSID is taken from the product MAC address.
@@ -1030,7 +1031,7 @@ Public Class C_dbFonction
                                         _BSSID = dbProduit.MacAddress
                                     End If
 
-                                Case ProduitReseau.C_Fonction_LibelleRole.Infraclient, ProduitReseau.C_Fonction_LibelleRole.adHoc, ProduitReseau.C_Fonction_LibelleRole.Repeater
+                                Case ProduitReseau.TypeRole.Infraclient, ProduitReseau.TypeRole.adHoc, ProduitReseau.TypeRole.Repeater
 
                                     ' The three reads are separate requests. An exception in one
                                     ' skips the reads after it but keeps the values already read.
@@ -1055,13 +1056,13 @@ Public Class C_dbFonction
 
 
                             End Select
-                        Case C_dbElementType.switch_Wifi
+                        Case TypeElement.Ethernet
 
                     End Select
                 Case "n"
 
                     Select Case dbElement.Type
-                        Case C_dbElementType.Point_accès
+                        Case TypeElement.Radio
 
                             Dim Maliste As String(,) = Nothing
 
@@ -1077,14 +1078,14 @@ Public Class C_dbFonction
                                         ' set so far.
                                         If _index = CInt(Maliste(8, I)) Then
                                             Select Case _role
-                                                Case ProduitReseau.C_Fonction_LibelleRole.AccessPoint, ProduitReseau.C_Fonction_LibelleRole.AccessPoint_Isolated, ProduitReseau.C_Fonction_LibelleRole.mesh
+                                                Case ProduitReseau.TypeRole.AccessPoint, ProduitReseau.TypeRole.AccessPointIsolated, ProduitReseau.TypeRole.mesh
 
                                                     ' Columns 11 and 13 give the association count and
                                                     ' the BSSID. Spaces in the address become colons.
                                                     _association = CInt(Maliste(11, I))
                                                     _BSSID = Maliste(13, I).Replace(" "c, ":"c)
 
-                                                Case ProduitReseau.C_Fonction_LibelleRole.Infraclient, ProduitReseau.C_Fonction_LibelleRole.adHoc, ProduitReseau.C_Fonction_LibelleRole.Repeater
+                                                Case ProduitReseau.TypeRole.Infraclient, ProduitReseau.TypeRole.adHoc, ProduitReseau.TypeRole.Repeater
                                                     _BSSID = Maliste(13, I).Replace(" "c, ":"c)
                                                     ' Column 16 is the dBm value and column 12 the
                                                     ' percentage, the same columns GetQuickSignal reads
@@ -1102,7 +1103,7 @@ Public Class C_dbFonction
                             End Try
 
 
-                        Case C_dbElementType.switch_Wifi
+                        Case TypeElement.Ethernet
 
                     End Select
             End Select
@@ -1153,13 +1154,13 @@ Public Class C_dbFonction
         Select Case Gamme
             Case "g"
                 Select Case dbElement.Type
-                    Case C_dbElementType.Point_accès
+                    Case TypeElement.Radio
                         Select Case _role
-                            Case C_Fonction_LibelleRole.AccessPoint, C_Fonction_LibelleRole.AccessPoint_Isolated, C_Fonction_LibelleRole.mesh
+                            Case TypeRole.AccessPoint, TypeRole.AccessPointIsolated, TypeRole.mesh
 
                                 tmpPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.3.3")
 
-                            Case C_Fonction_LibelleRole.Infraclient, C_Fonction_LibelleRole.adHoc, C_Fonction_LibelleRole.Repeater
+                            Case TypeRole.Infraclient, TypeRole.adHoc, TypeRole.Repeater
                                 ' Order matters: the reply is read back by position as state, dBm,
                                 ' percentage, then BSSID.
                                 tmpPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.2.1")
@@ -1169,24 +1170,24 @@ Public Class C_dbFonction
                                 tmpPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.2.2")
 
                         End Select
-                    Case C_dbElementType.switch_Wifi
+                    Case TypeElement.Ethernet
 
                 End Select
             Case "n"
 
                 Select Case dbElement.Type
-                    Case C_dbElementType.Point_accès
+                    Case TypeElement.Radio
 
                         Select Case _role
 
-                            Case C_Fonction_LibelleRole.AccessPoint, C_Fonction_LibelleRole.AccessPoint_Isolated, C_Fonction_LibelleRole.mesh
+                            Case TypeRole.AccessPoint, TypeRole.AccessPointIsolated, TypeRole.mesh
                                 ' Each column OID is suffixed with _index, so Index must hold the
                                 ' function's network index for the row to match. For example,
                                 ' index 2 reads column 11 at ".11.2".
                                 tmpPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.11." & _index.ToString)
                                 tmpPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.13." & _index.ToString)
 
-                            Case C_Fonction_LibelleRole.Infraclient, C_Fonction_LibelleRole.adHoc, C_Fonction_LibelleRole.Repeater
+                            Case TypeRole.Infraclient, TypeRole.adHoc, TypeRole.Repeater
 
                                 ' Order matters: the reply is read back by position as column 12,
                                 ' 13, 14, then 16.
@@ -1196,7 +1197,7 @@ Public Class C_dbFonction
                                 tmpPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.16." & _index.ToString)
 
                         End Select
-                    Case C_dbElementType.switch_Wifi
+                    Case TypeElement.Ethernet
 
                 End Select
         End Select
@@ -1234,9 +1235,9 @@ Public Class C_dbFonction
                     Select Case Gamme
                         Case "g"
                             Select Case dbElement.Type
-                                Case C_dbElementType.Point_accès
+                                Case TypeElement.Radio
                                     Select Case _role
-                                        Case ProduitReseau.C_Fonction_LibelleRole.AccessPoint, ProduitReseau.C_Fonction_LibelleRole.AccessPoint_Isolated, ProduitReseau.C_Fonction_LibelleRole.mesh
+                                        Case ProduitReseau.TypeRole.AccessPoint, ProduitReseau.TypeRole.AccessPointIsolated, ProduitReseau.TypeRole.mesh
                                             ' A value whose text contains "SNMP" is skipped, so
                                             ' the field keeps its previous value. The association
                                             ' is converted implicitly from the reply text. For
@@ -1245,7 +1246,7 @@ Public Class C_dbFonction
                                             If Not tmpVbCollection.Item(0).Value.ToString.Contains("SNMP") Then _association = tmpVbCollection.Item(0).Value.ToString
                                             _BSSID = dbProduit.MacAddress
 
-                                        Case ProduitReseau.C_Fonction_LibelleRole.Infraclient, ProduitReseau.C_Fonction_LibelleRole.adHoc, ProduitReseau.C_Fonction_LibelleRole.Repeater
+                                        Case ProduitReseau.TypeRole.Infraclient, ProduitReseau.TypeRole.adHoc, ProduitReseau.TypeRole.Repeater
 
                                             If Not tmpVbCollection.Item(0).Value.ToString.Contains("SNMP") Then
                                                 ' For gamme "g" clients, only the value 1 counts as
@@ -1265,20 +1266,20 @@ Public Class C_dbFonction
                                             If Not tmpVbCollection.Item(3).Value.ToString.Contains("SNMP") Then _BSSID = tmpVbCollection.Item(3).Value.ToString.Replace(" "c, ":"c)
 
                                     End Select
-                                Case C_dbElementType.switch_Wifi
+                                Case TypeElement.Ethernet
 
                             End Select
                         Case "n"
                             Select Case dbElement.Type
-                                Case C_dbElementType.Point_accès
+                                Case TypeElement.Radio
                                     Select Case _role
-                                        Case C_Fonction_LibelleRole.AccessPoint, C_Fonction_LibelleRole.AccessPoint_Isolated, C_Fonction_LibelleRole.mesh
+                                        Case TypeRole.AccessPoint, TypeRole.AccessPointIsolated, TypeRole.mesh
                                             ' Items 0 and 1 are columns 11 and 13 of the row for
                                             ' this index: the association count and the BSSID.
                                             If Not tmpVbCollection.Item(0).Value.ToString.Contains("SNMP") Then _association = tmpVbCollection.Item(0).Value.ToString
                                             If Not tmpVbCollection.Item(1).Value.ToString.Contains("SNMP") Then _BSSID = tmpVbCollection.Item(1).Value.ToString.Replace(" "c, ":"c)
 
-                                        Case C_Fonction_LibelleRole.Infraclient, C_Fonction_LibelleRole.adHoc, C_Fonction_LibelleRole.Repeater
+                                        Case TypeRole.Infraclient, TypeRole.adHoc, TypeRole.Repeater
                                             ' Items 0 to 3 are columns 12, 13, 14 and 16:
                                             ' percentage, BSSID, state, then dBm.
                                             If Not tmpVbCollection.Item(0).Value.ToString.Contains("SNMP") Then _signalPrct = tmpVbCollection.Item(0).Value.ToString
@@ -1296,7 +1297,7 @@ Public Class C_dbFonction
                                             If Not tmpVbCollection.Item(3).Value.ToString.Contains("SNMP") Then _signaldBm = tmpVbCollection.Item(3).Value.ToString
 
                                     End Select
-                                Case C_dbElementType.switch_Wifi
+                                Case TypeElement.Ethernet
 
                             End Select
                     End Select

@@ -3,15 +3,20 @@ Imports System.Data.SqlClient
 ''' A list of functions loaded from Fonctions together with their element, product and group
 ''' data. It also polls the functions over SNMP and writes the polled values back.
 ''' </summary>
+<Serializable>
 Public Class C_dbFonctions
     Inherits List(Of C_dbFonction)
 
     Private DsFonctions As New DataSet
+    <NonSerialized>
     Private AdFonctions As New SqlDataAdapter
+    <NonSerialized>
     Private BdFonctions As New SqlCommandBuilder
     Private _gamme As String
     Private _dbProduit As C_dbProduit
+    <NonSerialized>
     Private _target As SnmpSharpNet.UdpTarget
+    <NonSerialized>
     Private _result As SnmpSharpNet.VbCollection
     Private _Erreur As New AllanorErreur.C_Erreur
     Private _lock As Boolean

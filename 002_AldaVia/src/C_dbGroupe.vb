@@ -2,6 +2,7 @@ Option Strict Off
 Imports System.Data.SqlClient
 
 ''' <summary>Classe d'accès aux données de la table Groupes.</summary>
+<Serializable>
 Public Class C_dbGroupe
 
 #Region " Déclaration des variables membres et des propriétés "

@@ -69,7 +69,7 @@ Public Class C_dbLogProduit
                     Return "Config"
                 Case CInt(TypeLog.Trap)
                     Return "Trap"
-                Case CInt(TypeLog.Err)
+                Case CInt(TypeLog.Erreur)
                     Return "Err"
                 Case Else
                     Return ""

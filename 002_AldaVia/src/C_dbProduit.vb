@@ -50,7 +50,9 @@ Public Class C_dbProduit
     Private _elements As C_dbElementsPhys
     Private _fonctions As C_dbFonctions
     Private _reseaux As C_dbReseaux
+    <NonSerialized>
     Private _target As SnmpSharpNet.UdpTarget
+    <NonSerialized>
     Private _result As SnmpSharpNet.VbCollection
     Private _Erreur As C_Erreur     ' Class C_erreur
     Private _firmwareInfo As C_Firmware

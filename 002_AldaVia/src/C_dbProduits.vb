@@ -35,7 +35,9 @@ Public Class C_dbProduits
     ''' QuickCharge and QuickUpdate share these three fields, and each call replaces them.
     ''' </summary>
     Private DsProduits As New DataSet
+    <NonSerialized>
     Private AdProduits As New SqlDataAdapter
+    <NonSerialized>
     Private BdProduits As New SqlCommandBuilder
 
     ''' <summary>

@@ -7,6 +7,7 @@ Imports System.Runtime.CompilerServices
 Imports AldaVia.AldaViaGlobal
 Imports ProduitReseau
 
+<Serializable>
 Public Class C_dbReseau
 
 #Region " --- PROPERTIES --- "

@@ -2,6 +2,7 @@
 ''' A list of C_dbReseau rows from the Reseaux table. Each Charge overload clears the list before
 ''' loading, so a failed load leaves it empty or partly filled.
 ''' </summary>
+<Serializable>
 Public Class C_dbReseaux
 Inherits System.Collections.Generic.List(Of C_dbReseau)
 

@@ -6,7 +6,6 @@ Imports Udap
 Imports System.Threading
 Imports System.Collections.Generic
 Imports System.ComponentModel
-Imports SnmpSharpNet
 Imports System.Net.NetworkInformation
 Imports System.Reflection
 Imports System.Resources
@@ -14,6 +13,7 @@ Imports System.Resources
 '-----------------------------------------------------------------------------
 ' C_Firmware 
 '-----------------------------------------------------------------------------
+<Serializable>
 Public Class C_Firmware
     Private _Modele As String = ""
     Private _FirmwareId As String = ""
@@ -76,6 +76,7 @@ End Class
 '-----------------------------------------------------------------------------
 ' C_Flag 
 '-----------------------------------------------------------------------------
+<Serializable>
 Public Class C_Flag
     Private _bUdap As Boolean = False
     Private _bTFTP As Boolean = False
@@ -158,7 +159,7 @@ End Class
 '----------------------------------------------------------------------------------------------------
 '   Variables globales
 '----------------------------------------------------------------------------------------------------
-Module ProduitReseauGlobal
+Public Module ProduitReseauGlobal
     Public Enum TypeStatus
         Enable = 1
         Disable
@@ -208,6 +209,13 @@ Module ProduitReseauGlobal
         Mesh = 6       '   propre au firmwre WLg-DG Cube 11
         Repeater = 7   '  "   "
         AccessPointIsolated = 8  ' propre au Firmware WlN v1.02 
+        ' memes roles sous les noms de C_dbFonctions : cote borne, puis cote client
+        borne = AccessPoint
+        bornestation = AccessPointIsolated
+        repeteur = Mesh
+        station = InfraClient
+        cpl = AdHoc
+        extender = Repeater
     End Enum
 
     ''' <summary>
