@@ -35,7 +35,7 @@ Friend Class C_Session
         ("no such table: (?:\w+\.)?(\S+)", 208, 16, "Invalid object name '{1}'."),
         ("no such column: (?:\w+\.)?(\S+)", 207, 16, "Invalid column name '{1}'."),
         ("duplicate column name: (\S+)", 2705, 16, "Column names in each table must be unique. Column name '{1}' in table '{4}' is specified more than once."),
-        ("table (\S+) already exists", 2714, 16, "There is already an object named '{1}' in the database."),
+        ("table \[?(\w+)\]? already exists", 2714, 16, "There is already an object named '{1}' in the database."),
         ("(near .*syntax error)", 102, 15, "Incorrect syntax ({1})."),
         ("(.+)$", 50000, 16, "{1}")}
 
