@@ -17,5 +17,5 @@ End Class
 
 <CollectionDefinition("Device")>
 Public Class DeviceCollection
-    Implements ICollectionFixture(Of DeviceFixture)
+    Implements ICollectionFixture(Of DeviceFixture), ICollectionFixture(Of BaseFixture)
 End Class

@@ -537,10 +537,10 @@ Public Class C_dbLocal
                     Timer.Stop()
                 End If
                 ' _bNew becomes True only when CreateAllTables created the Produits table, so
-                ' Connected(True) here means the database was created and given its schema. On
-                ' this path _Connection itself stays the closed object from the failed
-                ' attempt.
+                ' Connected(True) here means the database was created and given its schema, and
+                ' _Connection is then opened on it.
                 If _bNew Then
+                    _Connection.Open()
                     RaiseEvent Connected(True, "")
                 Else
                     RaiseEvent Connected(False, "")
@@ -1119,8 +1119,8 @@ Public Class C_dbLocal
     Private Sub _CreateConnection()
         Dim sCon As New SqlClient.SqlConnectionStringBuilder()
 
-        sCon.DataSource = _Base
-        sCon.InitialCatalog = _Machine
+        sCon.DataSource = _Machine
+        sCon.InitialCatalog = _Base
         sCon.IntegratedSecurity = True
         ' ConnectTimeout is in seconds and comes from TimeOut, which defaults to 30.
         sCon.ConnectTimeout = _TimeOut
@@ -1131,9 +1131,9 @@ Public Class C_dbLocal
     End Sub
 
     Private Sub _CreateConnection(ConnectionString As String)
-        ' Only _ConnectionString changes here. MaConnectionString, which TableExist and the
-        ' table helpers use, keeps its previous value.
+        ' MaConnectionString, which TableExist, the table helpers and every class use, follows.
         _ConnectionString = ConnectionString
+        MaConnectionString = ConnectionString
         _Connection = New SqlClient.SqlConnection(ConnectionString)
     End Sub
 
