@@ -955,8 +955,9 @@ Public Class C_Snmp
                 If Not (s3 Is Nothing) Then
                     'Check if we received an SNMP error from the agent
                     If (s3.ScopedPdu.Type = PduType.Report) Then
-                        ' A v3 report is only written to the console. Erreur is not set and the
-                        ' result stays False.
+                        ' A v3 report (wrong password, unknown user...) sets Erreur; the result stays False.
+                        _erreur.Status = True
+                        _erreur.Description = SNMPV3ReportError.TranslateError(s3)
                         Console.WriteLine("SNMPv3 report:")
                         For Each v As Vb In s3.ScopedPdu.VbList
                             Console.WriteLine("{0} -> ({1}) {2}", v.Oid.ToString(), SnmpConstants.GetTypeName(v.Value.Type), v.Value.ToString())

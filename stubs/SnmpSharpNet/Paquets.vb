@@ -1,6 +1,6 @@
 '----------------------------------------------------------------------------------------------------
 '   Remplace la bibliotheque SnmpSharpNet : messages SNMP v1 et v2c a communaute (RFC 1157, 1901),
-'   trap v1, et la v3 pour le typage seulement (SNMPv3 n'est pas encore pris en charge).
+'   et trap v1 (SNMPv3 : Usm.vb).
 '----------------------------------------------------------------------------------------------------
 
 ''' <summary>
@@ -126,26 +126,3 @@ Public Class SnmpV1TrapPacket
     End Sub
 End Class
 
-''' <summary>
-''' Message SNMPv3 : declare pour le typage ; son codage n'est pas encore ecrit.
-''' </summary>
-<Serializable>
-Public Class SnmpV3Packet
-    Inherits SnmpPacket
-    Private ReadOnly _scopedPdu As New ScopedPdu
-    Public Sub New()
-        MyBase.New(SnmpVersion.Ver3)
-        SetPdu(_scopedPdu)
-    End Sub
-    Public ReadOnly Property ScopedPdu As ScopedPdu
-        Get
-            Return _scopedPdu
-        End Get
-    End Property
-    Public Overrides Function encode() As Byte()
-        Throw New SnmpException("SNMPv3 not implemented")
-    End Function
-    Public Overrides Function decode(ByVal Buf As Byte(), ByVal Length As Integer) As Integer
-        Throw New SnmpException("SNMPv3 not implemented")
-    End Function
-End Class

@@ -213,14 +213,6 @@ Public Class Pdu
 End Class
 
 ''' <summary>
-''' PDU d'une SNMPv3 (contexte). Sert au typage : SNMPv3 n'est pas encore pris en charge.
-''' </summary>
-<Serializable>
-Public Class ScopedPdu
-    Inherits Pdu
-End Class
-
-''' <summary>
 ''' Trap-PDU SNMPv1 (RFC 1157) : entreprise, adresse de l'agent, traps generique et specifique,
 ''' horodatage et varbinds.
 ''' </summary>

@@ -1,8 +1,8 @@
 '----------------------------------------------------------------------------------------------------
 '   Remplace la bibliotheque SnmpSharpNet : parametres d'agent, envoi des requetes v1/v2c en UDP
 '   (port 161, delai en ms, reessais, reponse reconnue a son identifiant), requete asynchrone,
-'   SimpleSnmp, et les textes des types et des erreurs. SNMPv3 (USM) n'est pas encore ecrit :
-'   Discovery rend False et une requete v3 leve "SNMPv3 not implemented".
+'   SimpleSnmp, et les textes des types et des erreurs ; en v3, decouverte du moteur puis requete USM
+'   (messages et cles : Usm.vb).
 '----------------------------------------------------------------------------------------------------
 
 Public Enum AsyncRequestResult
@@ -75,37 +75,6 @@ Public Class AgentParameters
 End Class
 
 ''' <summary>
-''' Parametres SNMPv3 (USM) : retenus ici, pas encore employes.
-''' </summary>
-<Serializable>
-Public Class SecureAgentParameters
-    Implements IAgentParameters
-    Private _securityName As String = ""
-    Private _authentication As AuthenticationDigests
-    Private _authenticationSecret As String = ""
-    Private _privacy As PrivacyProtocols
-    Private _privacySecret As String = ""
-    Public Sub noAuthNoPriv(ByVal SecurityName As String)
-        authPriv(SecurityName, AuthenticationDigests.None, "", PrivacyProtocols.None, "")
-    End Sub
-    Public Sub authNoPriv(ByVal SecurityName As String, ByVal Digest As AuthenticationDigests, ByVal Secret As String)
-        authPriv(SecurityName, Digest, Secret, PrivacyProtocols.None, "")
-    End Sub
-    Public Sub authPriv(ByVal SecurityName As String, ByVal Digest As AuthenticationDigests, ByVal Secret As String, ByVal Privacy As PrivacyProtocols, ByVal PrivacySecret As String)
-        _securityName = SecurityName
-        _authentication = Digest
-        _authenticationSecret = Secret
-        _privacy = Privacy
-        _privacySecret = PrivacySecret
-    End Sub
-    Private ReadOnly Property SnmpVersion As SnmpVersion Implements IAgentParameters.SnmpVersion
-        Get
-            Return SnmpVersion.Ver3
-        End Get
-    End Property
-End Class
-
-''' <summary>
 ''' Aucune reponse dans le delai, reessais compris.
 ''' </summary>
 Public Class SnmpTimeoutException
@@ -155,19 +124,101 @@ Public Class UdpTarget
         End Set
     End Property
 
-    ' Envoie la requete et rend la reponse : SnmpV1Packet en v1, SnmpV2Packet en v2c
+    ' Envoie la requete et rend la reponse : SnmpV1Packet en v1, SnmpV2Packet en v2c, SnmpV3Packet en v3
+    ' (un rapport de l'agent est rendu tel quel)
     Public Function Request(ByVal Pdu As Pdu, ByVal Param As IAgentParameters) As SnmpPacket
+        If TypeOf Param Is SecureAgentParameters Then Return RequestV3(Pdu, CType(Param, SecureAgentParameters))
         Dim Ap = TryCast(Param, AgentParameters)
-        If Ap Is Nothing OrElse Ap.Version = SnmpVersion.Ver3 Then Throw New SnmpException("SNMPv3 not implemented")
+        If Ap Is Nothing OrElse Ap.Version = SnmpVersion.Ver3 Then Throw New SnmpException("SNMPv3 needs SecureAgentParameters")
         If Ap.Version = SnmpVersion.Ver1 AndAlso Pdu.Type = PduType.GetBulk Then Throw New SnmpException("GetBulk is not defined in SNMPv1")
         Dim Paquet As SnmpPacket
         If Ap.Version = SnmpVersion.Ver1 Then Paquet = New SnmpV1Packet Else Paquet = New SnmpV2Packet
         Paquet.Community = Ap.Community
-        SyncLock _hasard
-            Pdu.RequestId = _hasard.Next(1, Integer.MaxValue)
-        End SyncLock
+        Pdu.RequestId = Hasard()
         Paquet.SetPdu(Pdu)
-        Dim Trame As Byte() = Paquet.encode()
+        Return Echange(Paquet.encode(),
+            Function(Buf, n)
+                Dim Rep As SnmpPacket
+                Select Case SnmpPacket.GetProtocolVersion(Buf, n)
+                    Case 0 : Rep = New SnmpV1Packet
+                    Case 1 : Rep = New SnmpV2Packet
+                    Case Else : Return Nothing
+                End Select
+                Rep.decode(Buf, n)
+                If Rep.Pdu.Type = PduType.Response AndAlso Rep.Pdu.RequestId = Pdu.RequestId Then Return Rep
+                Return Nothing
+            End Function)
+    End Function
+
+    ' Requete v3 apres la decouverte : niveau de securite d'apres l'authentification et la confidentialite
+    Private Function RequestV3(ByVal Pdu As Pdu, ByVal P As SecureAgentParameters) As SnmpPacket
+        If P.Authentication <> AuthenticationDigests.None AndAlso P.Authentication <> AuthenticationDigests.SHA1 Then
+            Throw New SnmpException(String.Format("SNMPv3 authentication {0} is not implemented (SHA1 only)", P.Authentication))
+        End If
+        If P.Privacy <> PrivacyProtocols.None AndAlso P.Privacy <> PrivacyProtocols.AES128 Then
+            Throw New SnmpException(String.Format("SNMPv3 privacy {0} is not implemented (AES128 only)", P.Privacy))
+        End If
+        If P.Privacy <> PrivacyProtocols.None AndAlso P.Authentication = AuthenticationDigests.None Then Throw New SnmpException("SNMPv3 privacy needs authentication")
+        Dim Paquet As New SnmpV3Packet With {.MsgId = Hasard(), .EngineId = P.EngineId, .EngineBoots = P.EngineBoots, .EngineTime = P.TempsMoteur,
+                                             .UserName = Text.Encoding.UTF8.GetBytes(P.SecurityName), .Flags = SnmpV3Packet.REPORTABLE}
+        If P.Authentication <> AuthenticationDigests.None Then
+            Paquet.Flags = Paquet.Flags Or SnmpV3Packet.AUTH
+            Paquet.CleAuth = Usm.Cle(P.AuthenticationSecret, P.EngineId)
+        End If
+        If P.Privacy <> PrivacyProtocols.None Then
+            Paquet.Flags = Paquet.Flags Or SnmpV3Packet.PRIV
+            Paquet.ClePriv = Usm.Cle(P.PrivacySecret, P.EngineId)
+        End If
+        Pdu.RequestId = Hasard()
+        Paquet.ScopedPdu.Copie(Pdu)
+        Paquet.ScopedPdu.ContextEngineId = P.EngineId
+        Return Echange(Paquet.encode(),
+            Function(Buf, n)
+                If SnmpPacket.GetProtocolVersion(Buf, n) <> 3 Then Return Nothing
+                Dim Rep As New SnmpV3Packet With {.CleAuth = Paquet.CleAuth, .ClePriv = Paquet.ClePriv}
+                Rep.decode(Buf, n)
+                If Rep.MsgId <> Paquet.MsgId Then Return Nothing
+                If Rep.ScopedPdu.Type = PduType.Report Then Return Rep
+                If Rep.ScopedPdu.Type = PduType.Response AndAlso Rep.ScopedPdu.RequestId = Pdu.RequestId AndAlso
+                   (Rep.Flags And 3) = (Paquet.Flags And 3) Then Return Rep
+                Return Nothing
+            End Function)
+    End Function
+
+    ' Decouverte (RFC 3414 4) : une requete vide sans utilisateur ; le rapport de l'agent donne
+    ' l'identifiant, les demarrages et le temps de son moteur. False sans rapport exploitable.
+    Public Function Discovery(ByVal Param As SecureAgentParameters) As Boolean
+        Dim Demande As New SnmpV3Packet With {.MsgId = Hasard(), .Flags = SnmpV3Packet.REPORTABLE}
+        Demande.ScopedPdu.RequestId = Hasard()
+        Try
+            Dim Rep = CType(Echange(Demande.encode(),
+                Function(Buf, n)
+                    If SnmpPacket.GetProtocolVersion(Buf, n) <> 3 Then Return Nothing
+                    Dim r As New SnmpV3Packet
+                    r.decode(Buf, n)
+                    If r.MsgId = Demande.MsgId AndAlso r.ScopedPdu.Type = PduType.Report Then Return r
+                    Return Nothing
+                End Function), SnmpV3Packet)
+            If Rep.EngineId.Length = 0 Then Return False
+            Param.EngineId = Rep.EngineId
+            Param.EngineBoots = Rep.EngineBoots
+            Param.EngineTime = Rep.EngineTime
+            Param.TempsDecouverte = DateTime.UtcNow
+            Return True
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+
+    Private Shared Function Hasard() As Integer
+        SyncLock _hasard
+            Return _hasard.Next(1, Integer.MaxValue)
+        End SyncLock
+    End Function
+
+    ' Envoie la trame (Retry fois de plus apres chaque delai) et rend le premier message de l'agent que
+    ' Lit accepte ; Lit rend Nothing pour un message qui n'est pas la reponse attendue
+    Private Function Echange(ByVal Trame As Byte(), ByVal Lit As Func(Of Byte(), Integer, SnmpPacket)) As SnmpPacket
         Dim Sock As Socket
         SyncLock _verrou
             If _socket Is Nothing Then
@@ -193,17 +244,12 @@ Public Class UdpTarget
                 End Try
                 If Not CType(De, IPEndPoint).Address.Equals(_address) Then Continue Do
                 Dim Rep As SnmpPacket
-                Select Case SnmpPacket.GetProtocolVersion(Buf, n)
-                    Case 0 : Rep = New SnmpV1Packet
-                    Case 1 : Rep = New SnmpV2Packet
-                    Case Else : Continue Do
-                End Select
                 Try
-                    Rep.decode(Buf, n)
+                    Rep = Lit(Buf, n)
                 Catch ex As SnmpException
                     Continue Do
                 End Try
-                If Rep.Pdu.Type = PduType.Response AndAlso Rep.Pdu.RequestId = Pdu.RequestId Then Return Rep
+                If Rep IsNot Nothing Then Return Rep
             Loop
         Next
         Throw New SnmpTimeoutException(String.Format("Request to {0} timed out after {1} attempt(s)", _address, Math.Max(0, _retry) + 1))
@@ -231,11 +277,6 @@ Public Class UdpTarget
         Fil.IsBackground = True
         Fil.Start()
         Return True
-    End Function
-
-    ' Decouverte du moteur SNMPv3 : pas encore ecrite
-    Public Function Discovery(ByVal Param As SecureAgentParameters) As Boolean
-        Return False
     End Function
 
     Public Sub Close()
