@@ -780,8 +780,8 @@ Public Class C_Fonction
         End Set
         Get
             ' An all-zero address, with or without separators, reads back as an empty string; for
-            ' example "00:00:00:00:00:00" returns "". GetAssociations and GetVoisins compare the
-            ' raw field instead, so they still see the zeros.
+            ' example "00:00:00:00:00:00" returns "". GetAssociations compares the raw field
+            ' instead, so it still sees the zeros.
             If _bssid.Replace(":", "") <> "000000000000" Then
                 Return _bssid
             Else
@@ -1146,14 +1146,14 @@ Public Class C_Fonction
         Try
             Dim retour As Boolean
 
-            retour = UnSnmp.GetQuickTable(host, "1.3.6.1.4.1.28097.7.9.1", tab, nbElt, 8, SnmpTimeOut, SnmpRetry, "1")
+            retour = UnSnmp.GetQuickTable(host, "1.3.6.1.4.1.28097.7.11.1", tab, nbElt, 14, SnmpTimeOut, SnmpRetry, "1")
             If retour Then
                 If nbElt > 0 Then
                     k = 0
                     ' An exception on any row ends the loop, and neighbours added before it stay
                     ' in the list.
                     For i = 1 To nbElt
-                        If _bssid = tab(4, i).Replace("-"c, ":"c) Then
+                        If _index = CInt(tab(14, i)) Then
                             k = k + 1
                             Dim UnVoisin = New C_Voisin()
                             UnVoisin.Index = CInt(tab(1, i))

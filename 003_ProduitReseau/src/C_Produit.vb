@@ -60,7 +60,7 @@ Public Class C_Produit
     Private _s As Socket
     Private _firmwareInfo As New C_Firmware
 
-    Private AdresseBroadcast As System.Net.IPAddress
+    Private _adresseBroadcast As System.Net.IPAddress = System.Net.IPAddress.Broadcast
     Private TabSSID As String()
     Private TabCanal As Int32()
     Private receivingThread As Thread
@@ -288,6 +288,14 @@ Public Class C_Produit
             _localIP = value
         End Set
     End Property
+    Public Property AdresseBroadcast() As System.Net.IPAddress
+        Get
+            Return _adresseBroadcast
+        End Get
+        Set(ByVal value As System.Net.IPAddress)
+            _adresseBroadcast = value
+        End Set
+    End Property
     Public Property IpNewAddress() As System.Net.IPAddress
         Get
             Return _ipNewAddress
@@ -405,13 +413,13 @@ Public Class C_Produit
 
             _arguments.Clear()
             _s = New System.Net.Sockets.Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
-            _localPort = _FrameGetSetIp.GetFreePort(_s, _localIP, 11000, bPortAvailable)
 
             _FrameGetSetIp.UdapDatagram.setDestinationAddress(1, _macAddress, 0, False)
 
             If _localIP Is Nothing Then
                 _localIP = New System.Net.IPAddress(New Byte(3) {})
             End If
+            _localPort = _FrameGetSetIp.GetFreePort(_s, _localIP, 11000, bPortAvailable)
             _FrameGetSetIp.UdapDatagram.setSourceAddress(2, _localIP.ToString, _localPort)
 
             _FrameGetSetIp.UdapDatagram.setSequenceNumber(0)
@@ -423,7 +431,7 @@ Public Class C_Produit
 
             _Buffer = _FrameGetSetIp.GetBytes
 
-            Dim RemoteEpBcast As New IPEndPoint(System.Net.IPAddress.Broadcast, 17784)
+            Dim RemoteEpBcast As New IPEndPoint(_adresseBroadcast, 17784)
             _s.EnableBroadcast = True
             _s.SendTo(_Buffer, RemoteEpBcast)
             _s.EnableBroadcast = False
@@ -481,7 +489,6 @@ Public Class C_Produit
             _arguments.Clear()
 
             _s = New System.Net.Sockets.Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
-            _localPort = _FrameGetSetIp.GetFreePort(_s, _localIP, 11000, bPortAvailable)
 
             'Renseignement du Datagramme Udap
             _FrameGetSetIp.UdapDatagram.setDestinationAddress(0, AdresseIP, 17784, True)
@@ -489,6 +496,7 @@ Public Class C_Produit
             If _localIP Is Nothing Then
                 _localIP = New System.Net.IPAddress(New Byte(3) {})
             End If
+            _localPort = _FrameGetSetIp.GetFreePort(_s, _localIP, 11000, bPortAvailable)
 
             _FrameGetSetIp.UdapDatagram.setSourceAddress(2, _localIP.ToString, _localPort)
             _FrameGetSetIp.UdapDatagram.setSequenceNumber(0)
@@ -547,7 +555,7 @@ Public Class C_Produit
 
             AjouteArguments()
 
-            Dim RemoteEpBcast As New IPEndPoint(System.Net.IPAddress.Broadcast, 17784)
+            Dim RemoteEpBcast As New IPEndPoint(_adresseBroadcast, 17784)
             _s.EnableBroadcast = True
             _s.ReceiveTimeout = Me._TimeOutGetIP
             Try
@@ -568,7 +576,7 @@ Public Class C_Produit
             _s.Close()
             _s.Dispose()
         End Try
-        If _errorCode > 0 Then
+        If _errorCode <> 0 Then
             Return False
         Else
             Return True
@@ -658,7 +666,7 @@ Public Class C_Produit
                 indexTraite = indexTraite + 1
             Next
 
-            RemoteEP = New IPEndPoint(System.Net.IPAddress.Broadcast, 17784)
+            RemoteEP = New IPEndPoint(_adresseBroadcast, 17784)
             _s.EnableBroadcast = True
             Try
                 _s.SendTo(_Buffer, RemoteEP)
@@ -727,7 +735,7 @@ Public Class C_Produit
                 indexTraite = indexTraite + 1
             Next
 
-            RemoteEP = New IPEndPoint(System.Net.IPAddress.Broadcast, 17784)
+            RemoteEP = New IPEndPoint(_adresseBroadcast, 17784)
             _s.EnableBroadcast = True
             Try
                 _s.SendTo(_Buffer, RemoteEP)
@@ -791,6 +799,7 @@ Public Class C_Produit
                     Case "n"
                         If _canSnmp Then
                             If UnSnmp.GetSnmp(_ipAddress.ToString, "1.3.6.1.4.1.28097.12.0", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                                Status = True
                                 If ((UnSnmp.Result(0).Value).ToString.Trim <> "NotFound") Then
                                     _serial = (UnSnmp.Result(0).Value).ToString
                                 Else
@@ -832,6 +841,7 @@ Public Class C_Produit
                                 Dim pdu As Pdu = New Pdu(PduType.Get)
                                 pdu.VbList.Add("1.3.6.1.4.1.28097.12.0")
                                 _target.RequestAsync(pdu, unAgent, AddressOf GetSerialAsyncCallBack)
+                                Status = True
                             Catch
                             End Try
 
@@ -1864,15 +1874,14 @@ Public Class C_Produit
                 End If
 
                 If UnSnmp.GetSnmp(_ipAddress.ToString, "1.3.6.1.2.1.1.1.0", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
-                    Dim _sysDescr As String
                     _sysDescr = (UnSnmp.Result(0).Value).ToString
                     If _sysDescr <> "" Then
-                        Dim _firmwareInfo As New C_Firmware
+                        _firmwareInfo = New C_Firmware
                         _firmwareInfo.SplitInfo(_sysDescr)
                         _firmwareName = _firmwareInfo.Modele
                         _firmwareId = _firmwareInfo.FirmwareId
                         _firmwareVersion = _firmwareInfo.FirmwareVersion
-                        _firmwareExt = _firmwareInfo.Extension
+                        _extension = _firmwareInfo.Extension
                     End If
                 End If
             End If
@@ -1945,15 +1954,14 @@ Public Class C_Produit
                                         _canSnmp = True
                                         _Erreur.Status = False
                                         _sysLocation = (_result(1).Value).ToString()
-                                        Dim _sysDescr As String
                                         _sysDescr = (_result(2).Value).ToString()
                                         If _sysDescr <> "" Then
-                                            Dim _firmwareInfo As New C_Firmware
+                                            _firmwareInfo = New C_Firmware
                                             _firmwareInfo.SplitInfo(_sysDescr)
                                             _firmwareName = _firmwareInfo.Modele
                                             _firmwareId = _firmwareInfo.FirmwareId
                                             _firmwareVersion = _firmwareInfo.FirmwareVersion
-                                            _firmwareExt = _firmwareInfo.Extension
+                                            _extension = _firmwareInfo.Extension
                                         End If
                                         If _gamme = "n" Then
                                             _hashLu = (_result(3).Value).ToString()
@@ -2117,11 +2125,12 @@ Public Class C_Produit
                 Case Is = T_OptionUdap.DeviceType
                     _DeviceTypeName = Encoding.UTF8.GetString(Argument.Data)
                 Case Is = T_OptionUdap.ProductCode
+                    Dim Code As Byte() = CType(Argument.Data.Clone, Byte())
                     If BitConverter.IsLittleEndian = True Then
-                        Array.Reverse(Argument.Data)
+                        Array.Reverse(Code)
                     End If
 
-                    _productCode = BitConverter.ToInt16(Argument.Data, 0)
+                    _productCode = BitConverter.ToInt16(Code, 0)
 
                 Case Is = T_OptionUdap.Dhcp
                     If Argument.Data(0) <> 0 Then

@@ -238,7 +238,7 @@ Public Class C_Produits
     Private _localPort As UInt16
     Private _s As Socket
     Private _TimeOutDiscover As Integer
-    Private AdresseBroadcast As IPAddress
+    Private _adresseBroadcast As IPAddress = IPAddress.Broadcast
     Private receivingThread As Thread
     Public Property LocalIP() As IPAddress
         Get
@@ -246,6 +246,14 @@ Public Class C_Produits
         End Get
         Set(ByVal Value As IPAddress)
             _localIP = Value
+        End Set
+    End Property
+    Public Property AdresseBroadcast() As IPAddress
+        Get
+            Return _adresseBroadcast
+        End Get
+        Set(ByVal Value As IPAddress)
+            _adresseBroadcast = Value
         End Set
     End Property
     Public Property LocalPort() As UInt16
@@ -359,7 +367,7 @@ Public Class C_Produits
         Try
             _s = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
             _localPort = _FrameBuilder.GetFreePort(_s, _localIP, 11000, bpt)       'Affectation automatique du premier port libre
-            ' Broadcast must be enabled before SendTo to IPAddress.Broadcast, or the send
+            ' Broadcast must be enabled before SendTo to AdresseBroadcast, or the send
             ' fails with a SocketException.
             _s.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.Broadcast, True)        'Socket en mode broadcast
 
@@ -379,7 +387,7 @@ Public Class C_Produits
             'Cree l'objet IPEndpoint (mode broadcast pour emission)
             '-------------------------------------------------------------
             Try
-                Dest = New IPEndPoint(IPAddress.Broadcast, 17784)
+                Dest = New IPEndPoint(_adresseBroadcast, 17784)
                 _s.SendTo(Buffer, Dest)   'Emission broadcast udap
 
                 InitReceive()
@@ -458,6 +466,7 @@ Public Class C_Produits
            And FrameUdap.UdapDatagram.MACAdresseSource <> "") Then
             p = New C_Produit
             p.IpLocal = _localIP
+            p.AdresseBroadcast = _adresseBroadcast
             p.MacAddress = FrameUdap.UdapDatagram.MACAdresseSource
             ' A reply with a blank device name is ignored even if its MAC is present.
             p.DeviceName = FrameUdap.UcpDatagram.getDeviceName
@@ -731,14 +740,14 @@ Public Class C_Catalogue
         Return Nothing
     End Function
     ''' <summary>
-    ''' Every hyphen in the search name becomes a slash and the comparison is exact and
-    ''' case-sensitive. So "AirBox-10" finds "AirBox/10", while catalogue names that themselves
-    ''' contain a hyphen cannot be matched here; look those up by number. A Nothing name throws.
+    ''' The name is matched as given or with every hyphen turned into a slash, exactly and
+    ''' case-sensitively. So "AirBox-10" finds "AirBox/10" and "wlg-link" finds "wlg-link". A
+    ''' Nothing name throws.
     ''' </summary>
     Public Function Cherche(ByVal NomProduit As String) As C_ElementCatalogue
         Dim Nom1 As String = NomProduit.Replace("-", "/")
         For Each item As C_ElementCatalogue In Me
-            If item.Nom = Nom1 Then Return item
+            If item.Nom = NomProduit OrElse item.Nom = Nom1 Then Return item
         Next
         Return Nothing
     End Function

@@ -1,9 +1,11 @@
 '----------------------------------------------------------------------------------------------------
 '   Stand-in des produits reseau (Device) : l'ensemble des produits simules, chacun sur sa propre
-'   adresse de bouclage. Demarrable dans le processus des tests (Start / Stop).
+'   adresse de bouclage, avec leur repondeur UDAP commun (0.0.0.0:17784). Demarrable dans le
+'   processus des tests (Start / Stop).
 '----------------------------------------------------------------------------------------------------
 Public Class C_Device
     Private ReadOnly _produits As New List(Of C_ProduitSimule)
+    Private _udap As C_RepondeurUdap
 
     Public ReadOnly Property Produits As List(Of C_ProduitSimule)
         Get
@@ -26,9 +28,11 @@ Public Class C_Device
                 _produits.Add(p)
             Next
         Next
+        If _udap Is Nothing Then _udap = New C_RepondeurUdap(_produits) : _udap.Start()
     End Sub
 
     Public Sub [Stop]()
+        If _udap IsNot Nothing Then _udap.Stop() : _udap = Nothing
         For Each p In _produits
             p.Stop()
         Next

@@ -172,6 +172,13 @@ Public Class C_ProduitSimule
         _fil = Nothing
     End Sub
 
+    ' Nouvelle adresse du produit (SET_IP par UDAP) : l'agent SNMP est relance sur elle
+    Public Sub ChangeAdresse(ByVal Nouvelle As Net.IPAddress)
+        [Stop]()
+        _adresse = Nouvelle
+        Start()
+    End Sub
+
     Private Sub Ecoute()
         Dim Sock As Socket = _socket
         Dim Buf(65535) As Byte

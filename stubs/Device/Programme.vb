@@ -10,6 +10,7 @@ Module Programme
         For Each p In Produits.Produits
             Console.WriteLine("{0} : SNMP v1/v2c sur {1}:161 (lecture {2}, ecriture {3})", p.Champ("nom"), p.Adresse, p.Lecture, p.Ecriture)
         Next
+        Console.WriteLine("UDAP sur 0.0.0.0:17784 pour tous")
         Console.WriteLine("Ctrl+C pour arreter")
         Threading.Thread.Sleep(Threading.Timeout.Infinite)
     End Sub
