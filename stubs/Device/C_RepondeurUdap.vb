@@ -7,7 +7,8 @@
 '   C001 ; puis la methode de la requete et ses TLV (codes T_OptionUdap), fin par le code 0.
 '   Methodes : 1 decouverte, 2 GET_IP, 3 SET_IP (utilisateur et MD5(mot de passe + sysHash) verifies,
 '   ErrorCode 0 ou 1 ; la nouvelle adresse est alors servie aussi en SNMP), 10 identification (la
-'   duree est rangee dans l'OID de suivi 28097.1.2.9.0). Les valeurs viennent des donnees SNMP.
+'   duree est rangee dans l'OID de suivi 28097.1.2.9.0). Valeurs : les donnees SNMP du produit, et ses
+'   champs nom, mac et syshash pour DeviceType, la MAC et sysHash.
 '----------------------------------------------------------------------------------------------------
 Public Class C_RepondeurUdap
     Private Const E As String = "1.3.6.1.4.1.28097."
