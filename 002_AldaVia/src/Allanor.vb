@@ -303,8 +303,9 @@ Public Class C_dbDroit
         Using myConnection As New SqlConnection(MaConnectionString)
             myConnection.Open()
             If _uniqueID > 0 Then
-                Const SqlString As String = "Select * FROM Interfaces WHERE UniqueID = @UniqueID"
+                Const SqlString As String = "Select * FROM Droits WHERE UniqueID = @UniqueID"
                 Dim Cmd As New SqlCommand(SqlString, myConnection)
+                Cmd.Parameters.AddWithValue(New SqlParameter("@UniqueID", SqlDbType.Int).ParameterName, _uniqueID)
                 Cmd.Parameters.AddWithValue(New SqlParameter("@Nom", SqlDbType.NVarChar, 50).ParameterName, _nom)
                 Cmd.Parameters.AddWithValue(New SqlParameter("@Description", SqlDbType.NVarChar, 100).ParameterName, _
                                             _description)

@@ -306,7 +306,7 @@ Public Class C_Stats
 					Role = Config.Role
 					' - On incrémente le compteur
 					Select Case Role
-						Case 2
+						Case 2, 8
 							_cptPA += 1
 						Case 1
 							_cptClient += 1

@@ -122,7 +122,7 @@ Public Class C_dbLogProduit
     End Function
     ''' <summary>
     ''' An ID with no row gets replaced by the highest stored UniqueID plus one before the insert.
-    ''' The other Sauve overloads insert with the ID they already hold.
+    ''' Sauve(UniqueID) inserts with the ID given.
     ''' </summary>
     Function Sauve() As Boolean
         If _Existe() Then
@@ -142,13 +142,14 @@ Public Class C_dbLogProduit
     End Function
     ''' <summary>
     ''' Existence is still decided by _uniqueID. ProduitID only replaces the field that gets
-    ''' written.
+    ''' written. A missing row takes a new ID, as in Sauve().
     ''' </summary>
     Function Sauve(ProduitID As String) As Boolean
         _produitID = ProduitID
         If _Existe() Then
             Return _Update()
         Else
+            _uniqueID = GetNext()
             Return _Insert()
         End If
     End Function
@@ -158,6 +159,7 @@ Public Class C_dbLogProduit
         If _Existe() Then
             Return _Update()
         Else
+            _uniqueID = GetNext()
             Return _Insert()
         End If
     End Function

@@ -61,11 +61,10 @@ Public Class C_dbNotification
 #Region "New"
 
     ''' <summary>
-    ''' New objects start with UniqueID 1 and the current time, so Existe and Sauve act on row 1
-    ''' until UniqueID is set.
+    ''' New objects start with UniqueID 0 and the current time, so Sauve gives them the next UniqueID.
     ''' </summary>
     Public Sub New()
-        _uniqueID = 1
+        _uniqueID = 0
         _productID = ""
         _notification = 0
         _etat = False
@@ -152,7 +151,7 @@ Public Class C_dbNotification
 
 #Region "Fonctions Private "
     ''' <summary>
-    ''' Reads only the first row returned, which is the one with the earliest DateNotification.
+    ''' Reads the row with the current UniqueID.
     ''' Returns False when no row comes back, when MaBaseSQL flags an error, or on any exception.
     ''' Fields assigned before an exception keep their new values.
     ''' </summary>
@@ -163,8 +162,9 @@ Public Class C_dbNotification
             ' Open sits outside the Try, so a failure to connect reaches the caller as an
             ' exception.
             MaConnection.Open()
-            Dim Sql As String = "SELECT * FROM Notification ORDER BY DateNotification ASC"
+            Dim Sql As String = "SELECT * FROM Notification WHERE UniqueID = @UniqueID ORDER BY DateNotification ASC"
             Dim Cmd As New SqlClient.SqlCommand(Sql, MaConnection)
+            Cmd.Parameters.AddWithValue(New SqlClient.SqlParameter("@UniqueID", SqlDbType.Int).ParameterName, _uniqueID)
             Try
                 Reader = MaBaseSQL.GetDataReader(Cmd, CommandBehavior.Default)
                 If Reader IsNot Nothing AndAlso Not MaBaseSQL.Erreur.Status AndAlso Reader.HasRows Then

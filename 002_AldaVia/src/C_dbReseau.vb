@@ -235,7 +235,7 @@ Public Class C_dbReseau
 
     ''' <summary>
     ''' Existence is still decided by the current UniqueID, not by product and index. These two
-    ''' arguments only change the values written.
+    ''' arguments only change the values written. A missing row takes a new key, as in Sauve().
     ''' </summary>
     Public Function Sauve(ByVal ProduitID As String, ByVal Index As Integer) As Boolean
 
@@ -245,6 +245,7 @@ Public Class C_dbReseau
         If _Existe() Then
             Return _Update()
         Else
+            _uniqueID = GetNext()
             Return _Insert()
         End If
     End Function
