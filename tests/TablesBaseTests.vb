@@ -356,6 +356,28 @@ Public Class TablesBaseTests
         Assert.True(MaBaseSQL.ExecuteNonQuery("DELETE Infos WHERE UniqueID = 151"))
     End Sub
 
+    ' D9, D13, D15, D22 : une date NULL (ligne ecrite sans elle par un autre programme) se lit comme Nothing (Date.MinValue)
+    <Fact>
+    Public Sub DatesNulles()
+        Assert.True(MaBaseSQL.ExecuteNonQuery("INSERT INTO Groupes (UniqueID, Libelle) VALUES (75, 'Sans date')"))
+        Assert.True(MaBaseSQL.ExecuteNonQuery("INSERT INTO Sessions (UniqueID, UtilisateurID) VALUES (105, 81)"))
+        Assert.True(MaBaseSQL.ExecuteNonQuery("INSERT INTO LogProduits (UniqueID, ProduitID, TypeLog) VALUES (195, 'LOG-N', 1)"))
+        Assert.True(MaBaseSQL.ExecuteNonQuery("INSERT INTO Infos (UniqueID, Etat) VALUES (155, 1)"))
+        Dim Groupes As New C_dbGroupes, Sessions As New C_dbSessions, Logs As New C_dbLogProduits
+        Assert.True(Groupes.Charge())
+        Assert.True(Sessions.Charge())
+        Assert.True(Logs.Charge("LOG-N"))
+        Assert.Equal(Date.MinValue, Groupes.Single(Function(x) x.UniqueID = 75).DateCreation)
+        Assert.Equal((Date.MinValue, Date.MinValue), (Sessions.Single(Function(x) x.UniqueID = 105).DateDebut, Logs.Single().Date))
+        Assert.True(New C_dbGroupe().Charge(75))
+        Assert.True(New C_dbSession().Charge(105))
+        Assert.True(New C_dbLogProduit().Charge(195))
+        Dim i As New C_dbInfos
+        Assert.True(i.Charge(155))
+        Assert.Equal((True, Date.MinValue, Date.MinValue), (i.State, i.StartDate, i.LastUpdate))
+        Assert.True(MaBaseSQL.ExecuteNonQuery("DELETE Groupes WHERE UniqueID = 75; DELETE Sessions WHERE UniqueID = 105; DELETE LogProduits WHERE UniqueID = 195; DELETE Infos WHERE UniqueID = 155"))
+    End Sub
+
     ' D23 : statistiques sur les produits et fonctions enregistres, toutes et par groupe
     <Fact>
     Public Sub Statistiques()

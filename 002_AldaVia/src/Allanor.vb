@@ -667,8 +667,8 @@ Public Class C_dbSession
                         ' _uniqueID is not read back from the row, so it keeps the value used
                         ' for the lookup.
                         _utilisateurID = If(Convert.IsDBNull(Resultat("UtilisateurID")), 0, Resultat("UtilisateurID"))
-                        _datedebut = If(Convert.IsDBNull(Resultat("DateDebut")), "", Resultat("DateDebut"))
-                        _datefin = If(Convert.IsDBNull(Resultat("DateFin")), "", Resultat("DateFin"))
+                        _datedebut = If(Convert.IsDBNull(Resultat("DateDebut")), Nothing, Resultat("DateDebut"))
+                        _datefin = If(Convert.IsDBNull(Resultat("DateFin")), Nothing, Resultat("DateFin"))
                         Resultat.Close()
                         retour = True
                     End If
@@ -842,8 +842,8 @@ Public Class C_dbSessions
                         Element.UniqueID = If(Convert.IsDBNull(Resultat("UniqueID")), 0, Resultat("UniqueID"))
                         Element.UtilisateurID = If(Convert.IsDBNull(Resultat("UtilisateurID")), 0,
                                                    Resultat("UtilisateurID"))
-                        Element.DateDebut = If(Convert.IsDBNull(Resultat("DateDebut")), "", Resultat("DateDebut"))
-                        Element.DateFin = If(Convert.IsDBNull(Resultat("DateFin")), 0, Resultat("DateFin"))
+                        Element.DateDebut = If(Convert.IsDBNull(Resultat("DateDebut")), Nothing, Resultat("DateDebut"))
+                        Element.DateFin = If(Convert.IsDBNull(Resultat("DateFin")), Nothing, Resultat("DateFin"))
                         Add(Element)
                     End While
                     Resultat.Close()

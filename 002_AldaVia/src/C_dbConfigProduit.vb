@@ -187,7 +187,7 @@ Public Class C_dbConfigProduit
                         ' that check.
                         _productID = If(Convert.IsDBNull(dr("ProduitID")), String.Empty, dr("ProduitID"))
                         _description = If(Convert.IsDBNull(dr("Description")), String.Empty, dr("Description"))
-                        _date = If(Convert.IsDBNull(dr("DateDownload")), "", dr("DateDownload"))
+                        _date = If(Convert.IsDBNull(dr("DateDownload")), Nothing, dr("DateDownload"))
                         _taille = If(Convert.IsDBNull(dr("Taille")), 0, dr("Taille"))
                         _hash = If(Convert.IsDBNull(dr("Hash")), String.Empty, dr("Hash"))
                         _data = dr("Data")

@@ -71,7 +71,7 @@ Public Class C_dbConfigProduits
                     O.UniqueID = If(Convert.IsDBNull(dr("UniqueID")), 0, dr("UniqueID"))
                     O.ProductID = If(Convert.IsDBNull(dr("ProduitID")), String.Empty, dr("ProduitID"))
                     O.Description = If(Convert.IsDBNull(dr("Description")), String.Empty, dr("Description"))
-                    O.DateDownload = If(Convert.IsDBNull(dr("DateDownload")), "", dr("DateDownload"))
+                    O.DateDownload = If(Convert.IsDBNull(dr("DateDownload")), Nothing, dr("DateDownload"))
                     O.Taille = If(Convert.IsDBNull(dr("Taille")), 0, dr("Taille"))
                     O.Hash = If(Convert.IsDBNull(dr("Hash")), String.Empty, dr("Hash"))
                     O.Data = dr("Data")

@@ -163,7 +163,7 @@ Public Class C_dbGroupe
                                 _libelle = CType(IIf(Convert.IsDBNull(ReaderSQL.Item("Libelle")), String.Empty, ReaderSQL.Item("Libelle")), String)
                                 _referenciel = CType(IIf(Convert.IsDBNull(ReaderSQL.Item("Referenciel")), 0, ReaderSQL.Item("Referenciel")), Integer)
                                 _description = CType(IIf(Convert.IsDBNull(ReaderSQL.Item("Description")), String.Empty, ReaderSQL.Item("Description")), String)
-                                _datecreation = CType(IIf(Convert.IsDBNull(ReaderSQL.Item("DateCreation")), "", ReaderSQL.Item("DateCreation")), Date)
+                                _datecreation = CType(IIf(Convert.IsDBNull(ReaderSQL.Item("DateCreation")), Nothing, ReaderSQL.Item("DateCreation")), Date)
                                 ReaderSQL.Close()
                                 TrouveLig = True
                             End If

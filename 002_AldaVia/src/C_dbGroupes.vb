@@ -42,7 +42,7 @@ Public Class C_dbGroupes
                             MonItem.UniqueID = CType(IIf(Convert.IsDBNull(ReaderSQL.Item("UniqueID")), 0, ReaderSQL.Item("UniqueID")), Integer)
                             MonItem.Libelle = CType(IIf(Convert.IsDBNull(ReaderSQL.Item("Libelle")), String.Empty, ReaderSQL.Item("Libelle")), String)
                             MonItem.Description = CType(IIf(Convert.IsDBNull(ReaderSQL.Item("Description")), String.Empty, ReaderSQL.Item("Description")), String)
-                            MonItem.DateCreation = CType(IIf(Convert.IsDBNull(ReaderSQL.Item("DateCreation")), "", ReaderSQL.Item("DateCreation")), Date)
+                            MonItem.DateCreation = CType(IIf(Convert.IsDBNull(ReaderSQL.Item("DateCreation")), Nothing, ReaderSQL.Item("DateCreation")), Date)
                             MonItem.Referenciel = CType(IIf(Convert.IsDBNull(ReaderSQL.Item("Referenciel")), 0, ReaderSQL.Item("Referenciel")), Integer)
                             Add(MonItem)
                         End While

@@ -234,9 +234,9 @@ Public Class C_dbInfos
                         _UniqueID = If(Convert.IsDBNull(LeDR("UniqueID")), 0, LeDR("UniqueID"))
                         _IPAddress = If(Convert.IsDBNull(LeDR("IPAddress")), String.Empty, LeDR("IPAddress"))
                         _Etat = If(Convert.IsDBNull(LeDR("Etat")), False, LeDR("Etat"))
-                        _StartDate = If(Convert.IsDBNull(LeDR("StartDate")), "", LeDR("StartDate"))
-                        _StopDate = If(Convert.IsDBNull(LeDR("StopDate")), "", LeDR("StopDate"))
-                        _LastUpdate = If(Convert.IsDBNull(LeDR("LastUpdate")), "", LeDR("LastUpdate"))
+                        _StartDate = If(Convert.IsDBNull(LeDR("StartDate")), Nothing, LeDR("StartDate"))
+                        _StopDate = If(Convert.IsDBNull(LeDR("StopDate")), Nothing, LeDR("StopDate"))
+                        _LastUpdate = If(Convert.IsDBNull(LeDR("LastUpdate")), Nothing, LeDR("LastUpdate"))
                         LeDR.Close()
                         Retour = True
                     End If

@@ -195,10 +195,10 @@ Public Class C_dbLogProduit
                     If Dr IsNot Nothing AndAlso Not MaBaseSQL.Erreur.Status Then
                         If Dr.HasRows Then
                             Dr.Read()
-                            ' NULL columns are read as an empty string or 0.
+                            ' NULL columns are read as an empty string, 0 or Nothing.
                             _produitID = CStr(If(Convert.IsDBNull(Dr("ProduitID")), String.Empty, Dr("ProduitID")))
                             _elementID = CInt(If(Convert.IsDBNull(Dr("ElementID")), 0, Dr("ElementID")))
-                            _date = CDate(If(Convert.IsDBNull(Dr("DateLog")), String.Empty, Dr("DateLog")))
+                            _date = CDate(If(Convert.IsDBNull(Dr("DateLog")), Nothing, Dr("DateLog")))
                             _type = CInt(If(Convert.IsDBNull(Dr("TypeLog")), 0, Dr("TypeLog")))
                             _libelle = CStr(If(Convert.IsDBNull(Dr("Libelle")), String.Empty, Dr("Libelle")))
                             Dr.Close()

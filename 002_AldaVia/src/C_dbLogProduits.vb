@@ -141,7 +141,7 @@ Public Class C_dbLogProduits
                     Log.UniqueID = CInt(If(Convert.IsDBNull(Dr("UniqueID")), 0, Dr("UniqueID")))
                     Log.ProduitID = CStr(If(Convert.IsDBNull(Dr("ProduitID")), String.Empty, Dr("ProduitID")))
                     Log.ElementID = CInt(If(Convert.IsDBNull(Dr("ElementID")), 0, Dr("ElementID")))
-                    Log.Date = CDate(If(Convert.IsDBNull(Dr("DateLog")), "", Dr("DateLog")))
+                    Log.Date = CDate(If(Convert.IsDBNull(Dr("DateLog")), Nothing, Dr("DateLog")))
                     Log.Type = CInt(If(Convert.IsDBNull(Dr("TypeLog")), 0, Dr("TypeLog")))
                     Log.Libelle = CStr(If(Convert.IsDBNull(Dr("Libelle")), String.Empty, Dr("Libelle")))
                     ' If reading fails partway, the entries already added stay in the list even

@@ -169,12 +169,12 @@ Public Class C_dbNotification
                 Reader = MaBaseSQL.GetDataReader(Cmd, CommandBehavior.Default)
                 If Reader IsNot Nothing AndAlso Not MaBaseSQL.Erreur.Status AndAlso Reader.HasRows Then
                     Reader.Read()
-                    ' DBNull columns fall back to 0, an empty string or False.
+                    ' DBNull columns fall back to 0, an empty string, False or Nothing.
                     _uniqueID = If(Convert.IsDBNull(Reader("UniqueID")), 0, Reader("UniqueID"))
                     _productID = If(Convert.IsDBNull(Reader("ProduitID")), String.Empty, Reader("ProduitID"))
                     _notification = If(Convert.IsDBNull(Reader("Notification")), 0, Reader("Notification"))
                     _etat = If(Convert.IsDBNull(Reader("Etat")), False, Reader("Etat"))
-                    _datenotification = If(Convert.IsDBNull(Reader("DateNotification")), "", Reader("DateNotification"))
+                    _datenotification = If(Convert.IsDBNull(Reader("DateNotification")), Nothing, Reader("DateNotification"))
                     Reader.Close()
                     _Charge = True
                 End If

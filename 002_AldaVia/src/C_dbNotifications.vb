@@ -42,7 +42,7 @@ Public Class C_dbNotifications : Inherits List(Of C_dbNotification)
                     Notitication.UniqueID = If(Convert.IsDBNull(Reader("UniqueID")), 0, Reader("UniqueID"))
                     Notitication.ProductID = If(Convert.IsDBNull(Reader("ProduitID")), String.Empty, Reader("ProduitID"))
                     Notitication.Notification = If(Convert.IsDBNull(Reader("Notification")), 0, Reader("Notification"))
-                    Notitication.DateNotification = If(Convert.IsDBNull(Reader("DateNotification")), "", (Reader("DateNotification")))
+                    Notitication.DateNotification = If(Convert.IsDBNull(Reader("DateNotification")), Nothing, (Reader("DateNotification")))
                     Notitication.Etat = If(Convert.IsDBNull(Reader("Etat")), False, Reader("Etat"))
                     Me.Add(Notitication)
                 End While

@@ -201,7 +201,7 @@ Public Class C_dbUtilisateur
                                 _nom = CType(IIf(Convert.IsDBNull(ReaderSQL.Item("Nom")), String.Empty, ReaderSQL.Item("Nom")), String)
                                 _prenom = CType(IIf(Convert.IsDBNull(ReaderSQL.Item("Prenom")), String.Empty, ReaderSQL.Item("Prenom")), String)
                                 _mail = CType(IIf(Convert.IsDBNull(ReaderSQL.Item("Mail")), String.Empty, ReaderSQL.Item("Mail")), String)
-                                _datecreation = CType(IIf(Convert.IsDBNull(ReaderSQL.Item("DateCreation")), "", ReaderSQL.Item("DateCreation")), Date)
+                                _datecreation = CType(IIf(Convert.IsDBNull(ReaderSQL.Item("DateCreation")), Nothing, ReaderSQL.Item("DateCreation")), Date)
                                 ReaderSQL.Close()
                                 TrouveLig = True
                             End If

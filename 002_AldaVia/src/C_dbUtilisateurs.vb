@@ -46,7 +46,7 @@ Public Class C_dbUtilisateurs
                             MonItem.Nom = CType(IIf(Convert.IsDBNull(ReaderSQL.Item("Nom")), String.Empty, ReaderSQL.Item("Nom")), String)
                             MonItem.Prenom = CType(IIf(Convert.IsDBNull(ReaderSQL.Item("Prenom")), String.Empty, ReaderSQL.Item("Prenom")), String)
                             MonItem.Mail = CType(IIf(Convert.IsDBNull(ReaderSQL.Item("Mail")), String.Empty, ReaderSQL.Item("Mail")), String)
-                            MonItem.DateCreation = CType(IIf(Convert.IsDBNull(ReaderSQL.Item("DateCreation")), "", ReaderSQL.Item("DateCreation")), Date)
+                            MonItem.DateCreation = CType(IIf(Convert.IsDBNull(ReaderSQL.Item("DateCreation")), Nothing, ReaderSQL.Item("DateCreation")), Date)
                             Add(MonItem)
                         End While
                         ReaderSQL.Close()

@@ -98,7 +98,7 @@ Public Class C_dbReferenciel
                         ' Nothing in Libelle or Description.
                         _libelle = If(Convert.IsDBNull(Dr("Libelle")), String.Empty, Dr("Libelle"))
                         _description = If(Convert.IsDBNull(Dr("Description")), String.Empty, Dr("Description"))
-                        _datecreation = If(Convert.IsDBNull(Dr("DateCreation")), "", Dr("DateCreation"))
+                        _datecreation = If(Convert.IsDBNull(Dr("DateCreation")), Nothing, Dr("DateCreation"))
 
                         Dr.Close()
                         _Charge = True
