@@ -74,6 +74,11 @@ Public Class TablesBaseTests
         Assert.True(l.Delete("4711"))
         Assert.False(l.Charge("4711"))
         Assert.False(c.Cherche("4711", 1))
+        Assert.False(c.Existe(r.UniqueID))
+        Assert.True(New C_dbReseau With {.ProduitID = "4712"}.Sauve())
+        Assert.True(l.Charge())
+        Assert.True(l.Delete())
+        Assert.False(l.Charge())
     End Sub
 
     ' D11 : utilisateurs
@@ -279,6 +284,8 @@ Public Class TablesBaseTests
         Assert.Equal({"HighThreshold", "NoReachable"}, l.Select(Function(x) x.Type.ToString))
         Assert.True(l.Charge(CategorieAlarme.Trace))
         Assert.Equal({-40, -80}, l.Where(Function(x) x.GroupeID \ 10 = 13).Select(Function(x) x.Value))
+        Assert.True(l.Charge())
+        Assert.Equal(3, l.Where(Function(x) x.GroupeID \ 10 = 13).Count)
         Assert.True(l.Charge(CategorieAlarme.Trace, 132))
         Assert.Equal((TypeAlarme.LowThreshold, True, False), (l.Single().Type, l.Single().Checked, l.Single().Visible))
         Dim c As New C_dbConfigAlarme
@@ -352,6 +359,10 @@ Public Class TablesBaseTests
         Assert.False(i.State)
         Assert.Equal(c.StopDate, i.StopDate, TimeSpan.FromSeconds(1))
         Assert.Equal(c.LastUpdate, i.LastUpdate, TimeSpan.FromSeconds(1))
+        i.IPAddress = "127.0.0.2"
+        Assert.True(i.Sauve())
+        Assert.True(c.Charge())
+        Assert.Equal("127.0.0.2", c.IPAddress)
         Assert.False(c.Existe(152))
         Assert.True(MaBaseSQL.ExecuteNonQuery("DELETE Infos WHERE UniqueID = 151"))
     End Sub
@@ -376,6 +387,34 @@ Public Class TablesBaseTests
         Assert.True(i.Charge(155))
         Assert.Equal((True, Date.MinValue, Date.MinValue), (i.State, i.StartDate, i.LastUpdate))
         Assert.True(MaBaseSQL.ExecuteNonQuery("DELETE Groupes WHERE UniqueID = 75; DELETE Sessions WHERE UniqueID = 105; DELETE LogProduits WHERE UniqueID = 195; DELETE Infos WHERE UniqueID = 155"))
+    End Sub
+
+    ' Chemins d'erreur : cles nulles refusees sans requete, groupe sans libelle, purge de 0 jour,
+    ' configuration sans blob ou sans date, comptes d'etat sur une connexion fermee
+    <Fact>
+    Public Sub ErreursTables()
+        Assert.False(New C_dbReseau().Charge(0))
+        Assert.False(New C_dbLogProduit().Charge(0))
+        Assert.False(New C_dbSession().Delete(0))
+        Assert.False(New C_dbReseaux().Delete(""))
+        Assert.False(New C_dbReseaux().Delete(0, 1))
+        Assert.False(New C_dbLogProduits().Delete(0))
+        Dim g As New C_dbGroupe With {.Libelle = "Groupe 76"}
+        Assert.True(g.Sauve(76))
+        g.Libelle = ""
+        Assert.False(g.Sauve())
+        Assert.True(g.Charge())
+        Assert.Equal("Groupe 76", g.Libelle)
+        Assert.True(g.Delete())
+        Assert.False(New C_dbConfigProduit With {.ProductID = "CFG-E", .DateDownload = Now}.Sauve())
+        Assert.False(New C_dbConfigProduit With {.ProductID = "CFG-E", .Data = {1}}.Sauve())
+        Assert.False(New C_dbConfigProduits().Charge("CFG-E"))
+        MaBaseSQL.Close()
+        Try
+            Assert.False(New C_Status().Refresh())
+        Finally
+            Assert.True(MaBaseSQL.Open())
+        End Try
     End Sub
 
     ' D23 : statistiques sur les produits et fonctions enregistres, toutes et par groupe
