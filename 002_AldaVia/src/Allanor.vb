@@ -303,8 +303,9 @@ Public Class C_dbDroit
         Using myConnection As New SqlConnection(MaConnectionString)
             myConnection.Open()
             If _uniqueID > 0 Then
-                Const SqlString As String = "Select * FROM Interfaces WHERE UniqueID = @UniqueID"
+                Const SqlString As String = "Select * FROM Droits WHERE UniqueID = @UniqueID"
                 Dim Cmd As New SqlCommand(SqlString, myConnection)
+                Cmd.Parameters.AddWithValue(New SqlParameter("@UniqueID", SqlDbType.Int).ParameterName, _uniqueID)
                 Cmd.Parameters.AddWithValue(New SqlParameter("@Nom", SqlDbType.NVarChar, 50).ParameterName, _nom)
                 Cmd.Parameters.AddWithValue(New SqlParameter("@Description", SqlDbType.NVarChar, 100).ParameterName, _
                                             _description)
@@ -666,8 +667,8 @@ Public Class C_dbSession
                         ' _uniqueID is not read back from the row, so it keeps the value used
                         ' for the lookup.
                         _utilisateurID = If(Convert.IsDBNull(Resultat("UtilisateurID")), 0, Resultat("UtilisateurID"))
-                        _datedebut = If(Convert.IsDBNull(Resultat("DateDebut")), "", Resultat("DateDebut"))
-                        _datefin = If(Convert.IsDBNull(Resultat("DateFin")), "", Resultat("DateFin"))
+                        _datedebut = If(Convert.IsDBNull(Resultat("DateDebut")), Nothing, Resultat("DateDebut"))
+                        _datefin = If(Convert.IsDBNull(Resultat("DateFin")), Nothing, Resultat("DateFin"))
                         Resultat.Close()
                         retour = True
                     End If
@@ -841,8 +842,8 @@ Public Class C_dbSessions
                         Element.UniqueID = If(Convert.IsDBNull(Resultat("UniqueID")), 0, Resultat("UniqueID"))
                         Element.UtilisateurID = If(Convert.IsDBNull(Resultat("UtilisateurID")), 0,
                                                    Resultat("UtilisateurID"))
-                        Element.DateDebut = If(Convert.IsDBNull(Resultat("DateDebut")), "", Resultat("DateDebut"))
-                        Element.DateFin = If(Convert.IsDBNull(Resultat("DateFin")), 0, Resultat("DateFin"))
+                        Element.DateDebut = If(Convert.IsDBNull(Resultat("DateDebut")), Nothing, Resultat("DateDebut"))
+                        Element.DateFin = If(Convert.IsDBNull(Resultat("DateFin")), Nothing, Resultat("DateFin"))
                         Add(Element)
                     End While
                     Resultat.Close()

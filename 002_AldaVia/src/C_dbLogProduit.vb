@@ -122,7 +122,7 @@ Public Class C_dbLogProduit
     End Function
     ''' <summary>
     ''' An ID with no row gets replaced by the highest stored UniqueID plus one before the insert.
-    ''' The other Sauve overloads insert with the ID they already hold.
+    ''' Sauve(UniqueID) inserts with the ID given.
     ''' </summary>
     Function Sauve() As Boolean
         If _Existe() Then
@@ -142,13 +142,14 @@ Public Class C_dbLogProduit
     End Function
     ''' <summary>
     ''' Existence is still decided by _uniqueID. ProduitID only replaces the field that gets
-    ''' written.
+    ''' written. A missing row takes a new ID, as in Sauve().
     ''' </summary>
     Function Sauve(ProduitID As String) As Boolean
         _produitID = ProduitID
         If _Existe() Then
             Return _Update()
         Else
+            _uniqueID = GetNext()
             Return _Insert()
         End If
     End Function
@@ -158,6 +159,7 @@ Public Class C_dbLogProduit
         If _Existe() Then
             Return _Update()
         Else
+            _uniqueID = GetNext()
             Return _Insert()
         End If
     End Function
@@ -193,10 +195,10 @@ Public Class C_dbLogProduit
                     If Dr IsNot Nothing AndAlso Not MaBaseSQL.Erreur.Status Then
                         If Dr.HasRows Then
                             Dr.Read()
-                            ' NULL columns are read as an empty string or 0.
+                            ' NULL columns are read as an empty string, 0 or Nothing.
                             _produitID = CStr(If(Convert.IsDBNull(Dr("ProduitID")), String.Empty, Dr("ProduitID")))
                             _elementID = CInt(If(Convert.IsDBNull(Dr("ElementID")), 0, Dr("ElementID")))
-                            _date = CDate(If(Convert.IsDBNull(Dr("DateLog")), String.Empty, Dr("DateLog")))
+                            _date = CDate(If(Convert.IsDBNull(Dr("DateLog")), Nothing, Dr("DateLog")))
                             _type = CInt(If(Convert.IsDBNull(Dr("TypeLog")), 0, Dr("TypeLog")))
                             _libelle = CStr(If(Convert.IsDBNull(Dr("Libelle")), String.Empty, Dr("Libelle")))
                             Dr.Close()
