@@ -510,10 +510,11 @@ Imports System.Data.SqlClient
     ''' <returns>Vrai ou faux</returns>
     ''' <remarks>Faux si erreur</remarks>
     Public Function Sauve(ByVal ProduitID As String, ByVal Index As Integer) As Boolean
-        ' ProduitID and Index are only written into the instance. The exists/update/insert choice
-        ' still depends on the current UniqueID.
+        ' The row of this ProduitID and Index is updated, or a new one is inserted under GetNext.
         _produitID = ProduitID
         _index = Index
+        Dim Trouve As New C_dbElementPhys
+        _uniqueID = If(Trouve.Cherche(ProduitID, Index), Trouve.UniqueID, GetNext())
         If _Existe() Then
             Return _Update()
         Else

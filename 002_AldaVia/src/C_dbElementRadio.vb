@@ -419,10 +419,7 @@ Public Class C_dbElementRadio
             ' Without a positive UniqueID nothing is written and the result is False.
             If _uniqueID > 0 Then
                 MySqlString = "UPDATE Elements " &
-                "SET Name = @Name," &
-                "Label = @Label," &
-                "Status = @Status," &
-                "Canal = @Canal," &
+                "SET Canal = @Canal," &
                 "CanalAuto = @CanalAuto," &
                 "Mode = @Mode," &
                 "Country = @Country," &
@@ -430,8 +427,7 @@ Public Class C_dbElementRadio
                 "Distance = @Distance," &
                 "HtMode = @HtMode," &
                 "Speed = @Speed," &
-                "Mtu = @Mtu," &
-                "AdresseMAC = @AdresseMAC " &
+                "Mtu = @Mtu " &
                 "WHERE UniqueID = @UniqueID"
                 MyCommand = New SqlCommand(MySqlString, MaConnection)
                 _MajParametres(MyCommand)

@@ -502,7 +502,7 @@ Public Class C_dbElementReseau
             If Me._uniqueID > 0 Then
 
 
-                Dim MySqlCmd As String = "UPDATE Elements SET ProduitID = @ProduitID,IndexElt = @IndexElt,TypeElt = @TypeElt,Name = @Name,Label = @Label,Status = @Status,Canal = @Canal,CanalAuto = @CanalAuto,Mode = @Mode,Country = @Country,PowerDBM = @PowerDBM,Distance = @Distance,HtMode = @HtMode,Speed = @Speed,Mtu = @Mtu,AdresseMAC = @AdresseMAC,ReseauID = @ReseauID,IfIndex = @IfIndex WHERE UniqueID = @UniqueID"
+                Dim MySqlCmd As String = "UPDATE Elements SET Canal = @Canal,CanalAuto = @CanalAuto,Mode = @Mode,Country = @Country,PowerDBM = @PowerDBM,Distance = @Distance,HtMode = @HtMode,Speed = @Speed,Mtu = @Mtu WHERE UniqueID = @UniqueID"
                 Dim UpdateCmd As New SqlCommand(MySqlCmd, Cnx)
 
                 Me._MajParametres(UpdateCmd)

@@ -941,13 +941,14 @@ Public Class C_dbFonction
     End Function
 
     ''' <summary>
-    ''' ProduitID and Index only change the values written. The row is still found by the current
-    ''' UniqueID, and an insert keeps that ID.
+    ''' The row of this ProduitID and Index is updated, or a new one is inserted under GetNext.
     ''' </summary>
     Public Function Sauve(ProduitID As String, Index As Integer) As Boolean
 
         _produitID = ProduitID
         _index = Index
+        Dim Trouve As New C_dbFonction
+        _uniqueID = If(Trouve.Cherche(ProduitID, Index), Trouve.UniqueID, GetNext())
         If _Existe() Then
             Return _Update()
         Else
@@ -965,8 +966,8 @@ Public Class C_dbFonction
     End Function
 
     ''' <summary>
-    ''' The row is selected by ElementID and index only, so ElementID must be set beforehand. Both
-    ''' must be above 0, or nothing is loaded.
+    ''' The row is selected by ProduitID and index. ProduitID must not be empty and Index must be
+    ''' above 0, or nothing is loaded.
     ''' </summary>
     Public Function Cherche(ProduitID As String, Index As Integer) As Boolean
         _produitID = ProduitID
@@ -1112,7 +1113,7 @@ Public Class C_dbFonction
 
         End Try
 
-
+        Return _signaldBm
     End Function
 
 
@@ -1613,10 +1614,9 @@ Public Class C_dbFonction
         Using cn As New SqlConnection(MaConnectionString)
 
             cn.Open()
-            ' Both ElementID and index must be above 0 for a query to run.
-            If _elementID > 0 And _index > 0 Then
+            If _produitID <> "" And _index > 0 Then
 
-                mySQLText = "Select * FROM Fonctions WHERE ElementID = @ElementID And IndexFct = @IndexFct"
+                mySQLText = "Select * FROM Fonctions WHERE ProduitID = @ProduitID And IndexFct = @IndexFct"
 
                 mySQLQuery = New SqlCommand(mySQLText, cn)
 

@@ -700,6 +700,7 @@ Public Class C_dbFonctions
             AgentParam.Version = SnmpSharpNet.SnmpVersion.Ver2
             ' Prepare target
             Target = New SnmpSharpNet.UdpTarget(Net.IPAddress.Parse(dbProduit.IpAddress))
+            _target = Target
             ' QuickUpdate sizes its wait from the same timeout and retry count.
             Target.Timeout = SnmpTimeOut
             Target.Retry = SnmpRetry
@@ -743,11 +744,12 @@ Public Class C_dbFonctions
             End Select
 
             ' RequestAsync the command asyncronously, with callback
-            Target.RequestAsync(InOctets, AgentParam, AddressOf RequestAsyncCallback)
             ' Lock stays True until RequestAsyncCallback runs, and QuickUpdate polls it before
-            ' writing this collection's values. If anything above throws, no request is sent
-            ' and Lock keeps its previous value.
+            ' writing this collection's values. It is raised before the request, since the
+            ' callback may end first. If anything above throws, no request is sent and Lock
+            ' keeps its previous value.
             _lock = True
+            Target.RequestAsync(InOctets, AgentParam, AddressOf RequestAsyncCallback)
 
         Catch ex As Exception
         End Try

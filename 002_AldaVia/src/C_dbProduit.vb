@@ -671,10 +671,10 @@ Public Class C_dbProduit
             If _gamme = "n" Then
                 pdu.VbList.Add("1.3.6.1.4.1.28097.1.2.7.0")
             End If
-            _target.RequestAsync(pdu, UnParam, AddressOf DetecteAsyncCallBack)
-            ' Lock is raised only once the request has been queued, and it is cleared at the end
-            ' of the callback whatever the outcome.
+            ' Lock is raised before the request is queued, since the callback may end first, and it
+            ' is cleared at the end of the callback whatever the outcome.
             _lock = True
+            _target.RequestAsync(pdu, UnParam, AddressOf DetecteAsyncCallBack)
         Catch ex As Exception
 
         End Try
@@ -894,9 +894,9 @@ Public Class C_dbProduit
                                 _canUdap = If(Convert.IsDBNull(reader("CanUdap")), False, reader("CanUdap"))
                                 _canSnmp = If(Convert.IsDBNull(reader("CanSnmp")), False, reader("CanSnmp"))
                                 _bDetected = If(Convert.IsDBNull(reader("bDetected")), False, reader("bDetected"))
-                                _dateDetected = If(Convert.IsDBNull(reader("DateDetected")), "", reader("DateDetected"))
+                                _dateDetected = If(Convert.IsDBNull(reader("DateDetected")), Nothing, reader("DateDetected"))
                                 _bNew = If(Convert.IsDBNull(reader("bNew")), False, reader("bNew"))
-                                _dateDecouverte = If(Convert.IsDBNull(reader("DateDecouverte")), "", reader("DateDecouverte"))
+                                _dateDecouverte = If(Convert.IsDBNull(reader("DateDecouverte")), Nothing, reader("DateDecouverte"))
                                 _bProblem = If(Convert.IsDBNull(reader("bProblem")), False, reader("bProblem"))
                                 _bIpConflit = If(Convert.IsDBNull(reader("bIpConflit")), False, reader("bIpConflit"))
                                 _groupeID = If(Convert.IsDBNull(reader("Groupe")), 0, reader("Groupe"))

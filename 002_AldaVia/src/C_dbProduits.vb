@@ -67,7 +67,6 @@ Public Class C_dbProduits
     Function QuickUpdate() As Boolean
         Dim sw As New Stopwatch
         Dim nbR As Integer
-        Me.Clear()
         Try
             DsProduits = New DataSet("Produits")
             ' This query has no join, so SqlCommandBuilder can build UPDATE and DELETE commands
@@ -116,8 +115,8 @@ Public Class C_dbProduits
                 ' AddWithValue infers the parameter type from the value, here a String.
                 .AddWithValue(New SqlParameter("@IpInterface", SqlDbType.Int).ParameterName, IPInterface)
             End With
-            Connexion.Close()
             bReturn = _Charge(Cmd)
+            Connexion.Close()
         End Using
         Return bReturn
     End Function
@@ -216,7 +215,7 @@ Public Class C_dbProduits
             Sql = "SELECT Produits.*, Groupes.Libelle FROM Produits INNER JOIN Groupes ON Produits.Groupe = Groupes.UniqueId WHERE ((Groupe = @Groupe) AND (bDetected = @bDetected))"
             Dim Cmd As New SqlCommand(Sql, Connexion)
             With Cmd.Parameters
-                .AddWithValue(New SqlParameter("@bDetected", SqlDbType.Bit).ParameterName, True)
+                .AddWithValue(New SqlParameter("@bDetected", SqlDbType.Bit).ParameterName, bDetect)
                 .AddWithValue(New SqlParameter("@Groupe", SqlDbType.Int).ParameterName, Groupe)
             End With
             bReturn = _Charge(Cmd)
