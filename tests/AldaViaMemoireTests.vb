@@ -38,6 +38,17 @@ Public Class AldaViaMemoireTests
         Assert.Equal("radio0", l(1).Elements(0).Name)
     End Sub
 
+    ' D6/D7 : Clone des listes d'elements et de leurs vues
+    <Fact>
+    Public Sub ClonerListesElements()
+        Dim Radios As New C_dbElementsRadio From {New C_dbElementRadio With {.Canal = 6}}
+        Dim Copie = CType(Radios.Clone(), C_dbElementsRadio)
+        Copie(0).Canal = 11
+        Assert.Equal(6, Radios(0).Canal)
+        Assert.Single(CType(New C_dbElementsReseau From {New C_dbElementReseau}.Clone(), C_dbElementsReseau))
+        Assert.Single(CType(New C_dbElementsCellulaire From {New C_dbElementCellulaire}.Clone(), C_dbElementsCellulaire))
+    End Sub
+
     ' D17 : preferences par defaut (ressources), copie et comparaison champ a champ
     <Fact>
     Public Sub PreferenceCloneCompare()

@@ -1,5 +1,6 @@
 '----------------------------------------------------------------------------------------------------
 '   Copies des listes d'elements, faites comme C_dbProduits.Clone : une copie separee du graphe
+'   (C_dbElementsRadio.Clone passe aussi par CopieSerialisee)
 '----------------------------------------------------------------------------------------------------
 <Serializable>
 Partial Public Class C_dbElementsPhys

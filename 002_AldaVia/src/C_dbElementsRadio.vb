@@ -1,6 +1,7 @@
 Imports System.Data.SqlClient
 Imports System.Security
 
+<Serializable>
 Public Class C_dbElementsRadio
 
     Inherits List(Of C_dbElementRadio)
@@ -250,7 +251,7 @@ Public Class C_dbElementsRadio
 #Region " OPERATEUR "
 
     Public Overloads Function Clone() As Object Implements ICloneable.Clone
-        Throw New NotImplementedException()
+        Return CopieSerialisee(Me)
     End Function
 
 #End Region
