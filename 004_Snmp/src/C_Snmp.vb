@@ -1641,15 +1641,15 @@ Public Class C_Snmp
             While (True)
                 Try
                     Dim snmpValue As Byte()
-                    ' ReadBytes returns fewer bytes than asked only at end of file, and that is
-                    ' what marks the last chunk below.
-                    snmpValue = BinaryReader.ReadBytes(BlockSize)
-                    Dim taille = snmpValue.Length
 
                     If GetSnmp(Host, OID_TRANSFERT_RESULT, VersionSnmp, Timeout, Retry) Then
                         ' Result 1 lets the next chunk go out, and 3 aborts. The chunk number is
                         ' written before the chunk data.
                         If CInt(_result(0).Value.ToString()) = 1 Then 'TransfertResult
+                            ' ReadBytes returns fewer bytes than asked only at end of file, and that is
+                            ' what marks the last chunk below.
+                            snmpValue = BinaryReader.ReadBytes(BlockSize)
+                            Dim taille = snmpValue.Length
                             oidValue = New Vb(New Oid(OID_TRANSFERT_PACKET), New SnmpSharpNet.Integer32(BlockCount))
                             If Not SetSnmp(Host, oidValue, VersionSnmp, Timeout, Retry) Then
                                 RaiseEvent TransferFailed(Me.Erreur.Description)
@@ -1766,10 +1766,10 @@ Public Class C_Snmp
             While (True)
                 Try
                     Dim snmpValue As Byte()
-                    snmpValue = binaryReader.ReadBytes(BlockSize)
-                    Dim tailleBloc = snmpValue.Length
                     If GetSnmp(Host, OID_TRANSFERT_RESULT, VersionSnmp, Timeout, Retry) Then
                         If CInt(_result(0).Value.ToString()) = 1 Then 'TransfertResult
+                            snmpValue = binaryReader.ReadBytes(BlockSize)
+                            Dim tailleBloc = snmpValue.Length
                             oidValue = New Vb(New Oid(OID_TRANSFERT_PACKET), New SnmpSharpNet.Integer32(BlockCount))
                             If Not SetSnmp(Host, oidValue, VersionSnmp, Timeout, Retry) Then
                                 RaiseEvent TransferFailed(Me.Erreur.Description)

@@ -30,6 +30,7 @@ Public Class C_ProduitSimule
 
     Public Sub New(ByVal Fichier As String)
         Charge(Fichier)
+        C_Transfert.Installe(Me)
     End Sub
 
 #Region "Proprietes"
