@@ -1983,13 +1983,14 @@ Public Class C_Snmp
     End Function
 
     ''' <summary>
-    ''' Closing the socket ends the pending receive. ReceiveCallback then finds _socket Nothing and
-    ''' stops re-registering.
+    ''' Closing the socket ends the pending receive. ReceiveCallback then finds _socket no longer its
+    ''' socket and stops re-registering.
     ''' </summary>
     Public Sub StopReceiver()
         If (Not _socket Is Nothing) Then
-            _socket.Close()
+            Dim socket As System.Net.Sockets.Socket = _socket
             _socket = Nothing
+            socket.Close()
         End If
     End Sub
     ''' <summary>
@@ -2005,7 +2006,9 @@ Public Class C_Snmp
             ' The buffer is 65537 bytes, more than the largest UDP payload, so any datagram fits
             ' whole.
             _inbuffer = New Byte(65536) {}
-            _socket.BeginReceiveFrom(_inbuffer, 0, _inbuffer.Length, System.Net.Sockets.SocketFlags.None, _peerIP, AddressOf ReceiveCallback, _socket)
+            ' (_peerIP) goes by value: copied back after the call, it would overwrite the sender that a
+            ' callback already running on another thread has stored for its inform reply.
+            _socket.BeginReceiveFrom(_inbuffer, 0, _inbuffer.Length, System.Net.Sockets.SocketFlags.None, (_peerIP), AddressOf ReceiveCallback, _socket)
         Catch ex As Exception
             _erreur.Status = True
             _erreur.Description = String.Format("Registering receive operation failed with message: " + ex.Message)
@@ -2027,13 +2030,13 @@ Public Class C_Snmp
             inlen = socket.EndReceiveFrom(result, _peerIP)
         Catch ex As Exception
             'socket is closed or other error occured
-            If (Not (_socket Is Nothing)) Then
+            If socket Is _socket Then
                 PostAsyncMessage("Receive operation failed with message: " + ex.Message, Nothing)
             End If
             inlen = -1
         End Try
         ' Datagrams are handled, and the receive re-armed, only while the receiver is running.
-        If (Not _socket Is Nothing) Then
+        If socket Is _socket Then
             If (inlen > 0) Then
                 Dim version As Integer = SnmpPacket.GetProtocolVersion(_inbuffer, inlen)
                 Select Case version
