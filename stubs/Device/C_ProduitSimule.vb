@@ -25,8 +25,7 @@ Public Class C_ProduitSimule
     Private ReadOnly _lectures As New Dictionary(Of Oid, LectureHandler)
     Private ReadOnly _ecritures As New Dictionary(Of Oid, EcritureHandler)
     Private _adresse As Net.IPAddress
-    Private _socket As Socket
-    Private _fil As Threading.Thread
+    Private _ecoute As C_EcouteUdp
 
     Public Sub New(ByVal Fichier As String)
         Charge(Fichier)
@@ -160,17 +159,16 @@ Public Class C_ProduitSimule
 
 #Region "Agent SNMP"
     Public Sub Start()
-        _socket = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
-        _socket.Bind(New Net.IPEndPoint(_adresse, 161))
-        _fil = New Threading.Thread(AddressOf Ecoute) With {.IsBackground = True}
-        _fil.Start()
+        _ecoute = New C_EcouteUdp(Function(Trame)
+                                      Dim Rep As Byte() = Repond(Trame, Trame.Length)
+                                      Return If(Rep Is Nothing, New Byte()() {}, {Rep})
+                                  End Function)
+        _ecoute.Start(New Net.IPEndPoint(_adresse, 161))
     End Sub
 
     Public Sub [Stop]()
-        If _socket IsNot Nothing Then _socket.Close()
-        If _fil IsNot Nothing Then _fil.Join(5000)
-        _socket = Nothing
-        _fil = Nothing
+        If _ecoute IsNot Nothing Then _ecoute.Stop()
+        _ecoute = Nothing
     End Sub
 
     ' Nouvelle adresse du produit (SET_IP par UDAP) : l'agent SNMP est relance sur elle
@@ -178,28 +176,6 @@ Public Class C_ProduitSimule
         [Stop]()
         _adresse = Nouvelle
         Start()
-    End Sub
-
-    Private Sub Ecoute()
-        Dim Sock As Socket = _socket
-        Dim Buf(65535) As Byte
-        Do
-            Dim De As Net.EndPoint = New Net.IPEndPoint(Net.IPAddress.Any, 0)
-            Dim n As Integer
-            Try
-                n = Sock.ReceiveFrom(Buf, De)
-            Catch ex As SocketException When ex.SocketErrorCode = SocketError.ConnectionReset
-                Continue Do
-            Catch
-                Exit Do ' socket ferme par Stop
-            End Try
-            Try
-                Dim Rep As Byte() = Repond(Buf, n)
-                If Rep IsNot Nothing Then Sock.SendTo(Rep, De)
-            Catch
-                ' message illisible ou socket ferme : pas de reponse
-            End Try
-        Loop
     End Sub
 
     ''' <summary>

@@ -13,48 +13,20 @@
 Public Class C_RepondeurUdap
     Private Const E As String = "1.3.6.1.4.1.28097."
     Private ReadOnly _produits As List(Of C_ProduitSimule)
-    Private _socket As Socket
-    Private _fil As Threading.Thread
+    Private _ecoute As C_EcouteUdp
 
     Public Sub New(ByVal Produits As List(Of C_ProduitSimule))
         _produits = Produits
     End Sub
 
     Public Sub Start()
-        _socket = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
-        _socket.Bind(New Net.IPEndPoint(Net.IPAddress.Any, 17784))
-        _fil = New Threading.Thread(AddressOf Ecoute) With {.IsBackground = True}
-        _fil.Start()
+        _ecoute = New C_EcouteUdp(AddressOf Repond)
+        _ecoute.Start(New Net.IPEndPoint(Net.IPAddress.Any, 17784))
     End Sub
 
     Public Sub [Stop]()
-        If _socket IsNot Nothing Then _socket.Close()
-        If _fil IsNot Nothing Then _fil.Join(5000)
-        _socket = Nothing
-        _fil = Nothing
-    End Sub
-
-    Private Sub Ecoute()
-        Dim Sock As Socket = _socket
-        Dim Buf(1500) As Byte
-        Do
-            Dim De As Net.EndPoint = New Net.IPEndPoint(Net.IPAddress.Any, 0)
-            Dim n As Integer
-            Try
-                n = Sock.ReceiveFrom(Buf, De)
-            Catch ex As SocketException When ex.SocketErrorCode = SocketError.ConnectionReset
-                Continue Do
-            Catch
-                Exit Do ' socket ferme par Stop
-            End Try
-            Try
-                For Each Rep In Repond(Buf.Take(n).ToArray)
-                    Sock.SendTo(Rep, De)
-                Next
-            Catch
-                ' trame illisible ou socket ferme : pas de reponse
-            End Try
-        Loop
+        If _ecoute IsNot Nothing Then _ecoute.Stop()
+        _ecoute = Nothing
     End Sub
 
     ''' <summary>
