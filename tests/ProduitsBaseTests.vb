@@ -179,8 +179,16 @@ Public Class ProduitsBaseTests
             Assert.True(l.QuickCharge())
             Assert.Equal({"0A0000000011", "0A0000000012", "0A0000000013"}, Ids(l))
             Assert.Equal("Atelier", l.Find(Function(p) p.UniqueID = "0A0000000012").LibelleGroupe)
-            Assert.True(l.QuickUpdate())
+            With l.Find(Function(p) p.UniqueID = "0A0000000013")
+                .Description = "Rampe"
+                .Detected = True
+                .bNew = False
+                .IpAddress = "127.0.0.34"
+            End With
+            l.QuickUpdate()
             Assert.Equal({"0A0000000011", "0A0000000012", "0A0000000013"}, Ids(l))
+            Assert.True(c.Charge())
+            Assert.Equal(("Rampe", True, False, "127.0.0.34"), (c.Description, c.Detected, c.bNew, c.IpAddress))
             Assert.Subset(New HashSet(Of String)(l.GetUniqueID()), New HashSet(Of String) From {"0A0000000011", "0A0000000012", "0A0000000013"})
             Assert.True(l.Contains("0A0000000012"))
             Assert.False(l.Contains("0A00000000FF"))

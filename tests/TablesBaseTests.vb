@@ -55,9 +55,10 @@ Public Class TablesBaseTests
         For Each Index In {2, 3}
             Assert.True(New C_dbReseau With {.Name = "wan" & Index, .ifIndex = 10 + Index}.Sauve("4711", Index))
         Next
+        Assert.True(New C_dbReseau With {.Name = "wan3", .ifIndex = 23}.Sauve("4711", 3))
         Dim c As New C_dbReseau
         Assert.True(c.Cherche("4711", 3))
-        Assert.Equal(("wan3", 13), (c.Name, c.ifIndex))
+        Assert.Equal(("wan3", 23), (c.Name, c.ifIndex))
         Assert.True(c.Charge(r.UniqueID))
         Assert.Equal(("4711", 1, "02:47:00:00:00:01", "Dhcp", "255.0.0.0"), (c.ProduitID, c.Index, c.AdresseMac, c.LibelleMode, c.Mask))
         c.Mask = "255.255.0.0"
@@ -456,8 +457,9 @@ Public Class TablesBaseTests
         Assert.True(s.Refresh())
         Assert.Equal((3, 2), (s.Total, s.Detected))
         Assert.True(s.Refresh(171))
+        Assert.Equal((2, 1), (s.Total, s.Detected))
         Assert.True(s.Refresh(179))
-        VideProduits()
         Assert.Equal((0, 0), (s.Total, s.Detected))
+        VideProduits()
     End Sub
 End Class

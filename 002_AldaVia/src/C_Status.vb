@@ -13,9 +13,6 @@ Public Class C_Status
 	''' </summary>
 	Public Property Total As Integer
 		Get
-			' Every read runs the all-products Refresh, which issues two queries. It replaces any
-			' value set through the setter and any group figure left by Refresh(GroupeID).
-			Refresh()
 			Return _total
 		End Get
 		Set(value As Integer)
@@ -29,8 +26,6 @@ Public Class C_Status
 	''' </summary>
 	Public Property Detected As Integer
 		Get
-			' Same recount as Total, so reading both properties issues four queries.
-			Refresh()
 			Return _detected
 		End Get
 		Set(value As Integer)
@@ -62,8 +57,6 @@ Public Class C_Status
 	''' Force le calcul des statuts pour un groupe donné
 	''' </summary>
 	Public Function Refresh(ByVal GroupeID As Integer) As Boolean
-		' The group figures stay in the fields only until the next getter read, which recounts all
-		' products.
 		Return _refresh(GroupeID)
 	End Function
 

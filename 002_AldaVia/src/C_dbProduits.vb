@@ -67,6 +67,8 @@ Public Class C_dbProduits
     Function QuickUpdate() As Boolean
         Dim sw As New Stopwatch
         Dim nbR As Integer
+        Dim row() As DataRow
+        Dim myRow As DataRow
         Try
             DsProduits = New DataSet("Produits")
             ' This query has no join, so SqlCommandBuilder can build UPDATE and DELETE commands
@@ -84,7 +86,41 @@ Public Class C_dbProduits
                 sw.Reset()
                 sw.Start()
 
-                nbR = DsProduits.Tables.Item("Produits").Select("UniqueID='" & Prod.UniqueID & "'").Length
+                ' Localise le Produit en cours
+                row = DsProduits.Tables.Item("Produits").Select("UniqueID='" & Prod.UniqueID & "'")
+                If row.Length > 0 Then
+                    myRow = row(0)
+                    ' Met à jour les valeurs qui diffèrent, colonnes de l'UPDATE de C_dbProduit
+                    If Not myRow("Serial").Equals(Prod.Serial) Then myRow("Serial") = Prod.Serial
+                    If Not myRow("MacAddress").Equals(Prod.MacAddress) Then myRow("MacAddress") = Prod.MacAddress
+                    If Not myRow("IpAddress").Equals(Prod.IpAddress) Then myRow("IpAddress") = Prod.IpAddress
+                    If Not myRow("IpGateway").Equals(Prod.IpGateway) Then myRow("IpGateway") = Prod.IpGateway
+                    If Not myRow("IpMask").Equals(Prod.IpMask) Then myRow("IpMask") = Prod.IpMask
+                    If Not myRow("IsDhcpEnable").Equals(Prod.IsDhcpEnable) Then myRow("IsDhcpEnable") = Prod.IsDhcpEnable
+                    If Not myRow("IpInterface").Equals(Prod.IpInterface) Then myRow("IpInterface") = Prod.IpInterface
+                    If Not myRow("FirmwareName").Equals(Prod.FirmwareName) Then myRow("FirmwareName") = Prod.FirmwareName
+                    If Not myRow("FirmwareId").Equals(Prod.FirmwareId) Then myRow("FirmwareId") = Prod.FirmwareId
+                    If Not myRow("FirmwareVersion").Equals(Prod.FirmwareVersion) Then myRow("FirmwareVersion") = Prod.FirmwareVersion
+                    If Not myRow("FirmwareExt").Equals(Prod.FirmwareExt) Then myRow("FirmwareExt") = Prod.FirmwareExt
+                    If Not myRow("ProductCode").Equals(Prod.ProductCode) Then myRow("ProductCode") = Prod.ProductCode
+                    If Not myRow("StandardNdm").Equals(Prod.StandardNdm) Then myRow("StandardNdm") = Prod.StandardNdm
+                    If Not myRow("CanUdap").Equals(Prod.CanUdap) Then myRow("CanUdap") = Prod.CanUdap
+                    If Not myRow("CanSnmp").Equals(Prod.CanSnmp) Then myRow("CanSnmp") = Prod.CanSnmp
+                    If Not myRow("Gamme").Equals(Prod.Gamme) Then myRow("Gamme") = Prod.Gamme
+                    If Not myRow("Description").Equals(Prod.Description) Then myRow("Description") = Prod.Description
+                    If Not myRow("bDetected").Equals(Prod.Detected) Then myRow("bDetected") = Prod.Detected
+                    If Not myRow("DateDetected").Equals(Prod.DateLastDetected) Then myRow("DateDetected") = Prod.DateLastDetected
+                    If Not myRow("bNew").Equals(Prod.bNew) Then myRow("bNew") = Prod.bNew
+                    If Not myRow("DateDecouverte").Equals(Prod.DateDecouverte) Then myRow("DateDecouverte") = Prod.DateDecouverte
+                    If Not myRow("bProblem").Equals(Prod.bProblem) Then myRow("bProblem") = Prod.bProblem
+                    If Not myRow("bIpConflit").Equals(Prod.bIpConflit) Then myRow("bIpConflit") = Prod.bIpConflit
+                    If Not myRow("Groupe").Equals(Prod.GroupeID) Then myRow("Groupe") = Prod.GroupeID
+                    If Not myRow("Latitude").Equals(Prod.Latitude) Then myRow("Latitude") = Prod.Latitude
+                    If Not myRow("Longitude").Equals(Prod.Longitude) Then myRow("Longitude") = Prod.Longitude
+                    If Not myRow("ConfigHash").Equals(Prod.ConfigHash) Then myRow("ConfigHash") = Prod.ConfigHash
+                    If Not myRow("bHashValide").Equals(Prod.bConfigValide) Then myRow("bHashValide") = Prod.bConfigValide
+                    If Not myRow("bModif").Equals(Prod.bModif) Then myRow("bModif") = Prod.bModif
+                End If
 
             Next
 

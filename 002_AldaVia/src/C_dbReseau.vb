@@ -234,18 +234,18 @@ Public Class C_dbReseau
     End Function
 
     ''' <summary>
-    ''' Existence is still decided by the current UniqueID, not by product and index. These two
-    ''' arguments only change the values written. A missing row takes a new key, as in Sauve().
+    ''' The row of this ProduitID and Index is updated, or a new one is inserted under GetNext.
     ''' </summary>
     Public Function Sauve(ByVal ProduitID As String, ByVal Index As Integer) As Boolean
 
         _produitID = ProduitID
         _index = Index
+        Dim Trouve As New C_dbReseau
+        _uniqueID = If(Trouve.Cherche(ProduitID, Index), Trouve.UniqueID, GetNext())
 
         If _Existe() Then
             Return _Update()
         Else
-            _uniqueID = GetNext()
             Return _Insert()
         End If
     End Function
