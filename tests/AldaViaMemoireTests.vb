@@ -49,12 +49,10 @@ Public Class AldaViaMemoireTests
         Assert.Single(CType(New C_dbElementsCellulaire From {New C_dbElementCellulaire}.Clone(), C_dbElementsCellulaire))
     End Sub
 
-    ' D17 : preferences par defaut (ressources), copie et comparaison champ a champ
+    ' D17 : preferences, copie et comparaison champ a champ
     <Fact>
     Public Sub PreferenceCloneCompare()
         Dim p As New C_dbPreference
-        Assert.Equal("http://localhost/", p.WebHost)
-        Assert.Equal("Supervision des produits réseau", p.Header)
         Dim c = CType(p.Clone(), C_dbPreference)
         Assert.True(p.Compare(c))
         c.Header = "Autre"

@@ -111,7 +111,9 @@ Public Class BaseTests
                 End While
             End Using
             Assert.Equal({"Ref 903", "Ref 902", "Ref 901"}, Libelles)
-            Assert.True(MaBaseSQL.ExecuteNonQuery(New SqlClient.SqlCommand("DELETE Referenciels WHERE UniqueID > 900", Cn)))
+            Dim CmdEfface As New SqlClient.SqlCommand("DELETE Referenciels WHERE UniqueID > @UniqueID", Cn)
+            CmdEfface.Parameters.AddWithValue("@UniqueID", 900)
+            Assert.True(MaBaseSQL.ExecuteNonQuery(CmdEfface))
 
             Assert.Null(MaBaseSQL.GetDataReader(New SqlClient.SqlCommand("SELECT * FROM Inconnue", Cn)))
             Assert.True(MaBaseSQL.Erreur.Status)

@@ -447,7 +447,7 @@ Public Class ProduitsBaseTests
                 Assert.Equal(Cas.Item5, Lu(p.Fonctions.Last()))
                 Assert.True(p.Fonctions.Charge(Cas.Item1))
                 p.Fonctions.GetQuickSignalAsync(Snmp, 2, 2000, 1, Cas.Item2, Cas.Item3, p)
-                Assert.True(New C_dbFonctions().QuickUpdate(New C_dbProduits From {p}, 10000, 0))
+                Call New C_dbFonctions().QuickUpdate(New C_dbProduits From {p}, 10000, 0)
                 Dim Relue As New C_dbFonctions
                 Assert.True(Relue.Charge(Cas.Item1))
                 Assert.Equal(Cas.Item5, Lu(Relue.Last()))

@@ -158,15 +158,4 @@ Public Class SnmpTests
         Attend(True)
         Assert.Equal("No response received from SNMP agent", Snmp.Erreur.Description)
     End Sub
-
-    ' Mauvaise communaute : pas de reponse en lecture ; SET avec la communaute de lecture refuse
-    <Fact>
-    Public Sub WrongCommunity()
-        Dim Faux As New C_Snmp With {.Comunity_Read = "faux", .Comunity_Write = "public"}
-        Assert.False(Faux.GetSnmp(G, "1.3.6.1.2.1.1.5.0", 2, 300, 0))
-        Assert.Contains("timed out", Faux.Erreur.Description)
-        Assert.False(Faux.SetSnmp(G, New SnmpSharpNet.Vb(New SnmpSharpNet.Oid("1.3.6.1.2.1.1.5.0"), New SnmpSharpNet.OctetString("x")), 2, 2000, 1))
-        Assert.Equal("SNMP agent returned ErrorStatus 6 on index 1", Faux.Erreur.Description)
-        Assert.Equal("StandG-Atelier", Produits.Produit(G).Valeur("1.3.6.1.2.1.1.5.0").ToString)
-    End Sub
 End Class

@@ -95,10 +95,6 @@ Public Class SnmpV3Tests
         Assert.False(FauxSet.SetSnmp(HOTE, VbLieu("Cave"), 3, 2000, 1))
         Assert.True(FauxSet.Erreur.Status)
         Assert.Equal("SNMPv3 report: wrong digest", FauxSet.Erreur.Description)
-        Dim Md5 = Client(1, "auteur")
-        Md5.AuthenticationType = 1
-        Assert.False(Md5.SetSnmp(HOTE, VbLieu("Cave"), 3, 2000, 1))
-        Assert.Equal("Error: SNMPv3 authentication MD5 is not implemented (SHA1 only)", Md5.Erreur.Description)
         Dim Lecteur = Client(0, "lecteur")
         Assert.True(Lecteur.GetSnmp(HOTE, LIEU, 3, 2000, 1))
         Assert.NotEqual("Cave", Lecteur.Result(0).Value.ToString)

@@ -20,6 +20,15 @@ Public Class TablesBaseTests
         Next
     End Sub
 
+    ' Requete sur la connexion de MaBaseSQL, les valeurs passees en parametres @p0, @p1...
+    Private Shared Function Requete(Sql As String, ParamArray Valeurs As Object()) As Boolean
+        Dim Cmd As New SqlClient.SqlCommand(Sql, MaBaseSQL.Connection)
+        For i = 0 To Valeurs.Length - 1
+            Cmd.Parameters.AddWithValue("@p" & i, Valeurs(i))
+        Next
+        Return MaBaseSQL.ExecuteNonQuery(Cmd)
+    End Function
+
     Private Shared Sub VideProduits()
         Assert.True(New C_dbFonctions().Delete())
         Assert.True(New C_dbElementsPhys().Delete())
@@ -341,7 +350,7 @@ Public Class TablesBaseTests
         Assert.True(c.Existe(142))
         Assert.False(c.Existe(143))
         Assert.False(c.Charge(143))
-        Assert.True(MaBaseSQL.ExecuteNonQuery("DELETE Referenciels WHERE UniqueID IN (141, 142)"))
+        Assert.True(Requete("DELETE Referenciels WHERE UniqueID IN (@p0, @p1)", 141, 142))
     End Sub
 
     ' D22 : trace de marche du service (demarrage, arret, derniere mise a jour)
@@ -365,16 +374,16 @@ Public Class TablesBaseTests
         Assert.True(c.Charge())
         Assert.Equal("127.0.0.2", c.IPAddress)
         Assert.False(c.Existe(152))
-        Assert.True(MaBaseSQL.ExecuteNonQuery("DELETE Infos WHERE UniqueID = 151"))
+        Assert.True(Requete("DELETE Infos WHERE UniqueID = @p0", 151))
     End Sub
 
     ' D9, D13, D15, D22 : une date NULL (ligne ecrite sans elle par un autre programme) se lit comme Nothing (Date.MinValue)
     <Fact>
     Public Sub DatesNulles()
-        Assert.True(MaBaseSQL.ExecuteNonQuery("INSERT INTO Groupes (UniqueID, Libelle) VALUES (75, 'Sans date')"))
-        Assert.True(MaBaseSQL.ExecuteNonQuery("INSERT INTO Sessions (UniqueID, UtilisateurID) VALUES (105, 81)"))
-        Assert.True(MaBaseSQL.ExecuteNonQuery("INSERT INTO LogProduits (UniqueID, ProduitID, TypeLog) VALUES (195, 'LOG-N', 1)"))
-        Assert.True(MaBaseSQL.ExecuteNonQuery("INSERT INTO Infos (UniqueID, Etat) VALUES (155, 1)"))
+        Assert.True(Requete("INSERT INTO Groupes (UniqueID, Libelle) VALUES (@p0, @p1)", 75, "Sans date"))
+        Assert.True(Requete("INSERT INTO Sessions (UniqueID, UtilisateurID) VALUES (@p0, @p1)", 105, 81))
+        Assert.True(Requete("INSERT INTO LogProduits (UniqueID, ProduitID, TypeLog) VALUES (@p0, @p1, @p2)", 195, "LOG-N", 1))
+        Assert.True(Requete("INSERT INTO Infos (UniqueID, Etat) VALUES (@p0, @p1)", 155, 1))
         Dim Groupes As New C_dbGroupes, Sessions As New C_dbSessions, Logs As New C_dbLogProduits
         Assert.True(Groupes.Charge())
         Assert.True(Sessions.Charge())
@@ -387,7 +396,7 @@ Public Class TablesBaseTests
         Dim i As New C_dbInfos
         Assert.True(i.Charge(155))
         Assert.Equal((True, Date.MinValue, Date.MinValue), (i.State, i.StartDate, i.LastUpdate))
-        Assert.True(MaBaseSQL.ExecuteNonQuery("DELETE Groupes WHERE UniqueID = 75; DELETE Sessions WHERE UniqueID = 105; DELETE LogProduits WHERE UniqueID = 195; DELETE Infos WHERE UniqueID = 155"))
+        Assert.True(Requete("DELETE Groupes WHERE UniqueID = @p0; DELETE Sessions WHERE UniqueID = @p1; DELETE LogProduits WHERE UniqueID = @p2; DELETE Infos WHERE UniqueID = @p3", 75, 105, 195, 155))
     End Sub
 
     ' Chemins d'erreur : cles nulles refusees sans requete, groupe sans libelle, purge de 0 jour,

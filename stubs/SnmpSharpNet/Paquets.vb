@@ -6,7 +6,6 @@
 ''' <summary>
 ''' Message SNMP : SEQUENCE { version, communaute, PDU }.
 ''' </summary>
-<Serializable>
 Public MustInherit Class SnmpPacket
     Private _version As SnmpVersion
     Private _community As New OctetString
@@ -80,7 +79,6 @@ Public MustInherit Class SnmpPacket
     End Function
 End Class
 
-<Serializable>
 Public Class SnmpV1Packet
     Inherits SnmpPacket
     Public Sub New()
@@ -88,7 +86,6 @@ Public Class SnmpV1Packet
     End Sub
 End Class
 
-<Serializable>
 Public Class SnmpV2Packet
     Inherits SnmpPacket
     Public Sub New()
@@ -106,7 +103,6 @@ Public Class SnmpV2Packet
     End Function
 End Class
 
-<Serializable>
 Public Class SnmpV1TrapPacket
     Inherits SnmpPacket
     Private _trapPdu As New TrapPdu
@@ -118,9 +114,6 @@ Public Class SnmpV1TrapPacket
             Return _trapPdu
         End Get
     End Property
-    Protected Overrides Function EncodePdu() As Byte()
-        Return _trapPdu.Encode
-    End Function
     Protected Overrides Sub DecodePdu(ByVal Buf As Byte(), ByRef Pos As Integer, ByVal Fin As Integer)
         _trapPdu.Decode(Buf, Pos, Fin)
     End Sub

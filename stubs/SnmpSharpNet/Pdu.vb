@@ -25,7 +25,6 @@ End Enum
 ''' <summary>
 ''' Un OID et sa valeur (Null pour une demande).
 ''' </summary>
-<Serializable>
 Public Class Vb
     Private _oid As SnmpSharpNet.Oid
     Private _value As AsnType
@@ -63,7 +62,6 @@ End Class
 ''' <summary>
 ''' Liste ordonnee de varbinds : l'ordre d'ajout, ou celui de la reponse.
 ''' </summary>
-<Serializable>
 Public Class VbCollection
     Implements IEnumerable(Of Vb)
     Private ReadOnly _liste As New List(Of Vb)
@@ -120,7 +118,6 @@ End Class
 ''' PDU v1/v2c : type, identifiant de requete, statut et index d'erreur (NonRepeaters et
 ''' MaxRepetitions pour GetBulk) et varbinds.
 ''' </summary>
-<Serializable>
 Public Class Pdu
     Private _type As PduType = PduType.Get
     Private _requestId As Integer
@@ -214,75 +211,24 @@ End Class
 
 ''' <summary>
 ''' Trap-PDU SNMPv1 (RFC 1157) : entreprise, adresse de l'agent, traps generique et specifique,
-''' horodatage et varbinds.
+''' horodatage et varbinds ; seuls les varbinds sont gardes.
 ''' </summary>
-<Serializable>
 Public Class TrapPdu
-    Private _enterprise As New Oid
-    Private _agentAddress As New IpAddress
-    Private _generic As Integer
-    Private _specific As Integer
-    Private _timeStamp As UInteger
     Private ReadOnly _vbList As New VbCollection
-    Public Property Enterprise As Oid
-        Get
-            Return _enterprise
-        End Get
-        Set(ByVal v As Oid)
-            _enterprise = v
-        End Set
-    End Property
-    Public Property AgentAddress As IpAddress
-        Get
-            Return _agentAddress
-        End Get
-        Set(ByVal v As IpAddress)
-            _agentAddress = v
-        End Set
-    End Property
-    Public Property Generic As Integer
-        Get
-            Return _generic
-        End Get
-        Set(ByVal v As Integer)
-            _generic = v
-        End Set
-    End Property
-    Public Property Specific As Integer
-        Get
-            Return _specific
-        End Get
-        Set(ByVal v As Integer)
-            _specific = v
-        End Set
-    End Property
-    Public Property TimeStamp As UInteger
-        Get
-            Return _timeStamp
-        End Get
-        Set(ByVal v As UInteger)
-            _timeStamp = v
-        End Set
-    End Property
     Public ReadOnly Property VbList As VbCollection
         Get
             Return _vbList
         End Get
     End Property
-    Friend Function Encode() As Byte()
-        Return Ber.Tlv(&HA4, Ber.Joint(_enterprise.Encode, _agentAddress.Encode, Ber.Tlv(2, Ber.EntierSigne(_generic)),
-                                       Ber.Tlv(2, Ber.EntierSigne(_specific)), New TimeTicks(_timeStamp).Encode, _vbList.Encode))
-    End Function
     Friend Sub Decode(ByVal Buf As Byte(), ByRef Pos As Integer, ByVal Fin As Integer)
         Dim Tag As Byte
         Dim n As Integer = Ber.Lit(Buf, Pos, Fin, Tag)
         If Tag <> &HA4 Then Throw New SnmpDecodingException("BER : Trap-PDU attendue")
         Fin = Pos + n
-        _enterprise = CType(AsnType.Decode(Buf, Pos, Fin), Oid)
-        _agentAddress = CType(AsnType.Decode(Buf, Pos, Fin), IpAddress)
-        _generic = CInt(Ber.LitSigne(Ber.LitAttendu(Buf, Pos, Fin, 2), 4))
-        _specific = CInt(Ber.LitSigne(Ber.LitAttendu(Buf, Pos, Fin, 2), 4))
-        _timeStamp = CType(AsnType.Decode(Buf, Pos, Fin), TimeTicks).Value
+        ' Entreprise (OID), adresse de l'agent, trap generique, trap specifique, horodatage
+        For Each Attendu As Byte In {6, &H40, 2, 2, &H43}
+            Ber.LitAttendu(Buf, Pos, Fin, Attendu)
+        Next
         _vbList.Decode(Buf, Pos, Fin)
     End Sub
 End Class

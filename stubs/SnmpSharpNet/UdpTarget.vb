@@ -42,7 +42,6 @@ End Interface
 ''' <summary>
 ''' Version (v1 ou v2c) et communaute d'une requete.
 ''' </summary>
-<Serializable>
 Public Class AgentParameters
     Implements IAgentParameters
     Private _version As SnmpVersion = SnmpVersion.Ver1
@@ -87,14 +86,13 @@ End Class
 ''' <summary>
 ''' Un agent SNMP a une adresse IPv4, port 161. Timeout en ms par essai, Retry essais de plus.
 ''' </summary>
-<Serializable>
 Public Class UdpTarget
     Implements IDisposable
     Private ReadOnly _address As Net.IPAddress
     Private ReadOnly _port As Integer = 161
     Private _timeout As Integer = 2000
     Private _retry As Integer = 1
-    <NonSerialized> Private _socket As Socket
+    Private _socket As Socket
     Private ReadOnly _verrou As New Object
     Private Shared ReadOnly _hasard As New Random
 

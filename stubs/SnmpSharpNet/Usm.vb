@@ -8,7 +8,6 @@
 ''' Parametres SNMPv3 (USM) : utilisateur, authentification et confidentialite, et ce que la
 ''' decouverte a appris du moteur de l'agent (identifiant, demarrages, temps).
 ''' </summary>
-<Serializable>
 Public Class SecureAgentParameters
     Implements IAgentParameters
     Friend SecurityName As String = ""
@@ -50,7 +49,6 @@ End Class
 ''' Message SNMPv3 : msgGlobalData (identifiant, taille maximale, drapeaux, modele USM = 3), parametres
 ''' USM et ScopedPDU, en clair ou chiffree. Les cles (deja localisees) servent au codage et au decodage.
 ''' </summary>
-<Serializable>
 Public Class SnmpV3Packet
     Inherits SnmpPacket
     Friend Const AUTH As Byte = 1, PRIV As Byte = 2, REPORTABLE As Byte = 4
@@ -62,8 +60,8 @@ Public Class SnmpV3Packet
     Friend EngineBoots As Integer
     Friend EngineTime As Integer
     Friend UserName As Byte() = {}
-    <NonSerialized> Friend CleAuth As Byte()
-    <NonSerialized> Friend ClePriv As Byte()
+    Friend CleAuth As Byte()
+    Friend ClePriv As Byte()
     Private Shared _sel As Long = New Random().Next() * 65536L
 
     Public Sub New()
@@ -138,7 +136,6 @@ End Class
 ''' <summary>
 ''' PDU d'un message v3 avec son contexte (contextEngineID, contextName).
 ''' </summary>
-<Serializable>
 Public Class ScopedPdu
     Inherits Pdu
     Friend ContextEngineId As Byte() = {}

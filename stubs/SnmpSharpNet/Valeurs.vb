@@ -6,7 +6,6 @@
 ''' <summary>
 ''' Valeur SNMP : son type BER (Type), son contenu et sa forme texte.
 ''' </summary>
-<Serializable>
 Public MustInherit Class AsnType
     Private ReadOnly _type As Byte
 
@@ -27,7 +26,7 @@ Public MustInherit Class AsnType
         Return Ber.Tlv(_type, Contenu())
     End Function
 
-    Public Overridable Function Clone() As Object
+    Public Function Clone() As Object
         Return MemberwiseClone()
     End Function
 
@@ -59,7 +58,6 @@ Public MustInherit Class AsnType
     End Function
 End Class
 
-<Serializable>
 Public Class Integer32
     Inherits AsnType
     Private _value As Integer
@@ -92,7 +90,6 @@ End Class
 ''' <summary>
 ''' Base des entiers non signes de 32 bits (Counter32, Gauge32, TimeTicks).
 ''' </summary>
-<Serializable>
 Public MustInherit Class UInteger32
     Inherits AsnType
     Private _value As UInteger
@@ -116,7 +113,6 @@ Public MustInherit Class UInteger32
     End Function
 End Class
 
-<Serializable>
 Public Class Counter32
     Inherits UInteger32
     Public Sub New(ByVal Value As UInteger)
@@ -124,7 +120,6 @@ Public Class Counter32
     End Sub
 End Class
 
-<Serializable>
 Public Class Gauge32
     Inherits UInteger32
     Public Sub New(ByVal Value As UInteger)
@@ -132,7 +127,6 @@ Public Class Gauge32
     End Sub
 End Class
 
-<Serializable>
 Public Class TimeTicks
     Inherits UInteger32
     Public Sub New(ByVal Value As UInteger)
@@ -140,7 +134,6 @@ Public Class TimeTicks
     End Sub
 End Class
 
-<Serializable>
 Public Class Counter64
     Inherits AsnType
     Private _value As ULong
@@ -165,7 +158,6 @@ End Class
 ''' Chaine d'octets : son texte si elle est imprimable, sinon ses octets en hexadecimal majuscule
 ''' separes par des espaces ("00 1A 2B").
 ''' </summary>
-<Serializable>
 Public Class OctetString
     Inherits AsnType
     Protected _data As Byte()
@@ -184,11 +176,6 @@ Public Class OctetString
     End Sub
     Public Function ToArray() As Byte()
         Return CType(_data.Clone, Byte())
-    End Function
-    Public Overrides Function Clone() As Object
-        Dim c As OctetString = CType(MemberwiseClone(), OctetString)
-        c._data = CType(_data.Clone, Byte())
-        Return c
     End Function
     Friend Overrides Function Contenu() As Byte()
         Return _data
@@ -212,7 +199,6 @@ Public Class OctetString
     End Function
 End Class
 
-<Serializable>
 Public Class Opaque
     Inherits OctetString
     Public Sub New(ByVal Value As Byte())
@@ -226,12 +212,8 @@ End Class
 ''' <summary>
 ''' Adresse IPv4 (4 octets), ecrite en notation pointee.
 ''' </summary>
-<Serializable>
 Public Class IpAddress
     Inherits OctetString
-    Public Sub New()
-        Me.New(New Byte() {0, 0, 0, 0})
-    End Sub
     Public Sub New(ByVal Value As Byte())
         MyBase.New(&H40, Value)
     End Sub
@@ -251,18 +233,14 @@ Public Class IpAddress
             Throw New ArgumentException("Invalid IP address: " & Hote, ex)
         End Try
     End Function
-    Public Function ToIPAddress() As Net.IPAddress
-        Return New Net.IPAddress(_data)
-    End Function
     Public Shared Narrowing Operator CType(ByVal Value As IpAddress) As Net.IPAddress
-        Return Value.ToIPAddress
+        Return New Net.IPAddress(Value._data)
     End Operator
     Public Overrides Function ToString() As String
         Return String.Join(".", _data)
     End Function
 End Class
 
-<Serializable>
 Public Class Null
     Inherits AsnType
     Public Sub New()
@@ -282,7 +260,6 @@ End Class
 ''' <summary>
 ''' Exceptions v2c (RFC 3416) : une valeur sans contenu a la place de celle demandee.
 ''' </summary>
-<Serializable>
 Public Class NoSuchObject
     Inherits Null
     Public Sub New()
@@ -293,7 +270,6 @@ Public Class NoSuchObject
     End Function
 End Class
 
-<Serializable>
 Public Class NoSuchInstance
     Inherits Null
     Public Sub New()
@@ -304,7 +280,6 @@ Public Class NoSuchInstance
     End Function
 End Class
 
-<Serializable>
 Public Class EndOfMibView
     Inherits Null
     Public Sub New()
@@ -319,7 +294,6 @@ End Class
 ''' Identifiant d'objet : une suite d'arcs, ecrite "1.3.6.1" (sans point de tete). Deux Oid aux
 ''' memes arcs sont egaux ; l'ordre est l'ordre lexicographique des arcs (celui de GetNext).
 ''' </summary>
-<Serializable>
 Public Class Oid
     Inherits AsnType
     Implements IComparable(Of Oid)
@@ -356,9 +330,6 @@ Public Class Oid
     Public Shared Function GetChildIdentifiers(ByVal Root As Oid, ByVal Leaf As Oid) As UInteger()
         If Not Root.IsRootOf(Leaf) Then Return Nothing
         Return Leaf._arcs.Skip(Root._arcs.Length).ToArray
-    End Function
-    Public Overrides Function Clone() As Object
-        Return New Oid(_arcs)
     End Function
     Friend Overrides Function Contenu() As Byte()
         Return Ber.CodeOid(_arcs)
