@@ -40,16 +40,12 @@ Public MustInherit Class SnmpPacket
         _pdu = Value
     End Sub
 
-    Protected Overridable Function EncodePdu() As Byte()
-        Return _pdu.Encode
-    End Function
-
     Protected Overridable Sub DecodePdu(ByVal Buf As Byte(), ByRef Pos As Integer, ByVal Fin As Integer)
         _pdu.Decode(Buf, Pos, Fin)
     End Sub
 
     Public Overridable Function encode() As Byte()
-        Return Ber.Tlv(&H30, Ber.Joint(Ber.Tlv(2, Ber.EntierSigne(_version)), _community.Encode, EncodePdu()))
+        Return Ber.Tlv(&H30, Ber.Joint(Ber.Tlv(2, Ber.EntierSigne(_version)), _community.Encode, _pdu.Encode))
     End Function
 
     ' Lit un message de Length octets ; rend le nombre d'octets lus
