@@ -112,6 +112,12 @@ Public Class ProduitTests
             If pg.Adresse.ToString <> G Then pg.ChangeAdresse(IPAddress.Parse(G))
             pg.Valeur(E & "1.5.2.0") = New SnmpSharpNet.IpAddress(G)
         End Try
+        ' Sans sysHash recu (pas de decouverte), le mot de passe ne part pas en clair dans la trame
+        Dim NonDecouvert As New C_Produit With {.IpLocal = IPAddress.Loopback, .MacAddress = "02:47:00:00:00:01", .IpNewAddress = IPAddress.Parse("127.0.0.12"), .AdresseBroadcast = Diffusion}
+        Assert.False(NonDecouvert.SetIPUdap("admin", "secret-g"))
+        Dim Trame = CType(GetType(C_Produit).GetField("_Buffer", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(NonDecouvert), Byte())
+        Assert.DoesNotContain("secret-g", Text.Encoding.UTF8.GetString(Trame))
+        Assert.Equal(G, pg.Adresse.ToString)
 
         Dim Prn = Lu(N)
         Dim pn = Produits.Produit(N)

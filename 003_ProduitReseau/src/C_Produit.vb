@@ -2254,20 +2254,10 @@ Public Class C_Produit
 
                     End If
                 Else
-
-
+                    ' Sans sysHash reçu (découverte), le mot de passe ne part pas en clair : champ 14 vide
                     ReDim Preserve _Buffer(0 To idTraite + 1)
                     _Buffer(idTraite) = 14 : idTraite = idTraite + 1
-                    _Buffer(idTraite) = CByte(_password.Length) : idTraite = idTraite + 1
-                    If (_password.Length <> 0) Then
-
-                        ReDim Preserve _Buffer(0 To idTraite + _password.Length - 1)
-                        For i = 0 To _password.Length - 1
-                            _Buffer(idTraite) = _password(i) : idTraite = idTraite + 1
-                        Next
-
-
-                    End If
+                    _Buffer(idTraite) = &H0 : idTraite = idTraite + 1
                 End If
             Else
 
