@@ -136,13 +136,16 @@ Public Class SnmpTests
         Assert.Equal({"3.108.97.110", "3.119.97.110"}, Par.Keys)
     End Sub
 
-    ' Statut d'erreur et instance absente : noSuchName en v1, noSuchInstance en v2c, mauvais type au SET
+    ' Statut d'erreur et instance ou objet absent : noSuchName en v1, noSuchInstance/noSuchObject en v2c, mauvais type au SET
     <Fact>
     Public Sub ErrorStatusAndMissingInstance()
         Assert.False(Snmp.GetSnmp(N, E & "2.1.1", 1, 2000, 1))
         Assert.Equal("Error in SNMP reply. Error 2 index 1", Snmp.Erreur.Description)
         Assert.False(Snmp.GetSnmp(N, E & "2.1.1", 2, 2000, 1))
         Assert.Equal("SNMP No-Such-Instance", Snmp.Erreur.Description)
+        Assert.False(Snmp.GetSnmp(N, E & "98.0", 2, 2000, 1))
+        Assert.Equal("SNMP No-Such-Object", Snmp.Erreur.Description)
+        Assert.Null(Snmp.GetMultipleSnmp(N, {E & "98.0", E & "3.0"}, 2, 2000, 1))
         Assert.Null(Snmp.GetMultipleSnmp(N, {E & "3.0", E & "3.1"}, 1, 2000, 1))
         Assert.False(Snmp.SetSnmp(N, New SnmpSharpNet.Vb(New SnmpSharpNet.Oid(E & "3.0"), New SnmpSharpNet.OctetString("50")), 2, 2000, 1))
         Assert.Equal("SNMP agent returned ErrorStatus 7 on index 1", Snmp.Erreur.Description)

@@ -580,13 +580,13 @@ Public Class C_Snmp
                             _erreur.Description = String.Format("Error in SNMP reply. Error {0} index {1}", v2.Pdu.ErrorStatus, v2.Pdu.ErrorIndex)
                         Else
                             _result = v2.Pdu.VbList
-                            ' For v2c a missing instance comes back as a value, not as an error
-                            ' status, so the text of the first value is checked.
-                            If _result(0).Value.ToString <> "SNMP No-Such-Instance" Then
+                            ' For v2c a missing instance or object comes back as a value, not as an
+                            ' error status, so the text of the first value is checked.
+                            If _result(0).Value.ToString <> "SNMP No-Such-Instance" AndAlso _result(0).Value.ToString <> "SNMP No-Such-Object" Then
                                 ResultOid = True
                             Else
                                 _erreur.Status = True
-                                _erreur.Description = "SNMP No-Such-Instance"
+                                _erreur.Description = _result(0).Value.ToString
                             End If
                         End If
                     Else
@@ -732,13 +732,13 @@ Public Class C_Snmp
                             Return Nothing
                         Else
                             _result = v2.Pdu.VbList
-                            ' Only the first varbind is checked for a missing instance. Later ones
-                            ' can still carry that value.
-                            If _result(0).Value.ToString <> "SNMP No-Such-Instance" Then
+                            ' Only the first varbind is checked for a missing instance or object.
+                            ' Later ones can still carry that value.
+                            If _result(0).Value.ToString <> "SNMP No-Such-Instance" AndAlso _result(0).Value.ToString <> "SNMP No-Such-Object" Then
                                 Return _result
                             Else
                                 _erreur.Status = True
-                                _erreur.Description = "SNMP No-Such-Instance"
+                                _erreur.Description = _result(0).Value.ToString
                                 Return Nothing
                             End If
                         End If
