@@ -1,14 +1,17 @@
 '----------------------------------------------------------------------------------------------------
 '   Travail S9 de C_Snmp : transfert de configuration (Upload, Download et leurs evenements) avec le
-'   produit "n" du stand-in Device (127.0.0.3, blocs de 512 octets), puis l'echec sur empreinte fausse.
+'   produit "n" du stand-in Device (127.0.0.3, blocs de 512 octets), aussi quand la taille de bloc ne se
+'   lit pas, puis l'echec sur empreinte fausse.
 '----------------------------------------------------------------------------------------------------
 <Collection("Device")>
 Public Class TransfertTests
     Private Const N As String = "127.0.0.3"
     Private ReadOnly Snmp As New C_Snmp With {.Comunity_Read = "public", .Comunity_Write = "private"}
     Private ReadOnly Evenements As New List(Of String)
+    Private ReadOnly Produits As C_Device
 
-    Public Sub New()
+    Public Sub New(ByVal Fixture As DeviceFixture)
+        Produits = Fixture.Produits
         AddHandler Snmp.Connected, Sub(Total) Evenements.Add("Connected " & Total)
         AddHandler Snmp.Transferring, Sub(Fait, Total) Evenements.Add(Fait & "/" & Total)
         AddHandler Snmp.TransferFailed, Sub(Message) Evenements.Add("Failed " & Message)
@@ -44,6 +47,20 @@ Public Class TransfertTests
         Assert.True(Snmp.Download(N, Lu, Empreinte, 2, 2000, 1))
         Assert.Equal(Donnees.Take(1024), Lu)
         Assert.Equal(Snmp.PrintByteArray(Security.Cryptography.MD5.Create().ComputeHash(Lu)), Empreinte)
+
+        ' Taille de bloc illisible : les blocs gardent la taille BlockSize
+        Dim Taille As New SnmpSharpNet.Oid(C_Snmp.OID_TRANSFERT_SIZE)
+        Produits.Produit(N).Lectures(Taille) = Function(Id, v) Nothing
+        Snmp.BlockSize = 512
+        Vus()
+        Try
+            Assert.True(Snmp.Upload(N, Donnees, 1300, 2, 2000, 1))
+            Assert.True(Snmp.Download(N, Lu, Empreinte, 2, 2000, 1))
+            Assert.Equal(Donnees, Lu)
+            Assert.Equal({"Connected 1300", "512/1300", "1024/1300", "Finished", "Connected 14000", "512/14000", "1024/14000", "1536/14000", "Finished"}, Vus())
+        Finally
+            Produits.Produit(N).Lectures.Remove(Taille)
+        End Try
     End Sub
 
     ' Empreinte fausse : un autre client la reecrit apres le premier bloc, le produit refuse le dernier

@@ -1627,11 +1627,12 @@ Public Class C_Snmp
         End Try
 
         If Me.GetSnmp(Host, OID_TRANSFERT_SESSION, VersionSnmp, Timeout, Retry) Then
-            Me.GetSnmp(Host, OID_TRANSFERT_SIZE, VersionSnmp, Timeout, Retry) 'Recupère la taille max du bloc pouvant être transféré
-            ' The size the device reports replaces the BlockSize property value for this transfer
-            ' only. The text is converted to Integer implicitly, and the property itself is not
-            ' changed.
-            BlockSize = Me._result(0).Value.ToString
+            If Me.GetSnmp(Host, OID_TRANSFERT_SIZE, VersionSnmp, Timeout, Retry) Then 'Recupère la taille max du bloc pouvant être transféré
+                ' The size the device reports replaces the BlockSize property value for this transfer
+                ' only; when it cannot be read, the property value is used. The text is converted to
+                ' Integer implicitly, and the property itself is not changed.
+                BlockSize = Me._result(0).Value.ToString
+            End If
             oidValue = New Vb(New Oid(OID_TRANSFERT_ACTION), New SnmpSharpNet.Integer32(TRANSFERT_ACTION.Upload))
             SetSnmp(Host, oidValue, VersionSnmp, Timeout, Retry)
             oidValue = New Vb(New Oid(OID_TRANSFERT_TYPE), New SnmpSharpNet.Integer32(TRANSFERT_TYPE.Config))
@@ -1755,8 +1756,9 @@ Public Class C_Snmp
         End Try
 
         If Me.GetSnmp(Host, OID_TRANSFERT_SESSION, VersionSnmp, Timeout, Retry) Then
-            Me.GetSnmp(Host, OID_TRANSFERT_SIZE, VersionSnmp, Timeout, Retry) 'Recupère la taille max du bloc pouvant être transféré
-            BlockSize = Me._result(0).Value.ToString
+            If Me.GetSnmp(Host, OID_TRANSFERT_SIZE, VersionSnmp, Timeout, Retry) Then 'Recupère la taille max du bloc pouvant être transféré
+                BlockSize = Me._result(0).Value.ToString
+            End If
             oidValue = New Vb(New Oid(OID_TRANSFERT_ACTION), New SnmpSharpNet.Integer32(TRANSFERT_ACTION.Upload))
             SetSnmp(Host, oidValue, VersionSnmp, Timeout, Retry)
             oidValue = New Vb(New Oid(OID_TRANSFERT_TYPE), New SnmpSharpNet.Integer32(TRANSFERT_TYPE.Config))
@@ -1854,8 +1856,9 @@ Public Class C_Snmp
         ' raising TransferFailed.
         Try
             If Me.GetSnmp(Host, OID_TRANSFERT_SESSION, VersionSnmp, Timeout, Retry) Then
-                Me.GetSnmp(Host, OID_TRANSFERT_SIZE, VersionSnmp, Timeout, Retry) 'Recupère la taille max du bloc pouvant être transféré
-                BlockSize = Me._result(0).Value.ToString
+                If Me.GetSnmp(Host, OID_TRANSFERT_SIZE, VersionSnmp, Timeout, Retry) Then 'Recupère la taille max du bloc pouvant être transféré
+                    BlockSize = Me._result(0).Value.ToString
+                End If
 
                 oidValue = New Vb(New Oid(OID_TRANSFERT_ACTION), New SnmpSharpNet.Integer32(TRANSFERT_ACTION.Download))
                 ' Of the setup writes, only the action is checked. A refusal here ends the
