@@ -225,6 +225,22 @@ Public Class ProduitTests
         Dim Radio = Prn.GetElements(Snmp, 2, 2000, 1)(1)
         Assert.Equal(3, Radio.GetFonctions(Snmp, 2, 2000, 1, N, "n").Count)
         Assert.Equal(-45, Radio.GetSignal(Snmp, 2, 2000, 1, N, "n", Radio.Fonctions(0)))
+        ' BSSID des clients servi en octets ("02 4E 00 ..") : les clients sont rattaches de meme
+        Dim pn = Produits.Produit(N)
+        Dim Textes = {1, 2, 3}.Select(Function(i) pn.Valeur(E & "7.9.1.4." & i)).ToArray
+        Try
+            For i = 1 To 3
+                pn.Valeur(E & "7.9.1.4." & i) = New SnmpSharpNet.OctetString(Textes(i - 1).ToString.Split("-"c).Select(Function(h) Convert.ToByte(h, 16)).ToArray)
+            Next
+            Assert.Equal({2, 1}, Prn.GetFonctions(Snmp, 2, 2000, 1, N, "n").Take(2).Select(Function(f) f.Clients.Count))
+            Fs(1).GetAssociations(Snmp, 2, 2000, 1, N, "n")
+            Assert.Equal("02:10:00:00:02:01", Fs(1).Clients.Single.MACAddress)
+            Assert.Equal("capteur-1", Radio.GetFonctions(Snmp, 2, 2000, 1, N, "n")(0).Clients.Single.Libelle)
+        Finally
+            For i = 1 To 3
+                pn.Valeur(E & "7.9.1.4." & i) = Textes(i - 1)
+            Next
+        End Try
         Dim Fg = Lu(G).GetFonctions(Snmp, 2, 2000, 1, G, "g").Single
         Assert.Equal({3, 3}, {Fg.Association, Fg.Clients.Count})
         Assert.Equal(-60, Fg.Clients(0).SignaldBm)

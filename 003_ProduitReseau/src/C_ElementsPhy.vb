@@ -467,12 +467,12 @@ Public Class C_ElementPhys
                                             For Each uneFonctionwlan As C_Fonction In Fonctions
                                                 cpt = 0
                                                 For j = 1 To nbEltAssoc
-                                                    ' Only dashes are turned into colons in column 4
+                                                    ' Spaces and dashes are turned into colons in column 4
                                                     ' before comparing, and the interface side goes
                                                     ' through the BSSID getter. Client indexes restart
                                                     ' at 1 for each interface; three matching rows get
                                                     ' 1, 2 and 3.
-                                                    If uneFonctionwlan.BSSID = tabAssoc(4, j).Replace("-", ":") Then
+                                                    If uneFonctionwlan.BSSID = tabAssoc(4, j).Replace(" ", ":").Replace("-", ":") Then
                                                         cpt = cpt + 1
                                                         Dim uneAssocwlan = New C_Association()
                                                         uneAssocwlan.Index = cpt
@@ -1091,9 +1091,10 @@ Public Class C_Fonction
                         If nbElt > 0 Then
                             k = 0
                             For i = 1 To nbElt
-                                ' Compares the raw stored BSSID, not the getter, with the dashes
-                                ' in column 4 turned into colons. k restarts at 1 for each call.
-                                If _bssid = tab(4, i).Replace("-"c, ":"c) Then
+                                ' Compares the raw stored BSSID, not the getter, with the spaces
+                                ' and dashes in column 4 turned into colons. k restarts at 1 for
+                                ' each call.
+                                If _bssid = tab(4, i).Replace(" "c, ":"c).Replace("-"c, ":"c) Then
                                     k = k + 1
                                     Dim uneAssoc = New C_Association()
                                     uneAssoc.Index = k

@@ -1494,7 +1494,7 @@ Public Class C_Produit
                                         Dim Valeur As String
                                         Cpt = 0
                                         For i = 1 To LignesClients
-                                            If unElementFonction.BSSID = Tab2DClients(4, i).Replace("-", ":") Then
+                                            If unElementFonction.BSSID = Tab2DClients(4, i).Replace(" ", ":").Replace("-", ":") Then
                                                 Cpt = Cpt + 1
                                                 Dim unClient As New C_Association
                                                 unClient.Index = Cpt
