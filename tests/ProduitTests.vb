@@ -244,6 +244,18 @@ Public Class ProduitTests
         Dim Fg = Lu(G).GetFonctions(Snmp, 2, 2000, 1, G, "g").Single
         Assert.Equal({3, 3}, {Fg.Association, Fg.Clients.Count})
         Assert.Equal(-60, Fg.Clients(0).SignaldBm)
+        ' Client "g" en mode repeteur (1.1.2.7 = 2) : role 7, libelle repeteur
+        Dim pg = Produits.Produit(G)
+        pg.Valeur(E & "1.1.1.2") = New SnmpSharpNet.Integer32(1)
+        pg.Valeur(E & "1.1.2.7") = New SnmpSharpNet.Integer32(2)
+        Try
+            Dim Prg = Lu(G)
+            Dim Rep = {Prg.GetFonctions(Snmp, 2, 2000, 1, G, "g").Single, Prg.GetElements(Snmp, 2, 2000, 1)(0).GetFonctions(Snmp, 2, 2000, 1, G, "g").Single}
+            Assert.Equal({"7 Répéteur", "7 Répéteur"}, Rep.Select(Function(f) f.Role & " " & f.LibelleRole))
+        Finally
+            pg.Valeur(E & "1.1.1.2") = New SnmpSharpNet.Integer32(2)
+            pg.Valeur(E & "1.1.2.7") = New SnmpSharpNet.Integer32(1)
+        End Try
     End Sub
 
     ' P10 : changement de SSID et de canal, relus puis remis

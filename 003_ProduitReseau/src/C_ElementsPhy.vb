@@ -257,12 +257,12 @@ Public Class C_ElementPhys
                                             Case 1 'Role = InfraClient
                                                 Dim retour2 As Integer
                                                 ' Role 1 is refined by a second scalar: value 2
-                                                ' turns the entry into role 3, and any other value
-                                                ' keeps role 1.
+                                                ' turns the entry into role 7 (repeater), and any
+                                                ' other value keeps role 1.
                                                 retour = UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.2.7", VersionSnmp, SnmpTimeOut, SnmpRetry)
                                                 retour2 = CInt(UnSnmp.Result(0).Value.ToString)
                                                 If (retour2 = 2) Then 'Sinon role = InfraClient
-                                                    uneFonctionwlan.Role = 3 'Role 3 = Repeteur
+                                                    uneFonctionwlan.Role = 7 'Role 7 = Repeteur
                                                 End If
                                             ' Role 8 is stored as 2 with bIsolating set, so later
                                             ' code and LibelleRole see an isolated access point as

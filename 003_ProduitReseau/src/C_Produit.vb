@@ -1345,7 +1345,7 @@ Public Class C_Produit
                                         UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.2.7", VersionSnmp, SnmpTimeOut, SnmpRetry)
                                         Dim nbClient As Integer = CInt((UnSnmp.Result(0).Value).ToString)
                                         If nbClient = 2 Then
-                                            unElementfonction.Role = 3
+                                            unElementfonction.Role = 7
                                         End If
                                     Case 8
                                         unElementfonction.Role = 2
