@@ -51,6 +51,8 @@ Public Class UdapTests
         Assert.Equal(New Byte() {192, 168, 1, 50}, Args(1).Data)
         Assert.Equal(CByte(T_OptionUdap.IpMask), Args(2).Code)
         Assert.Equal("00:1A:2B:3C:4D:5E", Text.Encoding.UTF8.GetString(Args(3).Data))
+        ' l'en-tete lu se reecrit a l'identique (numero de sequence et type big-endian)
+        Assert.Equal(Reply.Take(20), Frame.UdapDatagram.GetBytes())
     End Sub
 
     ' Erreurs de lecture : en-tete trop court, TLV tronque

@@ -125,14 +125,15 @@ Public Class UdapDatagram
         Array.Copy(Buf, i, Buffer.SourceAdresse, 0, Buffer.SourceAdresse.Count)
         i = i + Buffer.SourceAdresse.Count
 
-        Buffer.SequenceNumber = BitConverter.ToUInt16(Buf, i)
+        ' The sequence number and type are big-endian, as GetBytes writes them.
+        Buffer.SequenceNumber = CUShort(Buf(i) * 256 + Buf(i + 1))
         i = i + Len(Buffer.SequenceNumber)
 
-        Buffer.Type = BitConverter.ToUInt16(Buf, i)
+        Buffer.Type = CUShort(Buf(i) * 256 + Buf(i + 1))
 
-        ' Bytes 0 and 1 are read as one big-endian number, e.g. 00 02 gives 2 (UDP). With the
-        ' destination broadcast byte set (01 02) the value is 258 and no case matches.
-        MHO(0) = Buffer.DestinationAdresse(0)
+        ' Byte 0 is the destination broadcast flag and byte 1 the type, so only byte 1 is read:
+        ' 00 02 and 01 02 both give 2 (UDP).
+        MHO(0) = 0
         MHO(1) = Buffer.DestinationAdresse(1)
 
         If BitConverter.IsLittleEndian Then
