@@ -1,6 +1,6 @@
 Public Class UdapTests
 
-    ' U1 : trame SET_IP, puis sur le meme C_Udap une decouverte vers une IP (GetMAC)
+    ' U1 : trame SET_IP, puis sur le meme C_Udap une decouverte vers une IP (GetMAC), puis une source MAC
     <Fact>
     Public Sub BuildRequestFrames()
         Dim Frame As New C_Udap
@@ -20,6 +20,9 @@ Public Class UdapTests
         Assert.Equal(27, Bytes.Length)
         Assert.Equal(New Byte() {1, 0, 192, 168, 1, 50, 0, 0}, Bytes.Take(8).ToArray())
         Assert.Equal(New Byte() {0, 1}, Bytes.Skip(25).ToArray())
+
+        Frame.UdapDatagram.setSourceAddress(1, "00:1A:2B:3C:4D:5E", 0)
+        Assert.Equal(New Byte() {0, 1, 0, &H1A, &H2B, &H3C, &H4D, &H5E}, Frame.getBytes().Skip(8).Take(8).ToArray())
     End Sub
 
     ' U2 : reponse avec plusieurs TLV, lue dans un tampon plus grand et deja sale

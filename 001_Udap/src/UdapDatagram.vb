@@ -382,12 +382,11 @@ Public Class UdapDatagram
 
             Case AdrEncoding.Ethernet
 
-                ' Each colon-separated part goes through CByte, so it must be a number CByte
-                ' accepts in 0-255. A plain hex pair such as 1A is not.
+                ' Each colon-separated part is a hex pair such as 1A.
                 Dim separator As String() = Adresse.Split(New Char() {":"c})
                 ReDim prt(5)
                 For j = 0 To separator.Count - 1
-                    prt(j) = CByte(separator(j))
+                    prt(j) = Convert.ToByte(separator(j), 16)
                 Next
                 For j = 0 To 5
                     Buffer.SourceAdresse(i + j) = prt(j)
