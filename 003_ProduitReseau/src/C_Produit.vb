@@ -2054,6 +2054,8 @@ Public Class C_Produit
         receivingThread.Abort()
 
         _s.Close()
+        ' Le récepteur a fini d'écrire la trame avant qu'on lise ses arguments
+        receivingThread.Join()
 
     End Sub
 
@@ -2062,10 +2064,14 @@ Public Class C_Produit
         Dim unMsg As New MyMsg(AddressOf MessageReceived)
         Dim DataReceive(0 To 1400) As Byte
 
-        Do
-            _s.Receive(DataReceive)
-            unMsg.Invoke(DataReceive)
-        Loop
+        ' Le socket fermé par StopReceive termine la boucle
+        Try
+            Do
+                _s.Receive(DataReceive)
+                unMsg.Invoke(DataReceive)
+            Loop
+        Catch
+        End Try
 
     End Sub
     Private Sub MessageReceived(ByVal DataReceive() As Byte)
