@@ -81,7 +81,7 @@ Public Class SnmpV3Tests
     End Sub
 
     ' Echecs : mot de passe faux (rapport wrongDigests), utilisateur inconnu (unknownUserNames), MD5 non
-    ' ecrit par le remplacant ; chacun pose Erreur et n'ecrit rien
+    ' ecrit par le remplacant ; chacun pose Erreur et n'ecrit rien ; objet absent (noSuchObject)
     <Fact>
     Public Sub V3_Failures()
         Dim Faux = Client(1, "auteur", "mauvais-motdepasse")
@@ -98,5 +98,8 @@ Public Class SnmpV3Tests
         Dim Lecteur = Client(0, "lecteur")
         Assert.True(Lecteur.GetSnmp(HOTE, LIEU, 3, 2000, 1))
         Assert.NotEqual("Cave", Lecteur.Result(0).Value.ToString)
+        Assert.False(Lecteur.GetSnmp(HOTE, "1.3.6.1.2.1.1.99.0", 3, 2000, 1))
+        Assert.Equal("SNMP No-Such-Object", Lecteur.Erreur.Description)
+        Assert.Null(Lecteur.GetMultipleSnmp(HOTE, {"1.3.6.1.2.1.1.99.0", DESCR}, 3, 2000, 1))
     End Sub
 End Class

@@ -657,7 +657,13 @@ Public Class C_Snmp
                     Else
                         If (v3Packet.ScopedPdu.ErrorStatus = 0) Then
                             _result = v3Packet.ScopedPdu.VbList
-                            ResultOid = True
+                            ' As in v2c, a missing instance or object comes back as a value.
+                            If _result(0).Value.ToString <> "SNMP No-Such-Instance" AndAlso _result(0).Value.ToString <> "SNMP No-Such-Object" Then
+                                ResultOid = True
+                            Else
+                                _erreur.Status = True
+                                _erreur.Description = _result(0).Value.ToString
+                            End If
                         Else
                             _erreur.Status = True
                             _erreur.Description = String.Format("SNMPError: {0} ({1}): {2}", SnmpError.ErrorMessage(v3Packet.ScopedPdu.ErrorStatus), v3Packet.ScopedPdu.ErrorStatus, v3Packet.ScopedPdu.ErrorIndex)
@@ -801,7 +807,14 @@ Public Class C_Snmp
                     Else
                         If (v3Packet.ScopedPdu.ErrorStatus = 0) Then
                             _result = v3Packet.ScopedPdu.VbList
-                            Return _result
+                            ' As in v2c, only the first varbind is checked for a missing instance or object.
+                            If _result(0).Value.ToString <> "SNMP No-Such-Instance" AndAlso _result(0).Value.ToString <> "SNMP No-Such-Object" Then
+                                Return _result
+                            Else
+                                _erreur.Status = True
+                                _erreur.Description = _result(0).Value.ToString
+                                Return Nothing
+                            End If
                         Else
                             _erreur.Status = True
                             _erreur.Description = String.Format("SNMPError: {0} ({1}): {2}", SnmpError.ErrorMessage(v3Packet.ScopedPdu.ErrorStatus), v3Packet.ScopedPdu.ErrorStatus, v3Packet.ScopedPdu.ErrorIndex)
