@@ -121,6 +121,20 @@ Public Class SnmpTests
         Assert.Equal(2, Lignes)
         Assert.Equal(E & "8.2.1.1.8.2", Cellules(8, 2).Oid)
         Assert.Equal("11", Cellules(8, 2).Valeur)
+
+        ' Le GET des cellules reste sans reponse a temps : echec, pas un succes
+        Dim Lente As New SnmpSharpNet.Oid(E & "7.9.1.5.2")
+        Produits.Produit(N).Lectures(Lente) = Function(Id, v)
+                                                  Threading.Thread.Sleep(600)
+                                                  Return v
+                                              End Function
+        Try
+            Assert.False(Snmp.GetQuickTable(N, E & "7.9.1", Tab, Lignes, 8, 300, 0))
+            Assert.False(Snmp.GetAssocTable(N, E & "7.9.1", Tab, Lignes, 8, 300, 0))
+            Assert.False(Snmp.GetOidTable(N, E & "7.9.1", Cellules, Lignes, 8, 300, 0))
+        Finally
+            Produits.Produit(N).Lectures.Remove(Lente)
+        End Try
     End Sub
 
     ' Index de ligne texte : la valeur "lan" de la colonne d'index devient l'instance 3.108.97.110

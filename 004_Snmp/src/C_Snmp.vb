@@ -1333,8 +1333,8 @@ Public Class C_Snmp
                     Next
                 Next
 
-                ' If this Get returns Nothing, TabRes is left as passed in and the function still
-                ' returns True.
+                ' If this Get returns Nothing, TabRes is left as passed in and the function returns
+                ' False.
                 Oid1d = snmpNext.Get(SnmpVersion.Ver2, tabResStr)
 
 
@@ -1353,6 +1353,8 @@ Public Class C_Snmp
                             col = 1
                         End If
                     Next
+                Else
+                    bResulat = False
                 End If
             End If
         End If
@@ -1423,6 +1425,8 @@ Public Class C_Snmp
                             col = 1
                         End If
                     Next
+                Else
+                    bResulat = False
                 End If
             End If
         End If
@@ -1490,6 +1494,8 @@ Public Class C_Snmp
                             col = 1
                         End If
                     Next
+                Else
+                    bResulat = False
                 End If
             End If
         End If
