@@ -112,6 +112,12 @@ Public Class ProduitTests
             If pg.Adresse.ToString <> G Then pg.ChangeAdresse(IPAddress.Parse(G))
             pg.Valeur(E & "1.5.2.0") = New SnmpSharpNet.IpAddress(G)
         End Try
+        ' Sans sysHash recu (pas de decouverte), le mot de passe ne part pas en clair dans la trame
+        Dim NonDecouvert As New C_Produit With {.IpLocal = IPAddress.Loopback, .MacAddress = "02:47:00:00:00:01", .IpNewAddress = IPAddress.Parse("127.0.0.12"), .AdresseBroadcast = Diffusion}
+        Assert.False(NonDecouvert.SetIPUdap("admin", "secret-g"))
+        Dim Trame = CType(GetType(C_Produit).GetField("_Buffer", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(NonDecouvert), Byte())
+        Assert.DoesNotContain("secret-g", Text.Encoding.UTF8.GetString(Trame))
+        Assert.Equal(G, pg.Adresse.ToString)
 
         Dim Prn = Lu(N)
         Dim pn = Produits.Produit(N)
@@ -219,9 +225,37 @@ Public Class ProduitTests
         Dim Radio = Prn.GetElements(Snmp, 2, 2000, 1)(1)
         Assert.Equal(3, Radio.GetFonctions(Snmp, 2, 2000, 1, N, "n").Count)
         Assert.Equal(-45, Radio.GetSignal(Snmp, 2, 2000, 1, N, "n", Radio.Fonctions(0)))
+        ' BSSID des clients servi en octets ("02 4E 00 ..") : les clients sont rattaches de meme
+        Dim pn = Produits.Produit(N)
+        Dim Textes = {1, 2, 3}.Select(Function(i) pn.Valeur(E & "7.9.1.4." & i)).ToArray
+        Try
+            For i = 1 To 3
+                pn.Valeur(E & "7.9.1.4." & i) = New SnmpSharpNet.OctetString(Textes(i - 1).ToString.Split("-"c).Select(Function(h) Convert.ToByte(h, 16)).ToArray)
+            Next
+            Assert.Equal({2, 1}, Prn.GetFonctions(Snmp, 2, 2000, 1, N, "n").Take(2).Select(Function(f) f.Clients.Count))
+            Fs(1).GetAssociations(Snmp, 2, 2000, 1, N, "n")
+            Assert.Equal("02:10:00:00:02:01", Fs(1).Clients.Single.MACAddress)
+            Assert.Equal("capteur-1", Radio.GetFonctions(Snmp, 2, 2000, 1, N, "n")(0).Clients.Single.Libelle)
+        Finally
+            For i = 1 To 3
+                pn.Valeur(E & "7.9.1.4." & i) = Textes(i - 1)
+            Next
+        End Try
         Dim Fg = Lu(G).GetFonctions(Snmp, 2, 2000, 1, G, "g").Single
         Assert.Equal({3, 3}, {Fg.Association, Fg.Clients.Count})
         Assert.Equal(-60, Fg.Clients(0).SignaldBm)
+        ' Client "g" en mode repeteur (1.1.2.7 = 2) : role 7, libelle repeteur
+        Dim pg = Produits.Produit(G)
+        pg.Valeur(E & "1.1.1.2") = New SnmpSharpNet.Integer32(1)
+        pg.Valeur(E & "1.1.2.7") = New SnmpSharpNet.Integer32(2)
+        Try
+            Dim Prg = Lu(G)
+            Dim Rep = {Prg.GetFonctions(Snmp, 2, 2000, 1, G, "g").Single, Prg.GetElements(Snmp, 2, 2000, 1)(0).GetFonctions(Snmp, 2, 2000, 1, G, "g").Single}
+            Assert.Equal({"7 Répéteur", "7 Répéteur"}, Rep.Select(Function(f) f.Role & " " & f.LibelleRole))
+        Finally
+            pg.Valeur(E & "1.1.1.2") = New SnmpSharpNet.Integer32(2)
+            pg.Valeur(E & "1.1.2.7") = New SnmpSharpNet.Integer32(1)
+        End Try
     End Sub
 
     ' P10 : changement de SSID et de canal, relus puis remis

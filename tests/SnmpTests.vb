@@ -121,6 +121,20 @@ Public Class SnmpTests
         Assert.Equal(2, Lignes)
         Assert.Equal(E & "8.2.1.1.8.2", Cellules(8, 2).Oid)
         Assert.Equal("11", Cellules(8, 2).Valeur)
+
+        ' Le GET des cellules reste sans reponse a temps : echec, pas un succes
+        Dim Lente As New SnmpSharpNet.Oid(E & "7.9.1.5.2")
+        Produits.Produit(N).Lectures(Lente) = Function(Id, v)
+                                                  Threading.Thread.Sleep(600)
+                                                  Return v
+                                              End Function
+        Try
+            Assert.False(Snmp.GetQuickTable(N, E & "7.9.1", Tab, Lignes, 8, 300, 0))
+            Assert.False(Snmp.GetAssocTable(N, E & "7.9.1", Tab, Lignes, 8, 300, 0))
+            Assert.False(Snmp.GetOidTable(N, E & "7.9.1", Cellules, Lignes, 8, 300, 0))
+        Finally
+            Produits.Produit(N).Lectures.Remove(Lente)
+        End Try
     End Sub
 
     ' Index de ligne texte : la valeur "lan" de la colonne d'index devient l'instance 3.108.97.110
@@ -136,13 +150,16 @@ Public Class SnmpTests
         Assert.Equal({"3.108.97.110", "3.119.97.110"}, Par.Keys)
     End Sub
 
-    ' Statut d'erreur et instance absente : noSuchName en v1, noSuchInstance en v2c, mauvais type au SET
+    ' Statut d'erreur et instance ou objet absent : noSuchName en v1, noSuchInstance/noSuchObject en v2c, mauvais type au SET
     <Fact>
     Public Sub ErrorStatusAndMissingInstance()
         Assert.False(Snmp.GetSnmp(N, E & "2.1.1", 1, 2000, 1))
         Assert.Equal("Error in SNMP reply. Error 2 index 1", Snmp.Erreur.Description)
         Assert.False(Snmp.GetSnmp(N, E & "2.1.1", 2, 2000, 1))
         Assert.Equal("SNMP No-Such-Instance", Snmp.Erreur.Description)
+        Assert.False(Snmp.GetSnmp(N, E & "98.0", 2, 2000, 1))
+        Assert.Equal("SNMP No-Such-Object", Snmp.Erreur.Description)
+        Assert.Null(Snmp.GetMultipleSnmp(N, {E & "98.0", E & "3.0"}, 2, 2000, 1))
         Assert.Null(Snmp.GetMultipleSnmp(N, {E & "3.0", E & "3.1"}, 1, 2000, 1))
         Assert.False(Snmp.SetSnmp(N, New SnmpSharpNet.Vb(New SnmpSharpNet.Oid(E & "3.0"), New SnmpSharpNet.OctetString("50")), 2, 2000, 1))
         Assert.Equal("SNMP agent returned ErrorStatus 7 on index 1", Snmp.Erreur.Description)

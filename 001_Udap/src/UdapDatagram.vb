@@ -125,14 +125,15 @@ Public Class UdapDatagram
         Array.Copy(Buf, i, Buffer.SourceAdresse, 0, Buffer.SourceAdresse.Count)
         i = i + Buffer.SourceAdresse.Count
 
-        Buffer.SequenceNumber = BitConverter.ToUInt16(Buf, i)
+        ' The sequence number and type are big-endian, as GetBytes writes them.
+        Buffer.SequenceNumber = CUShort(Buf(i) * 256 + Buf(i + 1))
         i = i + Len(Buffer.SequenceNumber)
 
-        Buffer.Type = BitConverter.ToUInt16(Buf, i)
+        Buffer.Type = CUShort(Buf(i) * 256 + Buf(i + 1))
 
-        ' Bytes 0 and 1 are read as one big-endian number, e.g. 00 02 gives 2 (UDP). With the
-        ' destination broadcast byte set (01 02) the value is 258 and no case matches.
-        MHO(0) = Buffer.DestinationAdresse(0)
+        ' Byte 0 is the destination broadcast flag and byte 1 the type, so only byte 1 is read:
+        ' 00 02 and 01 02 both give 2 (UDP).
+        MHO(0) = 0
         MHO(1) = Buffer.DestinationAdresse(1)
 
         If BitConverter.IsLittleEndian Then
@@ -381,12 +382,11 @@ Public Class UdapDatagram
 
             Case AdrEncoding.Ethernet
 
-                ' Each colon-separated part goes through CByte, so it must be a number CByte
-                ' accepts in 0-255. A plain hex pair such as 1A is not.
+                ' Each colon-separated part is a hex pair such as 1A.
                 Dim separator As String() = Adresse.Split(New Char() {":"c})
                 ReDim prt(5)
                 For j = 0 To separator.Count - 1
-                    prt(j) = CByte(separator(j))
+                    prt(j) = Convert.ToByte(separator(j), 16)
                 Next
                 For j = 0 To 5
                     Buffer.SourceAdresse(i + j) = prt(j)

@@ -1345,7 +1345,7 @@ Public Class C_Produit
                                         UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.2.7", VersionSnmp, SnmpTimeOut, SnmpRetry)
                                         Dim nbClient As Integer = CInt((UnSnmp.Result(0).Value).ToString)
                                         If nbClient = 2 Then
-                                            unElementfonction.Role = 3
+                                            unElementfonction.Role = 7
                                         End If
                                     Case 8
                                         unElementfonction.Role = 2
@@ -1494,7 +1494,7 @@ Public Class C_Produit
                                         Dim Valeur As String
                                         Cpt = 0
                                         For i = 1 To LignesClients
-                                            If unElementFonction.BSSID = Tab2DClients(4, i).Replace("-", ":") Then
+                                            If unElementFonction.BSSID = Tab2DClients(4, i).Replace(" ", ":").Replace("-", ":") Then
                                                 Cpt = Cpt + 1
                                                 Dim unClient As New C_Association
                                                 unClient.Index = Cpt
@@ -2054,6 +2054,8 @@ Public Class C_Produit
         receivingThread.Abort()
 
         _s.Close()
+        ' Le récepteur a fini d'écrire la trame avant qu'on lise ses arguments
+        receivingThread.Join()
 
     End Sub
 
@@ -2062,10 +2064,14 @@ Public Class C_Produit
         Dim unMsg As New MyMsg(AddressOf MessageReceived)
         Dim DataReceive(0 To 1400) As Byte
 
-        Do
-            _s.Receive(DataReceive)
-            unMsg.Invoke(DataReceive)
-        Loop
+        ' Le socket fermé par StopReceive termine la boucle
+        Try
+            Do
+                _s.Receive(DataReceive)
+                unMsg.Invoke(DataReceive)
+            Loop
+        Catch
+        End Try
 
     End Sub
     Private Sub MessageReceived(ByVal DataReceive() As Byte)
@@ -2254,20 +2260,10 @@ Public Class C_Produit
 
                     End If
                 Else
-
-
+                    ' Sans sysHash reçu (découverte), le mot de passe ne part pas en clair : champ 14 vide
                     ReDim Preserve _Buffer(0 To idTraite + 1)
                     _Buffer(idTraite) = 14 : idTraite = idTraite + 1
-                    _Buffer(idTraite) = CByte(_password.Length) : idTraite = idTraite + 1
-                    If (_password.Length <> 0) Then
-
-                        ReDim Preserve _Buffer(0 To idTraite + _password.Length - 1)
-                        For i = 0 To _password.Length - 1
-                            _Buffer(idTraite) = _password(i) : idTraite = idTraite + 1
-                        Next
-
-
-                    End If
+                    _Buffer(idTraite) = &H0 : idTraite = idTraite + 1
                 End If
             Else
 

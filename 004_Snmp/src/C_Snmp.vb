@@ -580,13 +580,13 @@ Public Class C_Snmp
                             _erreur.Description = String.Format("Error in SNMP reply. Error {0} index {1}", v2.Pdu.ErrorStatus, v2.Pdu.ErrorIndex)
                         Else
                             _result = v2.Pdu.VbList
-                            ' For v2c a missing instance comes back as a value, not as an error
-                            ' status, so the text of the first value is checked.
-                            If _result(0).Value.ToString <> "SNMP No-Such-Instance" Then
+                            ' For v2c a missing instance or object comes back as a value, not as an
+                            ' error status, so the text of the first value is checked.
+                            If _result(0).Value.ToString <> "SNMP No-Such-Instance" AndAlso _result(0).Value.ToString <> "SNMP No-Such-Object" Then
                                 ResultOid = True
                             Else
                                 _erreur.Status = True
-                                _erreur.Description = "SNMP No-Such-Instance"
+                                _erreur.Description = _result(0).Value.ToString
                             End If
                         End If
                     Else
@@ -657,7 +657,13 @@ Public Class C_Snmp
                     Else
                         If (v3Packet.ScopedPdu.ErrorStatus = 0) Then
                             _result = v3Packet.ScopedPdu.VbList
-                            ResultOid = True
+                            ' As in v2c, a missing instance or object comes back as a value.
+                            If _result(0).Value.ToString <> "SNMP No-Such-Instance" AndAlso _result(0).Value.ToString <> "SNMP No-Such-Object" Then
+                                ResultOid = True
+                            Else
+                                _erreur.Status = True
+                                _erreur.Description = _result(0).Value.ToString
+                            End If
                         Else
                             _erreur.Status = True
                             _erreur.Description = String.Format("SNMPError: {0} ({1}): {2}", SnmpError.ErrorMessage(v3Packet.ScopedPdu.ErrorStatus), v3Packet.ScopedPdu.ErrorStatus, v3Packet.ScopedPdu.ErrorIndex)
@@ -732,13 +738,13 @@ Public Class C_Snmp
                             Return Nothing
                         Else
                             _result = v2.Pdu.VbList
-                            ' Only the first varbind is checked for a missing instance. Later ones
-                            ' can still carry that value.
-                            If _result(0).Value.ToString <> "SNMP No-Such-Instance" Then
+                            ' Only the first varbind is checked for a missing instance or object.
+                            ' Later ones can still carry that value.
+                            If _result(0).Value.ToString <> "SNMP No-Such-Instance" AndAlso _result(0).Value.ToString <> "SNMP No-Such-Object" Then
                                 Return _result
                             Else
                                 _erreur.Status = True
-                                _erreur.Description = "SNMP No-Such-Instance"
+                                _erreur.Description = _result(0).Value.ToString
                                 Return Nothing
                             End If
                         End If
@@ -801,7 +807,14 @@ Public Class C_Snmp
                     Else
                         If (v3Packet.ScopedPdu.ErrorStatus = 0) Then
                             _result = v3Packet.ScopedPdu.VbList
-                            Return _result
+                            ' As in v2c, only the first varbind is checked for a missing instance or object.
+                            If _result(0).Value.ToString <> "SNMP No-Such-Instance" AndAlso _result(0).Value.ToString <> "SNMP No-Such-Object" Then
+                                Return _result
+                            Else
+                                _erreur.Status = True
+                                _erreur.Description = _result(0).Value.ToString
+                                Return Nothing
+                            End If
                         Else
                             _erreur.Status = True
                             _erreur.Description = String.Format("SNMPError: {0} ({1}): {2}", SnmpError.ErrorMessage(v3Packet.ScopedPdu.ErrorStatus), v3Packet.ScopedPdu.ErrorStatus, v3Packet.ScopedPdu.ErrorIndex)
@@ -1320,8 +1333,8 @@ Public Class C_Snmp
                     Next
                 Next
 
-                ' If this Get returns Nothing, TabRes is left as passed in and the function still
-                ' returns True.
+                ' If this Get returns Nothing, TabRes is left as passed in and the function returns
+                ' False.
                 Oid1d = snmpNext.Get(SnmpVersion.Ver2, tabResStr)
 
 
@@ -1340,6 +1353,8 @@ Public Class C_Snmp
                             col = 1
                         End If
                     Next
+                Else
+                    bResulat = False
                 End If
             End If
         End If
@@ -1410,6 +1425,8 @@ Public Class C_Snmp
                             col = 1
                         End If
                     Next
+                Else
+                    bResulat = False
                 End If
             End If
         End If
@@ -1477,6 +1494,8 @@ Public Class C_Snmp
                             col = 1
                         End If
                     Next
+                Else
+                    bResulat = False
                 End If
             End If
         End If
@@ -1627,11 +1646,12 @@ Public Class C_Snmp
         End Try
 
         If Me.GetSnmp(Host, OID_TRANSFERT_SESSION, VersionSnmp, Timeout, Retry) Then
-            Me.GetSnmp(Host, OID_TRANSFERT_SIZE, VersionSnmp, Timeout, Retry) 'Recupère la taille max du bloc pouvant être transféré
-            ' The size the device reports replaces the BlockSize property value for this transfer
-            ' only. The text is converted to Integer implicitly, and the property itself is not
-            ' changed.
-            BlockSize = Me._result(0).Value.ToString
+            If Me.GetSnmp(Host, OID_TRANSFERT_SIZE, VersionSnmp, Timeout, Retry) Then 'Recupère la taille max du bloc pouvant être transféré
+                ' The size the device reports replaces the BlockSize property value for this transfer
+                ' only; when it cannot be read, the property value is used. The text is converted to
+                ' Integer implicitly, and the property itself is not changed.
+                BlockSize = Me._result(0).Value.ToString
+            End If
             oidValue = New Vb(New Oid(OID_TRANSFERT_ACTION), New SnmpSharpNet.Integer32(TRANSFERT_ACTION.Upload))
             SetSnmp(Host, oidValue, VersionSnmp, Timeout, Retry)
             oidValue = New Vb(New Oid(OID_TRANSFERT_TYPE), New SnmpSharpNet.Integer32(TRANSFERT_TYPE.Config))
@@ -1755,8 +1775,9 @@ Public Class C_Snmp
         End Try
 
         If Me.GetSnmp(Host, OID_TRANSFERT_SESSION, VersionSnmp, Timeout, Retry) Then
-            Me.GetSnmp(Host, OID_TRANSFERT_SIZE, VersionSnmp, Timeout, Retry) 'Recupère la taille max du bloc pouvant être transféré
-            BlockSize = Me._result(0).Value.ToString
+            If Me.GetSnmp(Host, OID_TRANSFERT_SIZE, VersionSnmp, Timeout, Retry) Then 'Recupère la taille max du bloc pouvant être transféré
+                BlockSize = Me._result(0).Value.ToString
+            End If
             oidValue = New Vb(New Oid(OID_TRANSFERT_ACTION), New SnmpSharpNet.Integer32(TRANSFERT_ACTION.Upload))
             SetSnmp(Host, oidValue, VersionSnmp, Timeout, Retry)
             oidValue = New Vb(New Oid(OID_TRANSFERT_TYPE), New SnmpSharpNet.Integer32(TRANSFERT_TYPE.Config))
@@ -1854,8 +1875,9 @@ Public Class C_Snmp
         ' raising TransferFailed.
         Try
             If Me.GetSnmp(Host, OID_TRANSFERT_SESSION, VersionSnmp, Timeout, Retry) Then
-                Me.GetSnmp(Host, OID_TRANSFERT_SIZE, VersionSnmp, Timeout, Retry) 'Recupère la taille max du bloc pouvant être transféré
-                BlockSize = Me._result(0).Value.ToString
+                If Me.GetSnmp(Host, OID_TRANSFERT_SIZE, VersionSnmp, Timeout, Retry) Then 'Recupère la taille max du bloc pouvant être transféré
+                    BlockSize = Me._result(0).Value.ToString
+                End If
 
                 oidValue = New Vb(New Oid(OID_TRANSFERT_ACTION), New SnmpSharpNet.Integer32(TRANSFERT_ACTION.Download))
                 ' Of the setup writes, only the action is checked. A refusal here ends the
