@@ -14,7 +14,7 @@ Public Class AldaViaMemoireTests
         Return p
     End Function
 
-    ' D4 : Clone d'un produit rempli en memoire, graphe separe
+    ' D4 : Clone d'un produit rempli en memoire, graphe separe ; libelle d'un produit sans description
     <Fact>
     Public Sub ClonerProduit()
         Dim p = ProduitRempli("024700000001")
@@ -24,6 +24,7 @@ Public Class AldaViaMemoireTests
         Assert.Equal("radio0", c.Elements(0).Name)
         Assert.Equal("Atelier", c.Elements(0).Fonctions(0).SSID)
         Assert.Equal("127.0.0.2", c.Reseaux(0).AdresseIP)
+        Assert.Equal("[127.0.0.2] ", c.ToString())
         c.Elements(0).Fonctions(0).SSID = "Autre"
         Assert.Equal("Atelier", p.Elements(0).Fonctions(0).SSID)
     End Sub

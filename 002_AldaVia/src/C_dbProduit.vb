@@ -822,7 +822,7 @@ Public Class C_dbProduit
         unBuild.Append("[")
         unBuild.Append(_ipAddress)
         unBuild.Append("] ")
-        unBuild.Append(_description.Trim())
+        unBuild.Append(_description?.Trim())
         Return unBuild.ToString
     End Function
 
