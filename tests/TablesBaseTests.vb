@@ -280,6 +280,8 @@ Public Class TablesBaseTests
         Assert.True(p.Delete(121))
         Assert.False(p.Existe())
         Assert.False(p.Charge(121))
+        Assert.True(New C_dbPreftrace().Sauve(122))
+        Assert.True(p.Delete(122))
     End Sub
 
     ' D19 : reglages d'alarme, par groupe et par categorie
