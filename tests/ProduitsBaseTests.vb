@@ -421,7 +421,8 @@ Public Class ProduitsBaseTests
     End Sub
 
     ' D8 : signal lu sur le stand-in, fonction par fonction (GetSignal, GetQuickSignal) puis pour la liste
-    ' d'un produit (GetQuickSignal, GetQuickSignalAsync) ; QuickUpdate ecrit les valeurs lues dans la base
+    ' d'un produit (GetQuickSignal, GetQuickSignalAsync) ; QuickUpdate ecrit les valeurs lues dans la base,
+    ' colonnes NULL comprises
     <Fact>
     Public Sub SignalDesFonctions()
         Try
@@ -447,6 +448,9 @@ Public Class ProduitsBaseTests
                 Assert.Equal(Cas.Item5, Lu(p.Fonctions.Last()))
                 Assert.True(p.Fonctions.Charge(Cas.Item1))
                 p.Fonctions.GetQuickSignalAsync(Snmp, 2, 2000, 1, Cas.Item2, Cas.Item3, p)
+                Dim Nul As New SqlClient.SqlCommand("UPDATE Fonctions SET BSSID = NULL, Association = NULL WHERE ProduitID = @ProduitID", MaBaseSQL.Connection)
+                Nul.Parameters.AddWithValue("@ProduitID", Cas.Item1)
+                Assert.True(MaBaseSQL.ExecuteNonQuery(Nul))
                 Call New C_dbFonctions().QuickUpdate(New C_dbProduits From {p}, 10000, 0)
                 Dim Relue As New C_dbFonctions
                 Assert.True(Relue.Charge(Cas.Item1))

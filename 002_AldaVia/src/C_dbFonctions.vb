@@ -315,14 +315,14 @@ Public Class C_dbFonctions
                             If dbFonction.StateConnected <> CType(IIf(Convert.IsDBNull(myRow("Connected")), False, myRow("Connected")), Boolean) Then
                                 myRow("Connected") = dbFonction.StateConnected
                             End If
-                            If dbFonction.BSSID <> CType(myRow("BSSID"), String) Then myRow("BSSID") = dbFonction.BSSID
-                            If dbFonction.Association <> CType(myRow("Association"), Integer) Then myRow("Association") = dbFonction.Association
-                            If dbFonction.SSID <> CType(myRow("SSID"), String) Then myRow("SSID") = dbFonction.SSID
-                            If dbFonction.Canal <> CType(myRow("Canal"), Integer) Then myRow("Canal") = dbFonction.Canal
-                            If dbFonction.Securite <> CType(myRow("Securite"), Integer) Then myRow("Securite") = dbFonction.Securite
+                            If dbFonction.BSSID <> CType(IIf(Convert.IsDBNull(myRow("BSSID")), String.Empty, myRow("BSSID")), String) Then myRow("BSSID") = dbFonction.BSSID
+                            If dbFonction.Association <> CType(IIf(Convert.IsDBNull(myRow("Association")), 0, myRow("Association")), Integer) Then myRow("Association") = dbFonction.Association
+                            If dbFonction.SSID <> CType(IIf(Convert.IsDBNull(myRow("SSID")), String.Empty, myRow("SSID")), String) Then myRow("SSID") = dbFonction.SSID
+                            If dbFonction.Canal <> CType(IIf(Convert.IsDBNull(myRow("Canal")), 0, myRow("Canal")), Integer) Then myRow("Canal") = dbFonction.Canal
+                            If dbFonction.Securite <> CType(IIf(Convert.IsDBNull(myRow("Securite")), 0, myRow("Securite")), Integer) Then myRow("Securite") = dbFonction.Securite
                             If dbFonction.StateConnected Then
-                                If dbFonction.SignaldBm <> CType(myRow("SignaldBm"), Integer) Then myRow("SignaldBm") = dbFonction.SignaldBm
-                                If dbFonction.SignalPrct <> CType(myRow("SignalPrct"), Integer) Then myRow("SignalPrct") = dbFonction.SignalPrct
+                                If dbFonction.SignaldBm <> CType(IIf(Convert.IsDBNull(myRow("SignaldBm")), 0, myRow("SignaldBm")), Integer) Then myRow("SignaldBm") = dbFonction.SignaldBm
+                                If dbFonction.SignalPrct <> CType(IIf(Convert.IsDBNull(myRow("SignalPrct")), 0, myRow("SignalPrct")), Integer) Then myRow("SignalPrct") = dbFonction.SignalPrct
                             Else
                                 myRow("SignaldBm") = -100
                                 myRow("SignalPrct") = 0
@@ -984,8 +984,8 @@ Public Class C_dbFonctions
     End Function
     ''' <summary>
     ''' Same change-only write-back as QuickUpdate, but taken from this collection and limited
-    ''' to link and signal fields. Fill adds to whatever DsFonctions already holds. Nothing is
-    ''' caught, so a DBNull in a compared column throws to the caller.
+    ''' to link and signal fields. Fill adds to whatever DsFonctions already holds. A NULL column
+    ''' compares as the value _Charge gives it. Nothing is caught, so errors throw to the caller.
     ''' </summary>
     Private Function _QuickUpdate(Cmd As SqlCommand) As Boolean
 
@@ -999,11 +999,11 @@ Public Class C_dbFonctions
             row = DsFonctions.Tables("Fonctions").Select("UniqueID='" & dbFonction.UniqueID & "'")
             If row.Length > 0 Then
                 myRow = row(0)
-                If dbFonction.BSSID <> CType(myRow("BSSID"), String) Then myRow("BSSID") = dbFonction.BSSID
-                If dbFonction.Association <> CType(myRow("Association"), Integer) Then myRow("Association") = dbFonction.Association
-                If dbFonction.SignaldBm <> CType(myRow("SignaldBm"), Integer) Then myRow("SignaldBm") = dbFonction.SignaldBm
-                If dbFonction.SignalPrct <> CType(myRow("SignalPrct"), Integer) Then myRow("SignalPrct") = dbFonction.SignalPrct
-                If dbFonction.StateConnected <> CType(myRow("Connected"), Boolean) Then myRow("Connected") = dbFonction.StateConnected
+                If dbFonction.BSSID <> CType(IIf(Convert.IsDBNull(myRow("BSSID")), String.Empty, myRow("BSSID")), String) Then myRow("BSSID") = dbFonction.BSSID
+                If dbFonction.Association <> CType(IIf(Convert.IsDBNull(myRow("Association")), 0, myRow("Association")), Integer) Then myRow("Association") = dbFonction.Association
+                If dbFonction.SignaldBm <> CType(IIf(Convert.IsDBNull(myRow("SignaldBm")), 0, myRow("SignaldBm")), Integer) Then myRow("SignaldBm") = dbFonction.SignaldBm
+                If dbFonction.SignalPrct <> CType(IIf(Convert.IsDBNull(myRow("SignalPrct")), 0, myRow("SignalPrct")), Integer) Then myRow("SignalPrct") = dbFonction.SignalPrct
+                If dbFonction.StateConnected <> CType(IIf(Convert.IsDBNull(myRow("Connected")), False, myRow("Connected")), Boolean) Then myRow("Connected") = dbFonction.StateConnected
             End If
         Next
 
