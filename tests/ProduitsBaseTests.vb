@@ -421,8 +421,8 @@ Public Class ProduitsBaseTests
     End Sub
 
     ' D8 : signal lu sur le stand-in, fonction par fonction (GetSignal, GetQuickSignal) puis pour la liste
-    ' d'un produit (GetQuickSignal, GetQuickSignalAsync) ; QuickUpdate ecrit les valeurs lues dans la base,
-    ' colonnes NULL comprises
+    ' d'un produit (GetQuickSignal sans socket laisse ouvert, GetQuickSignalAsync) ; QuickUpdate ecrit les
+    ' valeurs lues dans la base, colonnes NULL comprises
     <Fact>
     Public Sub SignalDesFonctions()
         Try
@@ -444,7 +444,11 @@ Public Class ProduitsBaseTests
                 Assert.Equal(Cas.Item5, Lu(Client))
 
                 Assert.True(p.Fonctions.Charge(Cas.Item1))
-                p.Fonctions.GetQuickSignal(Snmp, 2, 2000, 1, Cas.Item2, Cas.Item3, p)
+                Dim Fd = IO.Directory.GetFileSystemEntries("/proc/self/fd").Length
+                For i = 1 To 20
+                    p.Fonctions.GetQuickSignal(Snmp, 2, 2000, 1, Cas.Item2, Cas.Item3, p)
+                Next
+                Assert.InRange(IO.Directory.GetFileSystemEntries("/proc/self/fd").Length - Fd, -100, 5)
                 Assert.Equal(Cas.Item5, Lu(p.Fonctions.Last()))
                 Assert.True(p.Fonctions.Charge(Cas.Item1))
                 p.Fonctions.GetQuickSignalAsync(Snmp, 2, 2000, 1, Cas.Item2, Cas.Item3, p)

@@ -509,7 +509,7 @@ Public Class C_dbFonctions
                                    dbProduit As C_dbProduit) As Integer
         Dim Comunity As SnmpSharpNet.OctetString
         Dim AgentParam As SnmpSharpNet.AgentParameters
-        Dim target As SnmpSharpNet.UdpTarget
+        Dim target As SnmpSharpNet.UdpTarget = Nothing
         Dim Reponse As SnmpSharpNet.VbCollection
         Dim Erreur As New AllanorErreur.C_Erreur
         Dim InOctets As SnmpSharpNet.Pdu
@@ -663,6 +663,8 @@ Public Class C_dbFonctions
             End If
 
         Catch ex As Exception
+        Finally
+            If target IsNot Nothing Then target.Close()
         End Try
 
     End Function
