@@ -1308,6 +1308,8 @@ Public Class C_dbFonction
 
         Catch
 
+        Finally
+            Target.Close()
         End Try
 
 
