@@ -769,9 +769,6 @@ Public Class C_dbFonctions
         ' parsed. Every other outcome leaves it True.
         _Erreur.Status = True
         _Erreur.Description = ""
-        ' The lock is released before any parsing, so QuickUpdate stops waiting even when the
-        ' reply is an error or parsing throws.
-        _lock = False
         Try
             Select Case result
                 ' If result is AsyncSuccess then there is a packet to process
@@ -881,6 +878,9 @@ Public Class C_dbFonctions
         Catch ex As Exception
             Console.WriteLine(_Erreur.Description)
         End Try
+        ' The lock is released on every outcome, but only once the reply is parsed, so QuickUpdate
+        ' neither waits in vain nor writes half-updated values.
+        _lock = False
 
     End Sub
 
