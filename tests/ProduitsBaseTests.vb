@@ -80,7 +80,7 @@ Public Class ProduitsBaseTests
         End Try
     End Sub
 
-    ' D4 : une ligne de produit sans dates (colonnes NULL) se charge
+    ' D4 : une ligne de produit sans dates (colonnes NULL) se charge, se sauve et passe par QuickUpdate
     <Fact>
     Public Sub ProduitSansDates()
         Try
@@ -93,6 +93,14 @@ Public Class ProduitsBaseTests
             Dim p As New C_dbProduit
             Assert.True(p.Charge("0A0000000009"))
             Assert.Equal(Date.MinValue, p.DateLastDetected)
+            p.Description = "Hall"
+            Assert.True(p.Sauve())
+            Dim l As New C_dbProduits
+            Assert.True(l.QuickCharge())
+            l.Find(Function(x) x.UniqueID = "0A0000000009").Description = "Quai"
+            l.QuickUpdate()
+            Assert.True(p.Charge())
+            Assert.Equal(("Quai", Date.MinValue), (p.Description, p.DateDecouverte))
         Finally
             Efface("0A0000000009")
         End Try

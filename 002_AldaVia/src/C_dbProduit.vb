@@ -1136,8 +1136,8 @@ Public Class C_dbProduit
     ''' <summary>
     ''' The SqlDbType and size given to each new SqlParameter are never applied, because only its
     ''' ParameterName reaches AddWithValue, which infers the type from the .NET value. Strings go as
-    ''' nvarchar, Booleans as bit, Dates as datetime. The parameter names here must cover every
-    ''' placeholder of both the INSERT and the UPDATE.
+    ''' nvarchar, Booleans as bit, Dates as datetime or NULL when Nothing. The parameter names here
+    ''' must cover every placeholder of both the INSERT and the UPDATE.
     ''' </summary>
     Private Sub _MajParametres(ByVal Cmd As SqlClient.SqlCommand)
         Cmd.Parameters.AddWithValue(New SqlClient.SqlParameter("@UniqueID", SqlDbType.NVarChar, 50).ParameterName, _uniqueID)
@@ -1160,8 +1160,8 @@ Public Class C_dbProduit
         Cmd.Parameters.AddWithValue(New SqlClient.SqlParameter("@CanSnmp", SqlDbType.Bit).ParameterName, _canSnmp)
         Cmd.Parameters.AddWithValue(New SqlClient.SqlParameter("@bDetected", SqlDbType.Bit).ParameterName, _bDetected)
         Cmd.Parameters.AddWithValue(New SqlClient.SqlParameter("@bNew", SqlDbType.Bit).ParameterName, _bNew)
-        Cmd.Parameters.AddWithValue(New SqlClient.SqlParameter("@DateDetected", SqlDbType.DateTime).ParameterName, _dateDetected)
-        Cmd.Parameters.AddWithValue(New SqlClient.SqlParameter("@DateDecouverte", SqlDbType.DateTime).ParameterName, _dateDecouverte)
+        Cmd.Parameters.AddWithValue(New SqlClient.SqlParameter("@DateDetected", SqlDbType.DateTime).ParameterName, If(_dateDetected = Nothing, DBNull.Value, CObj(_dateDetected)))
+        Cmd.Parameters.AddWithValue(New SqlClient.SqlParameter("@DateDecouverte", SqlDbType.DateTime).ParameterName, If(_dateDecouverte = Nothing, DBNull.Value, CObj(_dateDecouverte)))
         Cmd.Parameters.AddWithValue(New SqlClient.SqlParameter("@bProblem", SqlDbType.Bit).ParameterName, _bProblem)
         Cmd.Parameters.AddWithValue(New SqlClient.SqlParameter("@bIpConflit", SqlDbType.Bit).ParameterName, _bIpConflit)
         Cmd.Parameters.AddWithValue(New SqlClient.SqlParameter("@Groupe", SqlDbType.Int).ParameterName, _groupeID)

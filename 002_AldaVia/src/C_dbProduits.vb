@@ -90,7 +90,8 @@ Public Class C_dbProduits
                 row = DsProduits.Tables.Item("Produits").Select("UniqueID='" & Prod.UniqueID & "'")
                 If row.Length > 0 Then
                     myRow = row(0)
-                    ' Met à jour les valeurs qui diffèrent, colonnes de l'UPDATE de C_dbProduit
+                    ' Met à jour les valeurs qui diffèrent, colonnes de l'UPDATE de C_dbProduit ; une date
+                    ' à Nothing (NULL à la lecture) laisse la colonne telle quelle
                     If Not myRow("Serial").Equals(Prod.Serial) Then myRow("Serial") = Prod.Serial
                     If Not myRow("MacAddress").Equals(Prod.MacAddress) Then myRow("MacAddress") = Prod.MacAddress
                     If Not myRow("IpAddress").Equals(Prod.IpAddress) Then myRow("IpAddress") = Prod.IpAddress
@@ -109,9 +110,9 @@ Public Class C_dbProduits
                     If Not myRow("Gamme").Equals(Prod.Gamme) Then myRow("Gamme") = Prod.Gamme
                     If Not myRow("Description").Equals(Prod.Description) Then myRow("Description") = Prod.Description
                     If Not myRow("bDetected").Equals(Prod.Detected) Then myRow("bDetected") = Prod.Detected
-                    If Not myRow("DateDetected").Equals(Prod.DateLastDetected) Then myRow("DateDetected") = Prod.DateLastDetected
+                    If Prod.DateLastDetected <> Nothing AndAlso Not myRow("DateDetected").Equals(Prod.DateLastDetected) Then myRow("DateDetected") = Prod.DateLastDetected
                     If Not myRow("bNew").Equals(Prod.bNew) Then myRow("bNew") = Prod.bNew
-                    If Not myRow("DateDecouverte").Equals(Prod.DateDecouverte) Then myRow("DateDecouverte") = Prod.DateDecouverte
+                    If Prod.DateDecouverte <> Nothing AndAlso Not myRow("DateDecouverte").Equals(Prod.DateDecouverte) Then myRow("DateDecouverte") = Prod.DateDecouverte
                     If Not myRow("bProblem").Equals(Prod.bProblem) Then myRow("bProblem") = Prod.bProblem
                     If Not myRow("bIpConflit").Equals(Prod.bIpConflit) Then myRow("bIpConflit") = Prod.bIpConflit
                     If Not myRow("Groupe").Equals(Prod.GroupeID) Then myRow("Groupe") = Prod.GroupeID
