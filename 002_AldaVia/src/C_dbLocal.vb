@@ -254,8 +254,9 @@ Public Class C_dbLocal
             command.CommandType = CommandType.StoredProcedure
             command.CommandText = storedProcedureName
             If Parameters IsNot Nothing Then
+                ' Each parameter already belongs to the caller's collection, so a copy is added.
                 For Each p As SqlParameter In Parameters
-                    command.Parameters.Add(p)
+                    command.Parameters.Add(CType(p, System.ICloneable).Clone())
                 Next
             End If
             ' With CloseConnection, closing the reader also closes _Connection, so the next
