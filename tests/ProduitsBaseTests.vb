@@ -131,6 +131,7 @@ Public Class ProduitsBaseTests
                 Next
                 Assert.False(a.Lock)
                 Assert.Equal({"True", Cas.Item4, Cas.Item5}, {a.CanSnmp.ToString, a.FirmwareId, If(a.HashLu, "")})
+                Assert.Equal(Cas.Item4, CType(a.Clone(), C_dbProduit).FirmwareId)
             Next
 
             Dim Autre = Nouveau("0A0000000003", G, "g", False)
