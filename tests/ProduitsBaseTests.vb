@@ -80,7 +80,7 @@ Public Class ProduitsBaseTests
         End Try
     End Sub
 
-    ' D4 : une ligne de produit sans dates (colonnes NULL) se charge
+    ' D4 : une ligne de produit sans dates (colonnes NULL) se charge, se sauve et passe par QuickUpdate
     <Fact>
     Public Sub ProduitSansDates()
         Try
@@ -93,6 +93,14 @@ Public Class ProduitsBaseTests
             Dim p As New C_dbProduit
             Assert.True(p.Charge("0A0000000009"))
             Assert.Equal(Date.MinValue, p.DateLastDetected)
+            p.Description = "Hall"
+            Assert.True(p.Sauve())
+            Dim l As New C_dbProduits
+            Assert.True(l.QuickCharge())
+            l.Find(Function(x) x.UniqueID = "0A0000000009").Description = "Quai"
+            l.QuickUpdate()
+            Assert.True(p.Charge())
+            Assert.Equal(("Quai", Date.MinValue), (p.Description, p.DateDecouverte))
         Finally
             Efface("0A0000000009")
         End Try
@@ -123,6 +131,7 @@ Public Class ProduitsBaseTests
                 Next
                 Assert.False(a.Lock)
                 Assert.Equal({"True", Cas.Item4, Cas.Item5}, {a.CanSnmp.ToString, a.FirmwareId, If(a.HashLu, "")})
+                Assert.Equal(Cas.Item4, CType(a.Clone(), C_dbProduit).FirmwareId)
             Next
 
             Dim Autre = Nouveau("0A0000000003", G, "g", False)
@@ -421,7 +430,8 @@ Public Class ProduitsBaseTests
     End Sub
 
     ' D8 : signal lu sur le stand-in, fonction par fonction (GetSignal, GetQuickSignal) puis pour la liste
-    ' d'un produit (GetQuickSignal, GetQuickSignalAsync) ; QuickUpdate ecrit les valeurs lues dans la base
+    ' d'un produit (GetQuickSignal sans socket laisse ouvert, GetQuickSignalAsync) ; QuickUpdate ecrit les
+    ' valeurs lues dans la base, colonnes NULL comprises
     <Fact>
     Public Sub SignalDesFonctions()
         Try
@@ -443,10 +453,17 @@ Public Class ProduitsBaseTests
                 Assert.Equal(Cas.Item5, Lu(Client))
 
                 Assert.True(p.Fonctions.Charge(Cas.Item1))
-                p.Fonctions.GetQuickSignal(Snmp, 2, 2000, 1, Cas.Item2, Cas.Item3, p)
+                Dim Fd = IO.Directory.GetFileSystemEntries("/proc/self/fd").Length
+                For i = 1 To 20
+                    p.Fonctions.GetQuickSignal(Snmp, 2, 2000, 1, Cas.Item2, Cas.Item3, p)
+                Next
+                Assert.InRange(IO.Directory.GetFileSystemEntries("/proc/self/fd").Length - Fd, -100, 5)
                 Assert.Equal(Cas.Item5, Lu(p.Fonctions.Last()))
                 Assert.True(p.Fonctions.Charge(Cas.Item1))
                 p.Fonctions.GetQuickSignalAsync(Snmp, 2, 2000, 1, Cas.Item2, Cas.Item3, p)
+                Dim Nul As New SqlClient.SqlCommand("UPDATE Fonctions SET BSSID = NULL, Association = NULL WHERE ProduitID = @ProduitID", MaBaseSQL.Connection)
+                Nul.Parameters.AddWithValue("@ProduitID", Cas.Item1)
+                Assert.True(MaBaseSQL.ExecuteNonQuery(Nul))
                 Call New C_dbFonctions().QuickUpdate(New C_dbProduits From {p}, 10000, 0)
                 Dim Relue As New C_dbFonctions
                 Assert.True(Relue.Charge(Cas.Item1))
