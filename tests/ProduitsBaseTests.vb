@@ -298,6 +298,7 @@ Public Class ProduitsBaseTests
             Assert.Equal({"eth0"}, Liste.Select(Function(e) e.Name))
             Using Cn As New SqlClient.SqlConnection(MaConnectionString)
                 Cn.Open()
+                Assert.False(Liste.Charge("0A0000000039", Cn))
                 Assert.True(Liste.Charge("0A0000000031", Cn))
             End Using
             Liste(2).Name = "eth1"
@@ -347,6 +348,13 @@ Public Class ProduitsBaseTests
             Vue.Country = "FR"
             Assert.True(Vue.Sauve(e.UniqueID))
 
+            ' Sur la connexion de l'appelant, un produit sans element ne la laisse pas occupee
+            Using Cn As New SqlClient.SqlConnection(MaConnectionString)
+                Cn.Open()
+                Assert.Equal({False, True}, {Radios.Charge("0A0000000049", Cn), Radios.Charge("0A0000000041", Cn)})
+                Assert.Equal({False, True}, {Cellules.Charge("0A0000000049", Cn), Cellules.Charge("0A0000000041", Cn)})
+                Assert.Equal({False, True}, {Vues.Charge("0A0000000049", Cn), Vues.Charge("0A0000000041", Cn)})
+            End Using
             Assert.True(e.Charge())
             Assert.Equal({"11", "3", "17", "FR", "Interface 1"}, {e.Canal.ToString, e.Mode.ToString, e.PowerDBM.ToString, e.Country, e.Libelle})
             Assert.False(New C_dbElementRadio().Charge(e.UniqueID + 100))

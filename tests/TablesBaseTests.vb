@@ -78,6 +78,7 @@ Public Class TablesBaseTests
         Assert.True(l.Delete(4711, 2))
         Using Cn As New SqlClient.SqlConnection(MaConnectionString)
             Cn.Open()
+            Assert.False(l.Charge("4719", Cn))
             Assert.True(l.Charge("4711", Cn))
         End Using
         Assert.Equal({1, 3}, l.Select(Function(x) x.Index).OrderBy(Function(x) x))

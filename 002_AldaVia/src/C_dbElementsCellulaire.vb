@@ -368,14 +368,15 @@ Partial Public Class C_dbElementsCellulaire
     Private Function _Charge(Cmd As SqlCommand) As Boolean
 
         Dim bRetour As Boolean = False
+        Dim dr As SqlDataReader = Nothing
         ' The update flag is reset to False at the start of every load, whatever the load's
         ' outcome.
         _bUpdateTable = False
-        ' Every exception is swallowed here and False is returned. Rows added before a failing row
-        ' stay in the list, so the list can be partly filled.
+        ' An exception is recorded in MaBaseSQL.Erreur and False is returned. Rows added before a
+        ' failing row stay in the list, so the list can be partly filled.
         Try
             ' Lecture de la donnée.
-            Dim dr As SqlDataReader = MaBaseSQL.GetDataReader(Cmd, CommandBehavior.Default)
+            dr = MaBaseSQL.GetDataReader(Cmd, CommandBehavior.Default)
 
             ' The reader is used only when it exists and the shared error status is not set.
             ' Otherwise the list stays empty.
@@ -407,8 +408,6 @@ Partial Public Class C_dbElementsCellulaire
 
                     End While
 
-                    ' Fermeture de la session sqdr. 
-                    dr.Close()
                     ' True is returned only when at least one row was read. A query that succeeds
                     ' but matches no rows returns False, the same as an error.
                     bRetour = True
@@ -418,8 +417,17 @@ Partial Public Class C_dbElementsCellulaire
 
         Catch sqlErr As SqlException
             ' Risque enr eur sur insert.
+            MaBaseSQL.Erreur.Status = True
+            MaBaseSQL.Erreur.Description = sqlErr.Message
+            MaBaseSQL.Erreur.Source = sqlErr.Source
         Catch ex As Exception
             ' Erreur de connection à SQL.
+            MaBaseSQL.Erreur.Status = True
+            MaBaseSQL.Erreur.Description = ex.Message
+            MaBaseSQL.Erreur.Source = ex.Source
+        Finally
+            ' Fermeture de la session sqdr.
+            If dr IsNot Nothing Then dr.Close()
         End Try
 
         Return bRetour

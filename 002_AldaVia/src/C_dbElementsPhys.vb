@@ -91,11 +91,11 @@ Partial Public Class C_dbElementsPhys
 
     ''' <summary>
     ''' Fills the list from the command's rows. It returns True only when at least one row was read.
-    ''' An empty result or any swallowed error returns False, and the list keeps whatever rows were
-    ''' added before the error.
+    ''' An empty result or an error returns False, an exception is recorded in MaBaseSQL.Erreur, and
+    ''' the list keeps whatever rows were added before the error.
     ''' </summary>
     Private Function _Charge(ByVal Cmd As SqlCommand) As Boolean
-        Dim SqlReader As SqlDataReader
+        Dim SqlReader As SqlDataReader = Nothing
         Dim bRetour As Boolean = False
 
         ' Reset on every load, so UpdateTable describes only the most recent load.
@@ -144,13 +144,20 @@ Partial Public Class C_dbElementsPhys
                             Elt.Fonctions.Charge(Elt.UniqueID)
                             Me.Add(Elt)
                         End While
-                        SqlReader.Close()
                         bRetour = True
                     End If
                 End If
             End If
         Catch ex As SqlException
+            DalGlobal.MaBaseSQL.Erreur.Status = True
+            DalGlobal.MaBaseSQL.Erreur.Description = ex.Message
+            DalGlobal.MaBaseSQL.Erreur.Source = ex.Source
         Catch ex As Exception
+            DalGlobal.MaBaseSQL.Erreur.Status = True
+            DalGlobal.MaBaseSQL.Erreur.Description = ex.Message
+            DalGlobal.MaBaseSQL.Erreur.Source = ex.Source
+        Finally
+            If SqlReader IsNot Nothing Then SqlReader.Close()
         End Try
         Return bRetour
     End Function

@@ -283,13 +283,13 @@ Public Class C_dbElementsRadio
 
     ''' <summary>
     ''' Fills the list from the command's result and returns True only when at least one row was
-    ''' read. An empty result also returns False, so callers cannot tell "no rows" from a failed
-    ''' query. Exceptions are swallowed, and a failure partway through leaves the rows read so
-    ''' far in the list.
+    ''' read. An empty result also returns False, so only MaBaseSQL.Erreur tells "no rows" from a
+    ''' failed query. Exceptions are recorded there too, and a failure partway through leaves the
+    ''' rows read so far in the list.
     ''' </summary>
     Private Function _Charge(ByVal Cmd As SqlCommand) As Boolean
 
-        Dim dtr As SqlDataReader
+        Dim dtr As SqlDataReader = Nothing
         Dim bStatus As Boolean = False
 
         _bUpdateTable = False
@@ -321,14 +321,19 @@ Public Class C_dbElementsRadio
 
                     Me.Add(element)
                 Loop
-                dtr.Close()
                 bStatus = True
             End If
 
         Catch ex As SqlException
-
+            DalGlobal.MaBaseSQL.Erreur.Status = True
+            DalGlobal.MaBaseSQL.Erreur.Description = ex.Message
+            DalGlobal.MaBaseSQL.Erreur.Source = ex.Source
         Catch ex As Exception
-
+            DalGlobal.MaBaseSQL.Erreur.Status = True
+            DalGlobal.MaBaseSQL.Erreur.Description = ex.Message
+            DalGlobal.MaBaseSQL.Erreur.Source = ex.Source
+        Finally
+            If dtr IsNot Nothing Then dtr.Close()
         End Try
 
         Return bStatus

@@ -93,7 +93,7 @@ Partial Public Class C_dbElementsReseau
     End Function
 
     Private Function _Charge(Cmd As SqlCommand) As Boolean
-        Dim dr As SqlDataReader
+        Dim dr As SqlDataReader = Nothing
         _Charge = False
 
         ' Every load resets this flag, so UpdateTable is always False after any Charge
@@ -126,14 +126,19 @@ Partial Public Class C_dbElementsReseau
                         Item.Mtu = If(Convert.IsDBNull(dr.Item("Mtu")), 0, CInt(dr.Item("Mtu")))
                         Add(Item)
                     End While
-                    dr.Close()
                     _Charge = True
                 End If
             End If
         Catch ex As SqlClient.SqlException
-
+            MaBaseSQL.Erreur.Status = True
+            MaBaseSQL.Erreur.Description = ex.Message
+            MaBaseSQL.Erreur.Source = ex.Source
         Catch ex As Exception
-
+            MaBaseSQL.Erreur.Status = True
+            MaBaseSQL.Erreur.Description = ex.Message
+            MaBaseSQL.Erreur.Source = ex.Source
+        Finally
+            If dr IsNot Nothing Then dr.Close()
         End Try
     End Function
 

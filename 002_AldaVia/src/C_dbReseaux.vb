@@ -178,12 +178,12 @@ Inherits System.Collections.Generic.List(Of C_dbReseau)
 
     ''' <summary>
     ''' Returns True only when the query returned at least one row. An empty result and any
-    ''' exception both give False, and exceptions are swallowed, so the list may hold the rows read
-    ''' before a failure.
+    ''' exception both give False, and exceptions are recorded in MaBaseSQL.Erreur, so the list may
+    ''' hold the rows read before a failure.
     ''' </summary>
     Private Function _Charge(Cmd As SqlClient.SqlCommand) As Boolean
 
-        Dim rdr As SqlClient.SqlDataReader
+        Dim rdr As SqlClient.SqlDataReader = Nothing
         Dim Result As Boolean = False
         Dim Item As C_dbReseau
 
@@ -213,15 +213,20 @@ Inherits System.Collections.Generic.List(Of C_dbReseau)
 
                         Me.Add(Item)
                     End While
-                    rdr.Close()
                     Result = True
                 End If
             End If
 
         Catch SqlEx As SqlClient.SqlException
-
+            DalGlobal.MaBaseSQL.Erreur.Status = True
+            DalGlobal.MaBaseSQL.Erreur.Description = SqlEx.Message
+            DalGlobal.MaBaseSQL.Erreur.Source = SqlEx.Source
         Catch ex As Exception
-
+            DalGlobal.MaBaseSQL.Erreur.Status = True
+            DalGlobal.MaBaseSQL.Erreur.Description = ex.Message
+            DalGlobal.MaBaseSQL.Erreur.Source = ex.Source
+        Finally
+            If rdr IsNot Nothing Then rdr.Close()
         End Try
 
         Return Result
