@@ -241,6 +241,11 @@ Public Class TablesBaseTests
         Assert.Equal(Blobs(1), c.Data)
         Assert.True(c.Delete(c1.UniqueID))
         Assert.False(c.Existe(c1.UniqueID))
+        ' Une configuration sans blob (colonne Data NULL) se charge avec Data a Nothing
+        Assert.True(Requete("INSERT INTO ConfigProduit (UniqueID, ProduitID, Description) VALUES (@p0, @p1, @p2)", 165, "CFG-A", "vide"))
+        Assert.True(l.Charge("CFG-A"))
+        Assert.Equal({"jour", "vide"}, l.OrderBy(Function(x) x.Description).Select(Function(x) x.Description))
+        Assert.Null(l.Single(Function(x) x.UniqueID = 165).Data)
         Assert.True(l.Delete())
         Assert.False(l.Charge("CFG-A"))
     End Sub

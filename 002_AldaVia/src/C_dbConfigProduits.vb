@@ -74,7 +74,7 @@ Public Class C_dbConfigProduits
                     O.DateDownload = If(Convert.IsDBNull(dr("DateDownload")), Nothing, dr("DateDownload"))
                     O.Taille = If(Convert.IsDBNull(dr("Taille")), 0, dr("Taille"))
                     O.Hash = If(Convert.IsDBNull(dr("Hash")), String.Empty, dr("Hash"))
-                    O.Data = dr("Data")
+                    O.Data = If(Convert.IsDBNull(dr("Data")), Nothing, dr("Data"))
                     Me.Add(O)
                 End While
                 dr.Close()
@@ -82,9 +82,13 @@ Public Class C_dbConfigProduits
             End If
 
         Catch ex As SqlException
-
+            MaBaseSQL.Erreur.Status = True
+            MaBaseSQL.Erreur.Description = ex.Message
+            MaBaseSQL.Erreur.Source = ex.Source
         Catch ex As Exception
-
+            MaBaseSQL.Erreur.Status = True
+            MaBaseSQL.Erreur.Description = ex.Message
+            MaBaseSQL.Erreur.Source = ex.Source
         End Try
 
         Return (rc)

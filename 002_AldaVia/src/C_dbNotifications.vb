@@ -28,8 +28,8 @@ Public Class C_dbNotifications : Inherits List(Of C_dbNotification)
 
 #Region "Fonctions Private "
     ''' <summary>
-    ''' Returns False for an empty table as well as on error. Rows added before an exception stay in
-    ''' the list.
+    ''' Returns False for an empty table as well as on error. An exception is recorded in
+    ''' MaBaseSQL.Erreur, and rows added before it stay in the list.
     ''' </summary>
     Private Function _Charge(ByVal Cmd As SqlClient.SqlCommand) As Boolean
         Dim Reader As SqlClient.SqlDataReader
@@ -50,9 +50,13 @@ Public Class C_dbNotifications : Inherits List(Of C_dbNotification)
                 Return True
             End If
         Catch ex As SqlClient.SqlException
-
+            MaBaseSQL.Erreur.Status = True
+            MaBaseSQL.Erreur.Description = ex.Message
+            MaBaseSQL.Erreur.Source = ex.Source
         Catch ex As Exception
-
+            MaBaseSQL.Erreur.Status = True
+            MaBaseSQL.Erreur.Description = ex.Message
+            MaBaseSQL.Erreur.Source = ex.Source
         End Try
     End Function
 

@@ -55,6 +55,9 @@ Public Class C_dbUtilisateurs
                 End If
             End If
         Catch SqlEx As SqlException
+            MaBaseSQL.Erreur.Status = True
+            MaBaseSQL.Erreur.Description = SqlEx.Message
+            MaBaseSQL.Erreur.Source = SqlEx.Source
         End Try
 
         Return Trouve
