@@ -98,11 +98,14 @@ Public Class C_dbNotification
 
     ''' <summary>
     ''' An existing row keeps the DateNotification held in the object. A new row gets the current
-    ''' time and the next UniqueID from GetNext, overwriting whatever UniqueID was set.
+    ''' time and the next UniqueID from GetNext, overwriting whatever UniqueID was set. When the
+    ''' existence check fails, nothing is saved and False is returned.
     ''' </summary>
     Public Function Sauve() As Boolean
         If _Existe() Then
             Return _Update()
+        ElseIf MaBaseSQL.Erreur.Status Then
+            Return False
         Else
             _datenotification = Date.Now
             _uniqueID = GetNext()
@@ -152,8 +155,9 @@ Public Class C_dbNotification
 #Region "Fonctions Private "
     ''' <summary>
     ''' Reads the row with the current UniqueID.
-    ''' Returns False when no row comes back, when MaBaseSQL flags an error, or on any exception.
-    ''' Fields assigned before an exception keep their new values.
+    ''' Returns False when no row comes back, when MaBaseSQL flags an error, or on any exception,
+    ''' which is recorded in MaBaseSQL.Erreur. Fields assigned before an exception keep their new
+    ''' values.
     ''' </summary>
     Private Function _Charge() As Boolean
         Dim Reader As SqlClient.SqlDataReader
@@ -179,17 +183,21 @@ Public Class C_dbNotification
                     _Charge = True
                 End If
             Catch ex As SqlClient.SqlException
-
+                MaBaseSQL.Erreur.Status = True
+                MaBaseSQL.Erreur.Description = ex.Message
+                MaBaseSQL.Erreur.Source = ex.Source
             Catch ex As Exception
-
+                MaBaseSQL.Erreur.Status = True
+                MaBaseSQL.Erreur.Description = ex.Message
+                MaBaseSQL.Erreur.Source = ex.Source
             End Try
             MaConnection.Close()
         End Using
     End Function
     Private Function _Existe() As Boolean
         Dim Reader As SqlClient.SqlDataReader
-        ' False is also the result when the query fails, so an error reads as "no such row" and
-        ' leads Sauve to insert.
+        ' False is also the result when the query fails. MaBaseSQL.Erreur.Status is then True, so
+        ' Sauve does not take the error for "no such row".
         _Existe = False
         Using MaConnection As New SqlClient.SqlConnection(MaConnectionString)
             MaConnection.Open()
@@ -205,9 +213,13 @@ Public Class C_dbNotification
                     Reader.Close()
                 End If
             Catch ex As SqlClient.SqlException
-
+                MaBaseSQL.Erreur.Status = True
+                MaBaseSQL.Erreur.Description = ex.Message
+                MaBaseSQL.Erreur.Source = ex.Source
             Catch ex As Exception
-
+                MaBaseSQL.Erreur.Status = True
+                MaBaseSQL.Erreur.Description = ex.Message
+                MaBaseSQL.Erreur.Source = ex.Source
             End Try
             MaConnection.Close()
         End Using
