@@ -78,6 +78,7 @@ Public Class TablesBaseTests
         Assert.True(l.Delete(4711, 2))
         Using Cn As New SqlClient.SqlConnection(MaConnectionString)
             Cn.Open()
+            Assert.False(l.Charge("4719", Cn))
             Assert.True(l.Charge("4711", Cn))
         End Using
         Assert.Equal({1, 3}, l.Select(Function(x) x.Index).OrderBy(Function(x) x))
@@ -240,6 +241,11 @@ Public Class TablesBaseTests
         Assert.Equal(Blobs(1), c.Data)
         Assert.True(c.Delete(c1.UniqueID))
         Assert.False(c.Existe(c1.UniqueID))
+        ' Une configuration sans blob (colonne Data NULL) se charge avec Data a Nothing
+        Assert.True(Requete("INSERT INTO ConfigProduit (UniqueID, ProduitID, Description) VALUES (@p0, @p1, @p2)", 165, "CFG-A", "vide"))
+        Assert.True(l.Charge("CFG-A"))
+        Assert.Equal({"jour", "vide"}, l.OrderBy(Function(x) x.Description).Select(Function(x) x.Description))
+        Assert.Null(l.Single(Function(x) x.UniqueID = 165).Data)
         Assert.True(l.Delete())
         Assert.False(l.Charge("CFG-A"))
     End Sub
