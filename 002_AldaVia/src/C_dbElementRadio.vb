@@ -388,8 +388,8 @@ Public Class C_dbElementRadio
         Using MaConnection
             MaConnection.Open()
             MySqlString = "INSERT INTO Elements " &
-            "(UniqueID, Name, Label, Status, Canal, CanalAuto, Mode, Country, PowerDBM, Distance, HtMode, Speed, Mtu, AdresseMAC) " &
-            "VALUES (@UniqueID, @Name, @Label, @Status, @Canal, @CanalAuto, @Mode, @Country, @PowerDBM, @Distance, @HtMode, @Speed, @Mtu, @AdresseMAC)"
+            "(UniqueID, Canal, CanalAuto, Mode, Country, PowerDBM, Distance, HtMode, Speed, Mtu) " &
+            "VALUES (@UniqueID, @Canal, @CanalAuto, @Mode, @Country, @PowerDBM, @Distance, @HtMode, @Speed, @Mtu)"
             MyCommand = New SqlCommand(MySqlString, MaConnection)
             ' Insert and update share the same parameter list, so a column added to one statement
             ' needs its parameter in _MajParametres.

@@ -472,13 +472,13 @@ Public Class C_dbElementReseau
 
         Using Cnx As New SqlConnection(DalGlobal.MaConnectionString)
             Cnx.Open()
-            Dim MySqlCmd As String = "INSERT INTO Elements (UniqueID, ProduitID, IndexElt, TypeElt, Name, Label, Status, Canal, CanalAuto, Mode, Country, PowerDBM, Distance, HtMode, Speed, Mtu, AdresseMAC, ReseauID, IfIndex) VALUES (@UniqueID, @ProduitID, @IndexElt, @TypeElt, @Name, @Label, @Status, @Canal, @CanalAuto, @Mode, @Country, @PowerDBM, @Distance, @HtMode, @Speed, @Mtu, @AdresseMAC, @ReseauID, @IfIndex)"
+            Dim MySqlCmd As String = "INSERT INTO Elements (UniqueID, Canal, CanalAuto, Mode, Country, PowerDBM, Distance, HtMode, Speed, Mtu) VALUES (@UniqueID, @Canal, @CanalAuto, @Mode, @Country, @PowerDBM, @Distance, @HtMode, @Speed, @Mtu)"
             Dim InsertCmd As New SqlCommand(MySqlCmd, Cnx)
 
             Me._MajParametres(InsertCmd)
             Try
-                ' Exceptions are caught and discarded. A failed insert only shows up as a False
-                ' result.
+                ' A failed insert returns False, and ExecuteNonQuery leaves its cause in
+                ' MaBaseSQL.Erreur.
                 Resultat = DalGlobal.MaBaseSQL.ExecuteNonQuery(InsertCmd)
             Catch ex As SqlException
             Catch ex As Exception
