@@ -214,7 +214,7 @@ Public Class TablesBaseTests
         Assert.False(c.Existe(Dernier.UniqueID))
     End Sub
 
-    ' D16 : configurations enregistrees, blobs de plusieurs kilo-octets relus a l'identique
+    ' D16 : configurations enregistrees, blobs de plusieurs kilo-octets relus a l'identique ; une sans produit ni blob
     <Fact>
     Public Sub ConfigsProduit()
         Dim Hasard As New Random(16)
@@ -238,6 +238,9 @@ Public Class TablesBaseTests
         Assert.True(c.Sauve())
         Assert.True(c.Charge())
         Assert.Equal(Blobs(1), c.Data)
+        Dim c3 As New C_dbConfigProduit With {.DateDownload = Now}
+        Assert.True(c3.Sauve())
+        Assert.True(c3.Sauve())
         Assert.True(c.Delete(c1.UniqueID))
         Assert.False(c.Existe(c1.UniqueID))
         Assert.True(l.Delete())
@@ -400,7 +403,7 @@ Public Class TablesBaseTests
     End Sub
 
     ' Chemins d'erreur : cles nulles refusees sans requete, groupe sans libelle, purge de 0 jour,
-    ' configuration sans blob ou sans date, comptes d'etat sur une connexion fermee
+    ' configuration sans date, comptes d'etat sur une connexion fermee
     <Fact>
     Public Sub ErreursTables()
         Assert.False(New C_dbReseau().Charge(0))
@@ -416,7 +419,6 @@ Public Class TablesBaseTests
         Assert.True(g.Charge())
         Assert.Equal("Groupe 76", g.Libelle)
         Assert.True(g.Delete())
-        Assert.False(New C_dbConfigProduit With {.ProductID = "CFG-E", .DateDownload = Now}.Sauve())
         Assert.False(New C_dbConfigProduit With {.ProductID = "CFG-E", .Data = {1}}.Sauve())
         Assert.False(New C_dbConfigProduits().Charge("CFG-E"))
         MaBaseSQL.Close()

@@ -183,14 +183,13 @@ Public Class C_dbConfigProduit
                     ' When no row matches, no field is changed and False is returned.
                     If (dr IsNot Nothing) AndAlso (Not MaBaseSQL.Erreur.Status) AndAlso (dr.HasRows) Then
                         dr.Read()
-                        ' Null columns fall back to an empty string or 0. Data is read without
-                        ' that check.
+                        ' Null columns fall back to an empty string, 0 or Nothing.
                         _productID = If(Convert.IsDBNull(dr("ProduitID")), String.Empty, dr("ProduitID"))
                         _description = If(Convert.IsDBNull(dr("Description")), String.Empty, dr("Description"))
                         _date = If(Convert.IsDBNull(dr("DateDownload")), Nothing, dr("DateDownload"))
                         _taille = If(Convert.IsDBNull(dr("Taille")), 0, dr("Taille"))
                         _hash = If(Convert.IsDBNull(dr("Hash")), String.Empty, dr("Hash"))
-                        _data = dr("Data")
+                        _data = If(Convert.IsDBNull(dr("Data")), Nothing, dr("Data"))
                         dr.Close()
                         rc = True
                     End If
@@ -331,12 +330,13 @@ Public Class C_dbConfigProduit
         Param.ParameterName = "@UniqueID"
         Param.Value = _uniqueID
         ' Only the name and value reach Cmd. The types and sizes set on Param, such as the 50 on
-        ' Description and Hash, are not carried over.
+        ' Description and Hash, are not carried over, except for @Data, added whole so that a
+        ' Nothing blob goes as a VarBinary NULL. A Nothing ProductID goes as an empty string.
         Cmd.Parameters.AddWithValue(Param.ParameterName, Param.Value)
 
         Param = New SqlParameter("@ProduitID", SqlDbType.NVarChar)
         Param.ParameterName = "@ProduitID"
-        Param.Value = _productID
+        Param.Value = If(_productID, String.Empty)
         Cmd.Parameters.AddWithValue(Param.ParameterName, Param.Value)
 
         Param = New SqlParameter("@Description", SqlDbType.NVarChar, 50)
@@ -361,8 +361,8 @@ Public Class C_dbConfigProduit
 
         Param = New SqlParameter("@Data", SqlDbType.VarBinary)
         Param.ParameterName = "@Data"
-        Param.Value = _data
-        Cmd.Parameters.AddWithValue(Param.ParameterName, Param.Value)
+        Param.Value = If(_data, DBNull.Value)
+        Cmd.Parameters.Add(Param)
     End Sub
 
 #End Region
