@@ -112,6 +112,8 @@ Public Class C_dbConfigProduit
     Public Function Sauve() As Boolean
         If _Existe() Then
             Return _Update()
+        ElseIf MaBaseSQL.Erreur.Status Then
+            Return False
         Else
             _uniqueID = GetNext()
             Return _Insert()

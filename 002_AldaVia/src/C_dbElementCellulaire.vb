@@ -200,6 +200,7 @@ Public Class C_dbElementCellulaire
         If _Existe() Then
             Return _Update()
         End If
+        If MaBaseSQL.Erreur.Status Then Return False
         _uniqueID = GetNext()
         Return _Insert()
 
@@ -372,7 +373,7 @@ Public Class C_dbElementCellulaire
 
                 Try
                     sqlRecord = MaBaseSQL.GetDataReader(cmd, CommandBehavior.Default)
-                    ' A reported error or a null reader gives False, the same as a missing row.
+                    ' An error or a null reader gives False with MaBaseSQL.Erreur.Status set.
                     If (Not sqlRecord Is Nothing) AndAlso Not MaBaseSQL.Erreur.Status Then
                         result = sqlRecord.HasRows
                         sqlRecord.Close()

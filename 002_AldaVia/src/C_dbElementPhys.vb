@@ -474,10 +474,12 @@ Imports System.Data.SqlClient
     ''' <returns>Vrai ou faux</returns>
     ''' <remarks>Faux si erreur</remarks>
     Public Function Sauve() As Boolean
-        ' Existence is decided only by the current UniqueID. A failed lookup reads as "not found",
-        ' so it also takes the insert path.
+        ' Existence is decided only by the current UniqueID. A failed lookup inserts nothing and
+        ' returns False.
         If _Existe() Then
             Return _Update()
+        ElseIf DalGlobal.MaBaseSQL.Erreur.Status Then
+            Return False
         Else
             ' Cette instance n'existe pas recherche un nouvel UniqueID
             _uniqueID = GetNext()
@@ -511,10 +513,13 @@ Imports System.Data.SqlClient
     ''' <remarks>Faux si erreur</remarks>
     Public Function Sauve(ByVal ProduitID As String, ByVal Index As Integer) As Boolean
         ' The row of this ProduitID and Index is updated, or a new one is inserted under GetNext.
+        ' A failed lookup inserts nothing and returns False.
         _produitID = ProduitID
         _index = Index
         Dim Trouve As New C_dbElementPhys
-        _uniqueID = If(Trouve.Cherche(ProduitID, Index), Trouve.UniqueID, GetNext())
+        Dim bTrouve As Boolean = Trouve.Cherche(ProduitID, Index)
+        If DalGlobal.MaBaseSQL.Erreur.Status Then Return False
+        _uniqueID = If(bTrouve, Trouve.UniqueID, GetNext())
         If _Existe() Then
             Return _Update()
         Else
@@ -689,8 +694,8 @@ Imports System.Data.SqlClient
     End Function
 
     ''' <summary>
-    ''' True when at least one row has the current UniqueID. Rows are not read, and any error gives
-    ''' False.
+    ''' True when at least one row has the current UniqueID. Rows are not read, and an error gives
+    ''' False with MaBaseSQL.Erreur.Status set.
     ''' </summary>
     Private Function _Existe() As Boolean
         Dim DrSQL As SqlDataReader

@@ -176,9 +176,11 @@ Public Class C_dbElementRadio
     End Function
     Public Function Sauve() As Boolean
 
-        ' An error inside _Existe also returns False, so this branch then takes the insert path.
+        ' An error inside _Existe also returns False, but then nothing is inserted.
         If _Existe() Then
             Return _Update()
+        ElseIf MaBaseSQL.Erreur.Status Then
+            Return False
         Else
             ' A new record gets the highest UniqueID plus one. For example, if the table's maximum
             ' is 41, the record is inserted as 42.

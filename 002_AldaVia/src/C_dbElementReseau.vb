@@ -234,10 +234,12 @@ Public Class C_dbElementReseau
     ''' <returns>Renvoi vrai si l'interface à pu être créé ou mise a jour sinon renvoi Faux pour une erreur d'insertion ou de mise à jour.</returns>
     ''' <remarks>Méthode d'insertion pour les données avec des requetes en clair</remarks>
     Public Function Sauve() As Boolean
-        ' _Existe returns False both when no row matches and when the query fails. In either case
-        ' Sauve takes the insert path under a new ID.
+        ' _Existe returns False both when no row matches and when the query fails. Only in the
+        ' first case does Sauve take the insert path under a new ID.
         If Me._Existe Then
             Return Me._Update()
+        ElseIf DalGlobal.MaBaseSQL.Erreur.Status Then
+            Return False
         Else
             '//On cherche un unique ID disponible ?
             Me._uniqueID = Me.GetNext()

@@ -95,6 +95,8 @@ Public Class C_dbGroupe
     Public Function Sauve() As Boolean
         If _Existe() Then
             Return _Update()
+        ElseIf MaBaseSQL.Erreur.Status Then
+            Return False
         Else
             _datecreation = DateTime.Now
             Return _Insert()
@@ -106,6 +108,8 @@ Public Class C_dbGroupe
         _uniqueID = UniqueID
         If _Existe() Then
             Return _Update()
+        ElseIf MaBaseSQL.Erreur.Status Then
+            Return False
         Else
             _datecreation = DateTime.Now
             Return _Insert()

@@ -599,6 +599,8 @@ Public Class C_dbPreference
     Public Function Sauve() As Boolean
         If _Existe() Then
             Sauve = _Update()
+        ElseIf DalGlobal.MaBaseSQL.Erreur.Status Then
+            Sauve = False
         Else
             Sauve = _Insert()
         End If
@@ -612,6 +614,8 @@ Public Class C_dbPreference
         _uniqueID = UniqueID
         If _Existe() Then
             Sauve = _Update()
+        ElseIf DalGlobal.MaBaseSQL.Erreur.Status Then
+            Sauve = False
         Else
             Sauve = _Insert()
         End If
@@ -840,8 +844,8 @@ Public Class C_dbPreference
             Comm.Parameters.AddWithValue(New SqlParameter("@UniqueID", SqlDbType.Int).ParameterName, _uniqueID)
             Try
                 MonReaderSQL = DalGlobal.MaBaseSQL.GetDataReader(Comm, CommandBehavior.Default)
-                ' When Erreur.Status is set, Existe stays False; a SqlException is swallowed with
-                ' the same result. Sauve then takes the insert path rather than the update path.
+                ' When Erreur.Status is set, Existe stays False and Sauve inserts nothing; a
+                ' SqlException is swallowed with Existe False too.
                 If Not (DalGlobal.MaBaseSQL.Erreur.Status) Then
                     Existe = MonReaderSQL.HasRows
                     MonReaderSQL.Close()

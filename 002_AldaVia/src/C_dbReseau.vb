@@ -211,6 +211,8 @@ Public Class C_dbReseau
 
         If _Existe() Then
             Return _Update()
+        ElseIf MaBaseSQL.Erreur.Status Then
+            Return False
         Else
             ' The key is MAX(UniqueID)+1 read just before the insert. With 41 as the highest key,
             ' the new row gets 42.
@@ -235,13 +237,16 @@ Public Class C_dbReseau
 
     ''' <summary>
     ''' The row of this ProduitID and Index is updated, or a new one is inserted under GetNext.
+    ''' A failed lookup inserts nothing and returns False.
     ''' </summary>
     Public Function Sauve(ByVal ProduitID As String, ByVal Index As Integer) As Boolean
 
         _produitID = ProduitID
         _index = Index
         Dim Trouve As New C_dbReseau
-        _uniqueID = If(Trouve.Cherche(ProduitID, Index), Trouve.UniqueID, GetNext())
+        Dim bTrouve As Boolean = Trouve.Cherche(ProduitID, Index)
+        If MaBaseSQL.Erreur.Status Then Return False
+        _uniqueID = If(bTrouve, Trouve.UniqueID, GetNext())
 
         If _Existe() Then
             Return _Update()
@@ -333,8 +338,8 @@ Public Class C_dbReseau
     End Function
 
     ''' <summary>
-    ''' True only when a row with the current UniqueID exists. Any error counts as not found, so
-    ''' Sauve then goes on to the insert path.
+    ''' True only when a row with the current UniqueID exists. An error gives False with
+    ''' MaBaseSQL.Erreur.Status set, and Sauve() then inserts nothing.
     ''' </summary>
     Private Function _Existe() As Boolean
         Dim ok As Boolean = False

@@ -33,6 +33,8 @@ Public Class C_dbReferenciel
     Public Function Sauve() As Boolean
         If _Existe() Then
             Return _Update()
+        ElseIf MaBaseSQL.Erreur.Status Then
+            Return False
         Else
             _uniqueid = GetNext()
             _dateCreation = Now
@@ -114,7 +116,8 @@ Public Class C_dbReferenciel
         End Using
     End Function
     ''' <summary>
-    ''' A failed lookup reads as not existing, so Sauve then takes the insert path.
+    ''' A failed lookup returns False with MaBaseSQL.Erreur.Status set, and Sauve() then inserts
+    ''' nothing.
     ''' </summary>
     Private Function _Existe() As Boolean
         Dim Dr As SqlDataReader
@@ -243,8 +246,8 @@ Public Class C_dbConfigAlarme
     Public Function Charge() As Boolean
         Return _Charge()
     End Function
-    Public Function Charge(GroupeID As Integer) As Boolean
-        _uniqueid = GroupeID
+    Public Function Charge(UniqueID As Integer) As Boolean
+        _uniqueid = UniqueID
         Return _Charge()
     End Function
     Public Function Existe() As Boolean
@@ -262,6 +265,8 @@ Public Class C_dbConfigAlarme
     Public Function Sauve() As Boolean
         If _Existe() Then
             Return _Update()
+        ElseIf MaBaseSQL.Erreur.Status Then
+            Return False
         Else
             _uniqueid = GetNext()
             Return _Insert()
@@ -353,8 +358,8 @@ Public Class C_dbConfigAlarme
         End Using
     End Function
     ''' <summary>
-    ''' Any exception is swallowed and reads as not existing, so Sauve then takes the insert
-    ''' path.
+    ''' A failed lookup returns False with MaBaseSQL.Erreur.Status set, and Sauve() then inserts
+    ''' nothing.
     ''' </summary>
     Private Function _Existe() As Boolean
         Dim Dr As SqlDataReader

@@ -83,6 +83,8 @@ Public Class C_dbInterface
         ' place.
         If _Existe() Then
             Return _Update()
+        ElseIf MaBaseSQL.Erreur.Status Then
+            Return False
         Else
             ' When no row has the current ID, the object gets MAX+1 and is inserted under it. A
             ' fresh object with ID 0 therefore takes the next free key, not 0.
