@@ -274,7 +274,7 @@ Public Class C_dbElementCellulaire
                 ' creer les parametres
                 cmd.Parameters.AddWithValue(New SqlParameter("@UniqueID", SqlDbType.Int).ParameterName, _uniqueID)
 
-                ' Any exception is swallowed here, so failure only shows as a False result.
+                ' An exception gives False, with its cause left in MaBaseSQL.Erreur.
                 Try
                     sqlRecord = MaBaseSQL.GetDataReader(cmd, CommandBehavior.Default)
                     ' With no row or a reported error, the fields keep their previous values; only
@@ -296,8 +296,13 @@ Public Class C_dbElementCellulaire
                         result = True
                     End If
                 Catch sqlex As SqlException
+                    MaBaseSQL.Erreur.Status = True
+                    MaBaseSQL.Erreur.Description = sqlex.Message
+                    MaBaseSQL.Erreur.Source = sqlex.Source
                 Catch ex As Exception
-
+                    MaBaseSQL.Erreur.Status = True
+                    MaBaseSQL.Erreur.Description = ex.Message
+                    MaBaseSQL.Erreur.Source = ex.Source
                 End Try
             End If
 
@@ -345,8 +350,13 @@ Public Class C_dbElementCellulaire
                         result = True
                     End If
                 Catch sqlex As SqlException
+                    MaBaseSQL.Erreur.Status = True
+                    MaBaseSQL.Erreur.Description = sqlex.Message
+                    MaBaseSQL.Erreur.Source = sqlex.Source
                 Catch ex As Exception
-
+                    MaBaseSQL.Erreur.Status = True
+                    MaBaseSQL.Erreur.Description = ex.Message
+                    MaBaseSQL.Erreur.Source = ex.Source
                 End Try
             End If
 

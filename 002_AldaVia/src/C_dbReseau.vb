@@ -329,7 +329,13 @@ Public Class C_dbReseau
                     End If
 
                 Catch ex As SqlException
+                    MaBaseSQL.Erreur.Status = True
+                    MaBaseSQL.Erreur.Description = ex.Message
+                    MaBaseSQL.Erreur.Source = ex.Source
                 Catch ex2 As Exception
+                    MaBaseSQL.Erreur.Status = True
+                    MaBaseSQL.Erreur.Description = ex2.Message
+                    MaBaseSQL.Erreur.Source = ex2.Source
                 End Try
             End If
             MaConnexion.Close()
@@ -443,7 +449,13 @@ Public Class C_dbReseau
                     End If
 
                 Catch ex As SqlException
+                    MaBaseSQL.Erreur.Status = True
+                    MaBaseSQL.Erreur.Description = ex.Message
+                    MaBaseSQL.Erreur.Source = ex.Source
                 Catch ex2 As Exception
+                    MaBaseSQL.Erreur.Status = True
+                    MaBaseSQL.Erreur.Description = ex2.Message
+                    MaBaseSQL.Erreur.Source = ex2.Source
                 End Try
             End If
             MaConnexion.Close()
