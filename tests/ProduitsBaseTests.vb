@@ -304,6 +304,7 @@ Public Class ProduitsBaseTests
             Assert.True(Liste.Sauve())
             Assert.True(Liste.Charge())
             Assert.Contains("eth1", Liste.Select(Function(e) e.Name))
+            Assert.True(New C_dbElementPhys With {.ProduitID = "0A0000000031", .Index = 4, .Name = "eth2"}.Sauve())
             Assert.True(Liste.Delete("0A0000000031"))
             Assert.False(Liste.Charge("0A0000000031"))
         Finally

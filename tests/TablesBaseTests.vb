@@ -342,7 +342,7 @@ Public Class TablesBaseTests
     Public Sub Referentiels()
         Dim r As New C_dbReferenciel With {.Libelle = "Ref", .Description = "Essai"}
         Assert.True(r.Sauve(141))
-        Dim r2 As New C_dbReferenciel With {.Libelle = "Ref 2", .Description = ""}
+        Dim r2 As New C_dbReferenciel With {.Libelle = "Ref 2"}
         Assert.True(r2.Sauve())
         Assert.Equal(142, r2.UniqueID)
         r.Description = "Autre"

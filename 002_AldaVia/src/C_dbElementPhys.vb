@@ -398,9 +398,10 @@ Imports System.Data.SqlClient
     ''' <remarks>instancie un nouvel élément avec ses valeurs par défaut</remarks>
     Public Sub New()
         ' PowerDBM and Distance start at -1, while loading a NULL from the database gives 0.
-        ' ProduitID and Libelle are not set here and stay Nothing.
+        ' ProduitID is not set here and stays Nothing.
         _status = 0
         _name = ""
+        _label = ""
         _canal = 0
         _canalAuto = False
         _mode = 0

@@ -7,8 +7,8 @@ Imports System.Data.SqlClient
 ''' </summary>
 Public Class C_dbReferenciel
     Property UniqueID As Integer
-    Property Libelle As String
-    Property Description As String
+    Property Libelle As String = ""
+    Property Description As String = ""
     Property DateCreation As Date
 
     Public Function Charge() As Boolean
