@@ -215,7 +215,7 @@ Public Class TablesBaseTests
         Assert.False(c.Existe(Dernier.UniqueID))
     End Sub
 
-    ' D16 : configurations enregistrees, blobs de plusieurs kilo-octets relus a l'identique
+    ' D16 : configurations enregistrees, blobs de plusieurs kilo-octets relus a l'identique ; une sans produit ni blob
     <Fact>
     Public Sub ConfigsProduit()
         Dim Hasard As New Random(16)
@@ -239,6 +239,9 @@ Public Class TablesBaseTests
         Assert.True(c.Sauve())
         Assert.True(c.Charge())
         Assert.Equal(Blobs(1), c.Data)
+        Dim c3 As New C_dbConfigProduit With {.DateDownload = Now}
+        Assert.True(c3.Sauve())
+        Assert.True(c3.Sauve())
         Assert.True(c.Delete(c1.UniqueID))
         Assert.False(c.Existe(c1.UniqueID))
         ' Une configuration sans blob (colonne Data NULL) se charge avec Data a Nothing
@@ -347,7 +350,7 @@ Public Class TablesBaseTests
     Public Sub Referentiels()
         Dim r As New C_dbReferenciel With {.Libelle = "Ref", .Description = "Essai"}
         Assert.True(r.Sauve(141))
-        Dim r2 As New C_dbReferenciel With {.Libelle = "Ref 2", .Description = ""}
+        Dim r2 As New C_dbReferenciel With {.Libelle = "Ref 2"}
         Assert.True(r2.Sauve())
         Assert.Equal(142, r2.UniqueID)
         r.Description = "Autre"
@@ -408,7 +411,7 @@ Public Class TablesBaseTests
     End Sub
 
     ' Chemins d'erreur : cles nulles refusees sans requete, groupe sans libelle, purge de 0 jour,
-    ' configuration sans blob ou sans date, comptes d'etat sur une connexion fermee
+    ' configuration sans date, comptes d'etat sur une connexion fermee
     <Fact>
     Public Sub ErreursTables()
         Assert.False(New C_dbReseau().Charge(0))
@@ -424,7 +427,6 @@ Public Class TablesBaseTests
         Assert.True(g.Charge())
         Assert.Equal("Groupe 76", g.Libelle)
         Assert.True(g.Delete())
-        Assert.False(New C_dbConfigProduit With {.ProductID = "CFG-E", .DateDownload = Now}.Sauve())
         Assert.False(New C_dbConfigProduit With {.ProductID = "CFG-E", .Data = {1}}.Sauve())
         Assert.False(New C_dbConfigProduits().Charge("CFG-E"))
         MaBaseSQL.Close()

@@ -200,6 +200,7 @@ Public Class C_dbElementCellulaire
         If _Existe() Then
             Return _Update()
         End If
+        If MaBaseSQL.Erreur.Status Then Return False
         _uniqueID = GetNext()
         Return _Insert()
 
@@ -273,7 +274,7 @@ Public Class C_dbElementCellulaire
                 ' creer les parametres
                 cmd.Parameters.AddWithValue(New SqlParameter("@UniqueID", SqlDbType.Int).ParameterName, _uniqueID)
 
-                ' Any exception is swallowed here, so failure only shows as a False result.
+                ' An exception gives False, with its cause left in MaBaseSQL.Erreur.
                 Try
                     sqlRecord = MaBaseSQL.GetDataReader(cmd, CommandBehavior.Default)
                     ' With no row or a reported error, the fields keep their previous values; only
@@ -295,8 +296,13 @@ Public Class C_dbElementCellulaire
                         result = True
                     End If
                 Catch sqlex As SqlException
+                    MaBaseSQL.Erreur.Status = True
+                    MaBaseSQL.Erreur.Description = sqlex.Message
+                    MaBaseSQL.Erreur.Source = sqlex.Source
                 Catch ex As Exception
-
+                    MaBaseSQL.Erreur.Status = True
+                    MaBaseSQL.Erreur.Description = ex.Message
+                    MaBaseSQL.Erreur.Source = ex.Source
                 End Try
             End If
 
@@ -344,8 +350,13 @@ Public Class C_dbElementCellulaire
                         result = True
                     End If
                 Catch sqlex As SqlException
+                    MaBaseSQL.Erreur.Status = True
+                    MaBaseSQL.Erreur.Description = sqlex.Message
+                    MaBaseSQL.Erreur.Source = sqlex.Source
                 Catch ex As Exception
-
+                    MaBaseSQL.Erreur.Status = True
+                    MaBaseSQL.Erreur.Description = ex.Message
+                    MaBaseSQL.Erreur.Source = ex.Source
                 End Try
             End If
 
@@ -372,7 +383,7 @@ Public Class C_dbElementCellulaire
 
                 Try
                     sqlRecord = MaBaseSQL.GetDataReader(cmd, CommandBehavior.Default)
-                    ' A reported error or a null reader gives False, the same as a missing row.
+                    ' An error or a null reader gives False with MaBaseSQL.Erreur.Status set.
                     If (Not sqlRecord Is Nothing) AndAlso Not MaBaseSQL.Erreur.Status Then
                         result = sqlRecord.HasRows
                         sqlRecord.Close()

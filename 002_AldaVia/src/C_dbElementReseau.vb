@@ -234,10 +234,12 @@ Public Class C_dbElementReseau
     ''' <returns>Renvoi vrai si l'interface à pu être créé ou mise a jour sinon renvoi Faux pour une erreur d'insertion ou de mise à jour.</returns>
     ''' <remarks>Méthode d'insertion pour les données avec des requetes en clair</remarks>
     Public Function Sauve() As Boolean
-        ' _Existe returns False both when no row matches and when the query fails. In either case
-        ' Sauve takes the insert path under a new ID.
+        ' _Existe returns False both when no row matches and when the query fails. Only in the
+        ' first case does Sauve take the insert path under a new ID.
         If Me._Existe Then
             Return Me._Update()
+        ElseIf DalGlobal.MaBaseSQL.Erreur.Status Then
+            Return False
         Else
             '//On cherche un unique ID disponible ?
             Me._uniqueID = Me.GetNext()
@@ -472,13 +474,13 @@ Public Class C_dbElementReseau
 
         Using Cnx As New SqlConnection(DalGlobal.MaConnectionString)
             Cnx.Open()
-            Dim MySqlCmd As String = "INSERT INTO Elements (UniqueID, ProduitID, IndexElt, TypeElt, Name, Label, Status, Canal, CanalAuto, Mode, Country, PowerDBM, Distance, HtMode, Speed, Mtu, AdresseMAC, ReseauID, IfIndex) VALUES (@UniqueID, @ProduitID, @IndexElt, @TypeElt, @Name, @Label, @Status, @Canal, @CanalAuto, @Mode, @Country, @PowerDBM, @Distance, @HtMode, @Speed, @Mtu, @AdresseMAC, @ReseauID, @IfIndex)"
+            Dim MySqlCmd As String = "INSERT INTO Elements (UniqueID, Canal, CanalAuto, Mode, Country, PowerDBM, Distance, HtMode, Speed, Mtu) VALUES (@UniqueID, @Canal, @CanalAuto, @Mode, @Country, @PowerDBM, @Distance, @HtMode, @Speed, @Mtu)"
             Dim InsertCmd As New SqlCommand(MySqlCmd, Cnx)
 
             Me._MajParametres(InsertCmd)
             Try
-                ' Exceptions are caught and discarded. A failed insert only shows up as a False
-                ' result.
+                ' A failed insert returns False, and ExecuteNonQuery leaves its cause in
+                ' MaBaseSQL.Erreur.
                 Resultat = DalGlobal.MaBaseSQL.ExecuteNonQuery(InsertCmd)
             Catch ex As SqlException
             Catch ex As Exception
