@@ -614,10 +614,6 @@ Public Class C_dbProduit
             If _gamme = "n" Then
                 If UnSnmp.GetSnmp(_ipAddress.ToString(), "1.3.6.1.4.1.28097.1.2.7.0", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                     _hashLu = UnSnmp.Result.Item(0).Value.ToString()
-                    ' The code treats this text as "no hash".
-                    If _hashLu = "SNMP No-Such-Object" Then
-                        _hashLu = ""
-                    End If
                 End If
             Else
                 _hashLu = ""
@@ -794,9 +790,6 @@ Public Class C_dbProduit
         If _gamme = "n" Then
             If UnSnmp.GetSnmp(_ipAddress, "1.3.6.1.4.1.28097.1.2.7.0", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                 UnHash = UnSnmp.Result.Item(0).Value.ToString().Trim
-                If UnHash = "SNMP No-Such-Object" And Not (UnHash.Length = 32) Then
-                    UnHash = ""
-                End If
             End If
         End If
         Return UnHash

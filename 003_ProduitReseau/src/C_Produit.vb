@@ -1137,7 +1137,6 @@ Public Class C_Produit
 
             If UnSnmp.GetSnmp(_ipAddress.ToString, "1.3.6.1.4.1.28097.1.2.7.0", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                 _hashConf = (UnSnmp.Result(0).Value).ToString
-                If _hashConf = "SNMP No-Such-Object" Then _hashConf = ""
             End If
 
         Else
@@ -1890,7 +1889,6 @@ Public Class C_Produit
             If _gamme = "n" Then
                 If UnSnmp.GetSnmp(_ipAddress.ToString, "1.3.6.1.4.1.28097.1.2.7.0", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                     _hashLu = (UnSnmp.Result(0).Value).ToString
-                    If _hashLu = "SNMP No-Such-Object" Then _hashLu = ""
                 End If
 
             Else
