@@ -50,7 +50,7 @@ Public Class C_Udap
     Public Function getBytes() As Byte()
         Dim UdapDatagramBytes As Byte()
         Dim UcpDatagramBytes As Byte()
-        Dim MergerdBytes() As Byte
+        Dim MergedBytes() As Byte
         UdapDatagramBytes = _UdapDatagram.GetBytes()
 
         ' SET_CAT and SET_CAT_LOC have their own payload layouts. Every other method number uses
@@ -64,21 +64,21 @@ Public Class C_Udap
                 UcpDatagramBytes = _UcpDatagram.getBytes()
         End Select
 
-        Dim rslo1 As Integer = UdapDatagramBytes.Length
-        Dim rslo2 As Integer = UcpDatagramBytes.Length
+        Dim UdapLength As Integer = UdapDatagramBytes.Length
+        Dim UcpLength As Integer = UcpDatagramBytes.Length
 
-        ' ReDim takes the upper bound, so the array holds exactly rslo1 + rslo2 bytes, e.g. 20 +
-        ' 10 = 30.
-        ReDim MergerdBytes(rslo1 + rslo2 - 1)
+        ' ReDim takes the upper bound, so the array holds exactly UdapLength + UcpLength bytes, e.g.
+        ' 20 + 10 = 30.
+        ReDim MergedBytes(UdapLength + UcpLength - 1)
 
-        For i = 0 To rslo1 - 1
-            MergerdBytes(i) = UdapDatagramBytes(i)
+        For i = 0 To UdapLength - 1
+            MergedBytes(i) = UdapDatagramBytes(i)
         Next
-        For i = 0 To rslo2 - 1
-            MergerdBytes(rslo1 + i) = UcpDatagramBytes(i)
+        For i = 0 To UcpLength - 1
+            MergedBytes(UdapLength + i) = UcpDatagramBytes(i)
         Next
 
-        Return MergerdBytes
+        Return MergedBytes
     End Function
 
     ''' <summary>
@@ -156,7 +156,7 @@ Public Class C_Udap
     '- get free port for socket connection
     Public Function GetFreePort(ByVal UnSocket As System.Net.Sockets.Socket, IpAddress As Net.IPAddress, Port As Integer, ByRef Status As Boolean) As Integer
 
-        Dim occpied As Boolean = False
+        Dim bound As Boolean = False
         ' Random is seeded from the current second, so calls made in the same second try the same
         ' port sequence.
         Dim myRnd As New Random(DateAndTime.Now.Second)
@@ -172,16 +172,16 @@ Public Class C_Udap
             Dim iep = New Net.IPEndPoint(IpAddress, myPort)
             Try
                 UnSocket.Bind(iep)
-                occpied = True
+                bound = True
             Catch ex As Exception
                 myPort = myRnd.Next(Port, Port + 999)
                 i = i - 1
             End Try
-        Loop While occpied = False And i > 0
+        Loop While bound = False And i > 0
 
         ' Status is False when every attempt fails. The returned port is then the last candidate
         ' drawn, which was never bound.
-        Status = occpied
+        Status = bound
 
         Return myPort
 
