@@ -57,15 +57,15 @@ Public Class UcpDatagram
 
     Public Function getBytes() As Byte()
         Dim rs(HEADER_LENGTH - 1) As Byte
-        Dim mho As Byte()
+        Dim valueBytes As Byte()
 
         rs(0) = _Flags
-        mho = BitConverter.GetBytes(_InterfaceClassNumber)
-        If BitConverter.IsLittleEndian Then Array.Reverse(mho)
-        Array.Copy(mho, 0, rs, 1, 4)
-        mho = BitConverter.GetBytes(_MethodeNumber)
-        If BitConverter.IsLittleEndian Then Array.Reverse(mho)
-        Array.Copy(mho, 0, rs, 5, 2)
+        valueBytes = BitConverter.GetBytes(_InterfaceClassNumber)
+        If BitConverter.IsLittleEndian Then Array.Reverse(valueBytes)
+        Array.Copy(valueBytes, 0, rs, 1, 4)
+        valueBytes = BitConverter.GetBytes(_MethodeNumber)
+        If BitConverter.IsLittleEndian Then Array.Reverse(valueBytes)
+        Array.Copy(valueBytes, 0, rs, 5, 2)
 
         Return rs
     End Function
@@ -99,7 +99,7 @@ Public Class UcpDatagram
     ''' parse. A buffer shorter than the header throws.
     ''' </summary>
     Public Sub SetBytes(Buf As Byte())
-        Dim mho(3) As Byte
+        Dim valueBytes(3) As Byte
         Dim i As Integer = HEADER_LENGTH
         Dim Argument As C_Tlv
 
@@ -108,13 +108,13 @@ Public Class UcpDatagram
         End If
 
         _Flags = Buf(0)
-        Array.Copy(Buf, 1, mho, 0, 4)
-        If BitConverter.IsLittleEndian Then Array.Reverse(mho)
-        _InterfaceClassNumber = BitConverter.ToUInt32(mho, 0)
-        ReDim mho(1)
-        Array.Copy(Buf, 5, mho, 0, 2)
-        If BitConverter.IsLittleEndian Then Array.Reverse(mho)
-        _MethodeNumber = BitConverter.ToUInt16(mho, 0)
+        Array.Copy(Buf, 1, valueBytes, 0, 4)
+        If BitConverter.IsLittleEndian Then Array.Reverse(valueBytes)
+        _InterfaceClassNumber = BitConverter.ToUInt32(valueBytes, 0)
+        ReDim valueBytes(1)
+        Array.Copy(Buf, 5, valueBytes, 0, 2)
+        If BitConverter.IsLittleEndian Then Array.Reverse(valueBytes)
+        _MethodeNumber = BitConverter.ToUInt16(valueBytes, 0)
 
         _Arguments = New C_Tlvs
         Do While i + 1 < Buf.Length AndAlso Buf(i) <> 0

@@ -115,8 +115,8 @@ Public Class UdapDatagram
     ''' </summary>
     Public Sub SetBytes(Buf As Byte())
         Dim i As Integer = 0
-        Dim MHO As Byte()
-        ReDim MHO(1)
+        Dim valueBytes As Byte()
+        ReDim valueBytes(1)
         ReDim Buffer.DestinationAdresse(7)
         ReDim Buffer.SourceAdresse(7)
         Array.Copy(Buf, 0, Buffer.DestinationAdresse, 0, Buffer.DestinationAdresse.Count)
@@ -133,14 +133,14 @@ Public Class UdapDatagram
 
         ' Byte 0 is the destination broadcast flag and byte 1 the type, so only byte 1 is read:
         ' 00 02 and 01 02 both give 2 (UDP).
-        MHO(0) = 0
-        MHO(1) = Buffer.DestinationAdresse(1)
+        valueBytes(0) = 0
+        valueBytes(1) = Buffer.DestinationAdresse(1)
 
         If BitConverter.IsLittleEndian Then
-            Array.Reverse(MHO)
+            Array.Reverse(valueBytes)
         End If
 
-        _TypeDestination = BitConverter.ToUInt16(MHO, 0)
+        _TypeDestination = BitConverter.ToUInt16(valueBytes, 0)
 
         Select Case _TypeDestination
             Case AdrEncoding.UDP
@@ -151,12 +151,12 @@ Public Class UdapDatagram
 
         End Select
 
-        MHO(0) = Buffer.SourceAdresse(0)
-        MHO(1) = Buffer.SourceAdresse(1)
+        valueBytes(0) = Buffer.SourceAdresse(0)
+        valueBytes(1) = Buffer.SourceAdresse(1)
         If BitConverter.IsLittleEndian Then
-            Array.Reverse(MHO)
+            Array.Reverse(valueBytes)
         End If
-        _TypeSource = BitConverter.ToUInt16(MHO, 0)
+        _TypeSource = BitConverter.ToUInt16(valueBytes, 0)
 
         Select Case _TypeSource
             Case AdrEncoding.UDP
@@ -257,7 +257,7 @@ Public Class UdapDatagram
     ''' </summary>
     Public Sub setDestinationAddress(TypeAddr As Integer, Adresse As String, Port As UInt16, Broadcast As Boolean)
         Dim prt As Byte()
-        Dim separator As String()
+        Dim parts As String()
 
         Dim i As Integer = 0
 
@@ -278,9 +278,9 @@ Public Class UdapDatagram
 
                 ReDim prt(5)
                 If Adresse <> "" Then
-                    separator = Adresse.Split(New Char() {"."c})
-                    For j = 0 To separator.Count - 1
-                        prt(j) = CByte(separator(j))
+                    parts = Adresse.Split(New Char() {"."c})
+                    For j = 0 To parts.Count - 1
+                        prt(j) = CByte(parts(j))
                     Next
                 End If
 
@@ -319,9 +319,9 @@ Public Class UdapDatagram
                 ' Each dot-separated part must be a decimal 0-255 for CByte, with at most four
                 ' parts. An empty address gives 0.0.0.0.
                 If Adresse <> "" Then
-                    separator = Adresse.Split(New Char() {"."c})
-                    For j = 0 To separator.Count - 1
-                        prt(j) = CByte(separator(j))
+                    parts = Adresse.Split(New Char() {"."c})
+                    For j = 0 To parts.Count - 1
+                        prt(j) = CByte(parts(j))
                     Next
                 End If
 
@@ -371,10 +371,10 @@ Public Class UdapDatagram
 
                 ' Up to six dot-separated decimal parts fill bytes 2-7, and missing parts stay
                 ' zero.
-                Dim separator As String() = Adresse.Split(New Char() {"."c})
+                Dim parts As String() = Adresse.Split(New Char() {"."c})
                 ReDim prt(5)
-                For j = 0 To separator.Count - 1
-                    prt(j) = CByte(separator(j))
+                For j = 0 To parts.Count - 1
+                    prt(j) = CByte(parts(j))
                 Next
                 For j = 0 To 5
                     Buffer.SourceAdresse(i + j) = prt(j)
@@ -383,10 +383,10 @@ Public Class UdapDatagram
             Case AdrEncoding.Ethernet
 
                 ' Each colon-separated part is a hex pair such as 1A.
-                Dim separator As String() = Adresse.Split(New Char() {":"c})
+                Dim parts As String() = Adresse.Split(New Char() {":"c})
                 ReDim prt(5)
-                For j = 0 To separator.Count - 1
-                    prt(j) = Convert.ToByte(separator(j), 16)
+                For j = 0 To parts.Count - 1
+                    prt(j) = Convert.ToByte(parts(j), 16)
                 Next
                 For j = 0 To 5
                     Buffer.SourceAdresse(i + j) = prt(j)
@@ -394,10 +394,10 @@ Public Class UdapDatagram
 
             Case AdrEncoding.UDP
 
-                Dim separator As String() = Adresse.Split(New Char() {"."c})
+                Dim parts As String() = Adresse.Split(New Char() {"."c})
                 ReDim prt(3)
-                For j = 0 To separator.Count - 1
-                    prt(j) = CByte(separator(j))
+                For j = 0 To parts.Count - 1
+                    prt(j) = CByte(parts(j))
                 Next
                 For j = 0 To 3
                     Buffer.SourceAdresse(i + j) = prt(j)
@@ -425,7 +425,7 @@ Public Class UdapDatagram
     Public Function GetBytes() As Byte()
         Dim rs As Byte()
         Dim i As Integer = 0
-        Dim mho As Byte()
+        Dim valueBytes As Byte()
         ' The length is 8 + 8 + 2 + 2 = 20 bytes, since Len of a UInt16 is 2.
         ReDim rs(Buffer.DestinationAdresse.Count + Buffer.SourceAdresse.Count + Len(Buffer.SequenceNumber) + Len(Buffer.Type) - 1)
         For j = 0 To Buffer.DestinationAdresse.Count - 1
@@ -437,20 +437,20 @@ Public Class UdapDatagram
             i = i + 1
         Next
         ' The sequence number and type are written big-endian, e.g. 258 becomes 01 02.
-        mho = BitConverter.GetBytes(Buffer.SequenceNumber)
+        valueBytes = BitConverter.GetBytes(Buffer.SequenceNumber)
         If BitConverter.IsLittleEndian Then
-            Array.Reverse(mho)
+            Array.Reverse(valueBytes)
         End If
-        For j = 0 To mho.Count - 1
-            rs(i) = mho(j)
+        For j = 0 To valueBytes.Count - 1
+            rs(i) = valueBytes(j)
             i = i + 1
         Next
-        mho = BitConverter.GetBytes(Buffer.Type)
+        valueBytes = BitConverter.GetBytes(Buffer.Type)
         If BitConverter.IsLittleEndian Then
-            Array.Reverse(mho)
+            Array.Reverse(valueBytes)
         End If
-        For j = 0 To mho.Count - 1
-            rs(i) = mho(j)
+        For j = 0 To valueBytes.Count - 1
+            rs(i) = valueBytes(j)
             i = i + 1
         Next
         Return rs
