@@ -955,35 +955,35 @@ Public Class C_Snmp
                 End Select
 
                 'Send request and wait for response
-                Dim s3 As SnmpV3Packet
+                Dim v3Packet As SnmpV3Packet
                 Try
-                    s3 = target.Request(p, agentV3Param)
+                    v3Packet = target.Request(p, agentV3Param)
                 Catch ex As Exception
                     _erreur.Status = True
                     _erreur.Description = String.Format("Error: {0}", ex.Message)
-                    s3 = Nothing
+                    v3Packet = Nothing
                 End Try
 
                 'If result is null then agent didn't reply or we couldn't parse the reply. 
-                If Not (s3 Is Nothing) Then
+                If Not (v3Packet Is Nothing) Then
                     'Check if we received an SNMP error from the agent
-                    If (s3.ScopedPdu.Type = PduType.Report) Then
+                    If (v3Packet.ScopedPdu.Type = PduType.Report) Then
                         ' A v3 report (wrong password, unknown user...) sets Erreur; the result stays False.
                         _erreur.Status = True
-                        _erreur.Description = SNMPV3ReportError.TranslateError(s3)
+                        _erreur.Description = SNMPV3ReportError.TranslateError(v3Packet)
                         Console.WriteLine("SNMPv3 report:")
-                        For Each v As Vb In s3.ScopedPdu.VbList
+                        For Each v As Vb In v3Packet.ScopedPdu.VbList
                             Console.WriteLine("{0} -> ({1}) {2}", v.Oid.ToString(), SnmpConstants.GetTypeName(v.Value.Type), v.Value.ToString())
                         Next
                     Else
-                        If (s3.ScopedPdu.ErrorStatus = 0) Then
-                            For Each v As Vb In s3.ScopedPdu.VbList
+                        If (v3Packet.ScopedPdu.ErrorStatus = 0) Then
+                            For Each v As Vb In v3Packet.ScopedPdu.VbList
                                 Console.WriteLine("{0} -> ({1}) {2}", v.Oid.ToString(), SnmpConstants.GetTypeName(v.Value.Type), v.Value.ToString())
                             Next
                             ResultOid = True
                         Else
                             _erreur.Status = True
-                            _erreur.Description = String.Format("SNMPError: {0} ({1}): {2}", SnmpError.ErrorMessage(s3.ScopedPdu.ErrorStatus), s3.ScopedPdu.ErrorStatus, s3.ScopedPdu.ErrorIndex)
+                            _erreur.Description = String.Format("SNMPError: {0} ({1}): {2}", SnmpError.ErrorMessage(v3Packet.ScopedPdu.ErrorStatus), v3Packet.ScopedPdu.ErrorStatus, v3Packet.ScopedPdu.ErrorIndex)
                         End If
                     End If
                 End If
@@ -1092,7 +1092,7 @@ Public Class C_Snmp
         Dim pdu As New SnmpSharpNet.Pdu()
 
         'Socket SNMPv2c UDP class. Same packet
-        Dim v1Packet As SnmpPacket
+        Dim v2Packet As SnmpPacket
         Dim rootOid, curOid As SnmpSharpNet.Oid
 
         Dim addrV2 As SnmpSharpNet.IpAddress = New SnmpSharpNet.IpAddress(Host)
@@ -1115,7 +1115,7 @@ Public Class C_Snmp
 
 
             Try
-                v1Packet = targV2.Request(pdu, param)
+                v2Packet = targV2.Request(pdu, param)
             Catch ex As Exception
                 _erreur.Status = True
                 _erreur.Description = String.Format("Request failed: {0}", ex.Message)
@@ -1124,20 +1124,20 @@ Public Class C_Snmp
             End Try
             ' Replies must come back as v2c. Any other version aborts the walk with False, and
             ' rows already stored stay in Resultat.
-            If (v1Packet.Version <> SnmpVersion.Ver2) Then
+            If (v2Packet.Version <> SnmpVersion.Ver2) Then
                 _erreur.Status = True
                 _erreur.Description = String.Format("Received wrong SNMP version response packet.")
                 targV2.Close()
                 Return False
             End If
             ' check for errors
-            If (v1Packet.Pdu.ErrorStatus <> 0) Then
+            If (v2Packet.Pdu.ErrorStatus <> 0) Then
                 _erreur.Status = True
-                _erreur.Description = String.Format("SNMP agent returned error {0} for request Vb index {1}", v1Packet.Pdu.ErrorStatus, v1Packet.Pdu.ErrorIndex)
+                _erreur.Description = String.Format("SNMP agent returned error {0} for request Vb index {1}", v2Packet.Pdu.ErrorStatus, v2Packet.Pdu.ErrorIndex)
                 targV2.Close()
                 Return False
             End If
-            For Each vb As Vb In v1Packet.Pdu.VbList
+            For Each vb As Vb In v2Packet.Pdu.VbList
 
                 ' store that in current oid so we can check it
                 ' if it is in the tree we are looking for
@@ -1228,10 +1228,10 @@ Public Class C_Snmp
         CptCol = 0
         nextOidInstance = rootOid
         Do While (Loop1)
-            Dim v1PacketD As Dictionary(Of SnmpSharpNet.Oid, SnmpSharpNet.AsnType) = snmpNext.GetNext(SnmpVersion.Ver2, {nextOidInstance.ToString})
+            Dim reply As Dictionary(Of SnmpSharpNet.Oid, SnmpSharpNet.AsnType) = snmpNext.GetNext(SnmpVersion.Ver2, {nextOidInstance.ToString})
 
-            If v1PacketD IsNot Nothing Then
-                For Each vs As KeyValuePair(Of SnmpSharpNet.Oid, SnmpSharpNet.AsnType) In v1PacketD
+            If reply IsNot Nothing Then
+                For Each vs As KeyValuePair(Of SnmpSharpNet.Oid, SnmpSharpNet.AsnType) In reply
                     If rootOid.IsRootOf(vs.Key) Then
                         nextOid = vs.Key
                         CptCol = CptCol + 1
@@ -1253,9 +1253,9 @@ Public Class C_Snmp
 
         For lig = 1 To CptLigne
             For col = 1 To CptCol
-                Dim v1Packet As Dictionary(Of SnmpSharpNet.Oid, SnmpSharpNet.AsnType) = snmpNext.GetNext(SnmpVersion.Ver2, {curOid.ToString})
-                If Not v1Packet Is Nothing Then
-                    For Each vs As KeyValuePair(Of SnmpSharpNet.Oid, SnmpSharpNet.AsnType) In v1Packet
+                Dim reply As Dictionary(Of SnmpSharpNet.Oid, SnmpSharpNet.AsnType) = snmpNext.GetNext(SnmpVersion.Ver2, {curOid.ToString})
+                If Not reply Is Nothing Then
+                    For Each vs As KeyValuePair(Of SnmpSharpNet.Oid, SnmpSharpNet.AsnType) In reply
                         Oid1d.Add(vs)
                         TabRes(lig, col) = vs.Value.ToString
                         If rootOid.IsRootOf(vs.Key) Then
