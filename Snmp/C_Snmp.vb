@@ -531,8 +531,8 @@ Public Class C_Snmp
 
         Select Case Version
             Case 1  ' V1
-                Dim comunityOcet As New OctetString(_comunity_read)
-                Dim agentParam As New AgentParameters(SnmpVersion.Ver1, comunityOcet)
+                Dim comunityOctet As New OctetString(_comunity_read)
+                Dim agentParam As New AgentParameters(SnmpVersion.Ver1, comunityOctet)
                 Dim IpAdress As New IpAddress(Host)
                 Dim target As New UdpTarget(IpAdress)
                 target.Timeout = Timeout
@@ -563,8 +563,8 @@ Public Class C_Snmp
 
 
             Case 2  ' V2
-                Dim comunityOcet As New OctetString(_comunity_read)
-                Dim agentParam As New AgentParameters(SnmpVersion.Ver2, comunityOcet)
+                Dim comunityOctet As New OctetString(_comunity_read)
+                Dim agentParam As New AgentParameters(SnmpVersion.Ver2, comunityOctet)
                 Dim IpAdress As New IpAddress(Host)
                 Dim target As New UdpTarget(IpAdress)
                 target.Timeout = Timeout
@@ -690,8 +690,8 @@ Public Class C_Snmp
         _result = Nothing
         Select Case Version
             Case 1  ' V1
-                Dim comunityOcet As New OctetString(_comunity_read)
-                Dim agentParam As New AgentParameters(SnmpVersion.Ver1, comunityOcet)
+                Dim comunityOctet As New OctetString(_comunity_read)
+                Dim agentParam As New AgentParameters(SnmpVersion.Ver1, comunityOctet)
                 Dim IpAdress As New IpAddress(Host)
                 Dim target As New UdpTarget(IpAdress)
                 target.Timeout = Timeout
@@ -722,8 +722,8 @@ Public Class C_Snmp
 
 
             Case 2  ' V2
-                Dim comunityOcet As New OctetString(_comunity_read)
-                Dim agentParam As New AgentParameters(SnmpVersion.Ver2, comunityOcet)
+                Dim comunityOctet As New OctetString(_comunity_read)
+                Dim agentParam As New AgentParameters(SnmpVersion.Ver2, comunityOctet)
                 Dim IpAdress As New IpAddress(Host)
                 Dim target As New UdpTarget(IpAdress)
                 target.Timeout = Timeout
@@ -838,8 +838,8 @@ Public Class C_Snmp
 
         Dim p As Pdu
 
-        Dim comunityOcet As New OctetString(_comunity_read)
-        Dim agentParam As New AgentParameters(SnmpVersion.Ver2, comunityOcet)
+        Dim comunityOctet As New OctetString(_comunity_read)
+        Dim agentParam As New AgentParameters(SnmpVersion.Ver2, comunityOctet)
         Dim IpAdress As New IpAddress(Host)
         _target = New UdpTarget(IpAdress)
         _target.Timeout = Timeout
@@ -1087,7 +1087,7 @@ Public Class C_Snmp
     ''' cleared, so a reused dictionary keeps rows from earlier calls.
     ''' </summary>
     Public Function GetTable(ByVal Host As String, ByVal RequestOid As String, ByRef TabCol As List(Of UInteger), ByRef Resultat As Dictionary(Of String, Dictionary(Of UInteger, SnmpSharpNet.AsnType)), ByVal MaxRep As Integer) As Boolean
-        Dim bResulat As Boolean = True
+        Dim bResultat As Boolean = True
 
         Dim pdu As New SnmpSharpNet.Pdu()
 
@@ -1157,19 +1157,19 @@ Public Class C_Snmp
                     oidInstance = SnmpSharpNet.Oid.GetChildIdentifiers(rootOid, vb.Oid)
                     ReDim oidInstanceDel(oidInstance.Length - 2)
                     Array.Copy(oidInstance, 1, oidInstanceDel, 0, oidInstance.Length - 1) ' on supprime l index de la colonnes
-                    Dim SImpleOidInstance As String = InstanceToString(oidInstanceDel)  ' On crée un oid simple sous forme de String
+                    Dim SimpleOidInstance As String = InstanceToString(oidInstanceDel)  ' On crée un oid simple sous forme de String
                     Dim SindCol As UInteger = oidInstance(0) ' on récupere l'Index de la colonnes
                     ' TabCol collects each column number once, in the order first seen.
                     If Not TabCol.Contains(SindCol) Then TabCol.Add(SindCol) ' on ajoute l'index de la colonnes dans la liste
 
                     ' On range la valaur dans le bon dictionnaire 
-                    If Resultat.ContainsKey(SImpleOidInstance) Then
+                    If Resultat.ContainsKey(SimpleOidInstance) Then
 
                         ' A repeated cell overwrites the earlier value for that row and column.
-                        Resultat(SImpleOidInstance).Item(SindCol) = DirectCast(vb.Value.Clone, SnmpSharpNet.AsnType)
+                        Resultat(SimpleOidInstance).Item(SindCol) = DirectCast(vb.Value.Clone, SnmpSharpNet.AsnType)
                     Else
-                        Resultat(SImpleOidInstance) = New Dictionary(Of UInteger, SnmpSharpNet.AsnType)
-                        Resultat(SImpleOidInstance).Item(SindCol) = DirectCast(vb.Value.Clone, SnmpSharpNet.AsnType)
+                        Resultat(SimpleOidInstance) = New Dictionary(Of UInteger, SnmpSharpNet.AsnType)
+                        Resultat(SimpleOidInstance).Item(SindCol) = DirectCast(vb.Value.Clone, SnmpSharpNet.AsnType)
                     End If
                 End If
             Next
@@ -1183,7 +1183,7 @@ Public Class C_Snmp
             End If
         Loop
         targV2.Close()
-        Return bResulat
+        Return bResultat
     End Function
 
 #End Region
@@ -1199,7 +1199,7 @@ Public Class C_Snmp
 
         ' OnItr pour une premiere compatibilité avec l'api existante
 
-        Dim bResulat As Boolean = True
+        Dim bResultat As Boolean = True
         Dim lig As Integer
         Dim col As Integer
 
@@ -1273,7 +1273,7 @@ Public Class C_Snmp
             rootOid = curOid
         Next
 
-        Return bResulat
+        Return bResultat
     End Function
 
 #End Region
@@ -1287,7 +1287,7 @@ Public Class C_Snmp
         ' comes back as the number of rows. Rows are found by walking column Index with GetNext.
         ' The values of that column become the row instances, so that column must hold each row's
         ' own index.
-        Dim bResulat As Boolean = True
+        Dim bResultat As Boolean = True
         Dim lig As Integer
         Dim col As Integer
 
@@ -1354,18 +1354,18 @@ Public Class C_Snmp
                         End If
                     Next
                 Else
-                    bResulat = False
+                    bResultat = False
                 End If
             End If
         End If
-        Return bResulat
+        Return bResultat
     End Function
 
     Public Function GetOidTable(ByVal Host As String, ByVal Oid As String, ByRef TabRes As TableSnmp(,), ByRef CptCol As Integer, ByVal CptLigne As Integer, ByVal SnmpTimeOut As Integer, ByVal SnmpRetry As Integer, Optional ByVal Index As String = "1") As Boolean
 
         ' Same layout as GetQuickTable. Here TabRes is sized and each cell's Oid written before
         ' the request, and Valeur is then filled in the same positions.
-        Dim bResulat As Boolean = True
+        Dim bResultat As Boolean = True
         Dim lig As Integer
         Dim col As Integer
 
@@ -1426,17 +1426,17 @@ Public Class C_Snmp
                         End If
                     Next
                 Else
-                    bResulat = False
+                    bResultat = False
                 End If
             End If
         End If
-        Return bResulat
+        Return bResultat
     End Function
 
     Public Function GetAssocTable(ByVal Host As String, ByVal Oid As String, ByRef TabRes As String(,), ByRef CptCol As Integer, ByVal CptLigne As Integer, ByVal SnmpTimeOut As Integer, ByVal SnmpRetry As Integer, Optional ByVal Index As String = "1") As Boolean
 
         ' Same as GetQuickTable, except values are not trimmed.
-        Dim bResulat As Boolean = True
+        Dim bResultat As Boolean = True
         Dim lig As Integer
         Dim col As Integer
 
@@ -1495,11 +1495,11 @@ Public Class C_Snmp
                         End If
                     Next
                 Else
-                    bResulat = False
+                    bResultat = False
                 End If
             End If
         End If
-        Return bResulat
+        Return bResultat
     End Function
 
 
@@ -1508,7 +1508,7 @@ Public Class C_Snmp
         ' Reads one GetBulk from rootOid and keeps the values still inside the subtree. Rows
         ' beyond what a single bulk reply holds are not fetched.
         Dim oid1d As Dictionary(Of SnmpSharpNet.Oid, SnmpSharpNet.AsnType)
-        Dim resulatS As String() = Nothing
+        Dim resultatS As String() = Nothing
         Dim iCpt As Integer = 0
         oid1d = snmp.GetBulk(New String() {rootOid.ToString})
         If oid1d IsNot Nothing Then
@@ -1517,13 +1517,13 @@ Public Class C_Snmp
                 If rootOid.IsRootOf(vs.Key) = False Then
                     Exit For    ' on sort on a dépassé la table
                 End If
-                ReDim Preserve resulatS(iCpt)
-                resulatS(iCpt) = vs.Value.ToString
+                ReDim Preserve resultatS(iCpt)
+                resultatS(iCpt) = vs.Value.ToString
                 iCpt += 1
             Next
         End If
 
-        Return resulatS
+        Return resultatS
     End Function
 
     ' Effectue un Get snmp Next sur les oid de niveaux 1
@@ -1533,7 +1533,7 @@ Public Class C_Snmp
         ' Nothing when nothing lies under the root.
         Dim oid1d As Dictionary(Of Oid, AsnType)
         Dim boolVar As Boolean
-        Dim resulatS As String() = Nothing
+        Dim resultatS As String() = Nothing
         Dim iCpt As Integer = 0
         Dim snmpNext As String() = {rootOid.ToString}
         Do
@@ -1543,8 +1543,8 @@ Public Class C_Snmp
                 ' pas de getmultipple donc measurement = 1
                 For Each vs As KeyValuePair(Of SnmpSharpNet.Oid, SnmpSharpNet.AsnType) In oid1d
                     If rootOid.IsRootOf(vs.Key) = True Then
-                        ReDim Preserve resulatS(iCpt)
-                        resulatS(iCpt) = vs.Value.ToString
+                        ReDim Preserve resultatS(iCpt)
+                        resultatS(iCpt) = vs.Value.ToString
                         iCpt += 1
                         ' The next GetNext starts from the OID just returned.
                         snmpNext(0) = vs.Key.ToString
@@ -1559,7 +1559,7 @@ Public Class C_Snmp
             End If
         Loop While boolVar
 
-        Return resulatS
+        Return resultatS
     End Function
 
     ''' <summary>
