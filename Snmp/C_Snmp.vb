@@ -1215,7 +1215,7 @@ Public Class C_Snmp
 
 
         Dim CurOidInstanceTbl As UInteger()
-        Dim ss As Integer
+        Dim arcCount As Integer
 
         Dim ValLast As Integer
         Dim nextOidInstance As SnmpSharpNet.Oid
@@ -1245,8 +1245,8 @@ Public Class C_Snmp
             End If
         Loop
         CurOidInstanceTbl = rootOid.ToArray
-        ss = CurOidInstanceTbl.Length
-        ValLast = CurOidInstanceTbl(ss - 1)
+        arcCount = CurOidInstanceTbl.Length
+        ValLast = CurOidInstanceTbl(arcCount - 1)
         curOid = rootOid
 
         ReDim TabRes(CptLigne, CptCol)
@@ -1268,7 +1268,7 @@ Public Class C_Snmp
                     TabRes(lig, col) = targetOidStr
                 End If
             Next
-            CurOidInstanceTbl(ss - 1) = CurOidInstanceTbl(ss - 1) + 1
+            CurOidInstanceTbl(arcCount - 1) = CurOidInstanceTbl(arcCount - 1) + 1
             curOid = New SnmpSharpNet.Oid(CurOidInstanceTbl)
             rootOid = curOid
         Next
@@ -1532,7 +1532,7 @@ Public Class C_Snmp
         ' OIDs. It stops at the first OID outside the subtree or at a failed request. It returns
         ' Nothing when nothing lies under the root.
         Dim oid1d As Dictionary(Of Oid, AsnType)
-        Dim boolVar As Boolean
+        Dim bContinuer As Boolean
         Dim resultatS As String() = Nothing
         Dim iCpt As Integer = 0
         Dim snmpNext As String() = {rootOid.ToString}
@@ -1548,16 +1548,16 @@ Public Class C_Snmp
                         iCpt += 1
                         ' The next GetNext starts from the OID just returned.
                         snmpNext(0) = vs.Key.ToString
-                        boolVar = True
+                        bContinuer = True
                     Else
-                        boolVar = False ' il faut sortir
+                        bContinuer = False ' il faut sortir
                         Exit For
                     End If
                 Next
             Else
-                boolVar = False
+                bContinuer = False
             End If
-        Loop While boolVar
+        Loop While bContinuer
 
         Return resultatS
     End Function
