@@ -1210,7 +1210,6 @@ Public Class C_Snmp
         Dim Oid1d As New List(Of KeyValuePair(Of SnmpSharpNet.Oid, SnmpSharpNet.AsnType))
         Dim nextOid = rootOid
         Dim Loop1 As Boolean = True
-        Dim targetOidStr As String
         Dim snmpNext As New SnmpSharpNet.SimpleSnmp(Host, _comunity_read)
 
 
@@ -1263,9 +1262,7 @@ Public Class C_Snmp
                         End If
                     Next
                 Else
-                    targetOidStr = ""
-
-                    TabRes(lig, col) = targetOidStr
+                    TabRes(lig, col) = ""
                 End If
             Next
             CurOidInstanceTbl(arcCount - 1) = CurOidInstanceTbl(arcCount - 1) + 1
