@@ -1205,8 +1205,6 @@ Public Class C_Snmp
 
         Dim rootOid As New SnmpSharpNet.Oid(RequestOid)
         Dim curOid As SnmpSharpNet.Oid = rootOid
-        Dim CurOidInstance As SnmpSharpNet.Oid = curOid
-        Dim CpltpOidInstance As New List(Of UInt32)
         Dim Oid1d As New List(Of KeyValuePair(Of SnmpSharpNet.Oid, SnmpSharpNet.AsnType))
         Dim nextOid = rootOid
         Dim Loop1 As Boolean = True
