@@ -531,8 +531,8 @@ Public Class C_Snmp
 
         Select Case Version
             Case 1  ' V1
-                Dim comunityOcet As New OctetString(_comunity_read)
-                Dim agentParam As New AgentParameters(SnmpVersion.Ver1, comunityOcet)
+                Dim comunityOctet As New OctetString(_comunity_read)
+                Dim agentParam As New AgentParameters(SnmpVersion.Ver1, comunityOctet)
                 Dim IpAdress As New IpAddress(Host)
                 Dim target As New UdpTarget(IpAdress)
                 target.Timeout = Timeout
@@ -563,8 +563,8 @@ Public Class C_Snmp
 
 
             Case 2  ' V2
-                Dim comunityOcet As New OctetString(_comunity_read)
-                Dim agentParam As New AgentParameters(SnmpVersion.Ver2, comunityOcet)
+                Dim comunityOctet As New OctetString(_comunity_read)
+                Dim agentParam As New AgentParameters(SnmpVersion.Ver2, comunityOctet)
                 Dim IpAdress As New IpAddress(Host)
                 Dim target As New UdpTarget(IpAdress)
                 target.Timeout = Timeout
@@ -690,8 +690,8 @@ Public Class C_Snmp
         _result = Nothing
         Select Case Version
             Case 1  ' V1
-                Dim comunityOcet As New OctetString(_comunity_read)
-                Dim agentParam As New AgentParameters(SnmpVersion.Ver1, comunityOcet)
+                Dim comunityOctet As New OctetString(_comunity_read)
+                Dim agentParam As New AgentParameters(SnmpVersion.Ver1, comunityOctet)
                 Dim IpAdress As New IpAddress(Host)
                 Dim target As New UdpTarget(IpAdress)
                 target.Timeout = Timeout
@@ -722,8 +722,8 @@ Public Class C_Snmp
 
 
             Case 2  ' V2
-                Dim comunityOcet As New OctetString(_comunity_read)
-                Dim agentParam As New AgentParameters(SnmpVersion.Ver2, comunityOcet)
+                Dim comunityOctet As New OctetString(_comunity_read)
+                Dim agentParam As New AgentParameters(SnmpVersion.Ver2, comunityOctet)
                 Dim IpAdress As New IpAddress(Host)
                 Dim target As New UdpTarget(IpAdress)
                 target.Timeout = Timeout
@@ -838,8 +838,8 @@ Public Class C_Snmp
 
         Dim p As Pdu
 
-        Dim comunityOcet As New OctetString(_comunity_read)
-        Dim agentParam As New AgentParameters(SnmpVersion.Ver2, comunityOcet)
+        Dim comunityOctet As New OctetString(_comunity_read)
+        Dim agentParam As New AgentParameters(SnmpVersion.Ver2, comunityOctet)
         Dim IpAdress As New IpAddress(Host)
         _target = New UdpTarget(IpAdress)
         _target.Timeout = Timeout
@@ -955,35 +955,35 @@ Public Class C_Snmp
                 End Select
 
                 'Send request and wait for response
-                Dim s3 As SnmpV3Packet
+                Dim v3Packet As SnmpV3Packet
                 Try
-                    s3 = target.Request(p, agentV3Param)
+                    v3Packet = target.Request(p, agentV3Param)
                 Catch ex As Exception
                     _erreur.Status = True
                     _erreur.Description = String.Format("Error: {0}", ex.Message)
-                    s3 = Nothing
+                    v3Packet = Nothing
                 End Try
 
                 'If result is null then agent didn't reply or we couldn't parse the reply. 
-                If Not (s3 Is Nothing) Then
+                If Not (v3Packet Is Nothing) Then
                     'Check if we received an SNMP error from the agent
-                    If (s3.ScopedPdu.Type = PduType.Report) Then
+                    If (v3Packet.ScopedPdu.Type = PduType.Report) Then
                         ' A v3 report (wrong password, unknown user...) sets Erreur; the result stays False.
                         _erreur.Status = True
-                        _erreur.Description = SNMPV3ReportError.TranslateError(s3)
+                        _erreur.Description = SNMPV3ReportError.TranslateError(v3Packet)
                         Console.WriteLine("SNMPv3 report:")
-                        For Each v As Vb In s3.ScopedPdu.VbList
+                        For Each v As Vb In v3Packet.ScopedPdu.VbList
                             Console.WriteLine("{0} -> ({1}) {2}", v.Oid.ToString(), SnmpConstants.GetTypeName(v.Value.Type), v.Value.ToString())
                         Next
                     Else
-                        If (s3.ScopedPdu.ErrorStatus = 0) Then
-                            For Each v As Vb In s3.ScopedPdu.VbList
+                        If (v3Packet.ScopedPdu.ErrorStatus = 0) Then
+                            For Each v As Vb In v3Packet.ScopedPdu.VbList
                                 Console.WriteLine("{0} -> ({1}) {2}", v.Oid.ToString(), SnmpConstants.GetTypeName(v.Value.Type), v.Value.ToString())
                             Next
                             ResultOid = True
                         Else
                             _erreur.Status = True
-                            _erreur.Description = String.Format("SNMPError: {0} ({1}): {2}", SnmpError.ErrorMessage(s3.ScopedPdu.ErrorStatus), s3.ScopedPdu.ErrorStatus, s3.ScopedPdu.ErrorIndex)
+                            _erreur.Description = String.Format("SNMPError: {0} ({1}): {2}", SnmpError.ErrorMessage(v3Packet.ScopedPdu.ErrorStatus), v3Packet.ScopedPdu.ErrorStatus, v3Packet.ScopedPdu.ErrorIndex)
                         End If
                     End If
                 End If
@@ -1087,12 +1087,12 @@ Public Class C_Snmp
     ''' cleared, so a reused dictionary keeps rows from earlier calls.
     ''' </summary>
     Public Function GetTable(ByVal Host As String, ByVal RequestOid As String, ByRef TabCol As List(Of UInteger), ByRef Resultat As Dictionary(Of String, Dictionary(Of UInteger, SnmpSharpNet.AsnType)), ByVal MaxRep As Integer) As Boolean
-        Dim bResulat As Boolean = True
+        Dim bResultat As Boolean = True
 
         Dim pdu As New SnmpSharpNet.Pdu()
 
         'Socket SNMPv2c UDP class. Same packet
-        Dim v1Packet As SnmpPacket
+        Dim v2Packet As SnmpPacket
         Dim rootOid, curOid As SnmpSharpNet.Oid
 
         Dim addrV2 As SnmpSharpNet.IpAddress = New SnmpSharpNet.IpAddress(Host)
@@ -1115,7 +1115,7 @@ Public Class C_Snmp
 
 
             Try
-                v1Packet = targV2.Request(pdu, param)
+                v2Packet = targV2.Request(pdu, param)
             Catch ex As Exception
                 _erreur.Status = True
                 _erreur.Description = String.Format("Request failed: {0}", ex.Message)
@@ -1124,20 +1124,20 @@ Public Class C_Snmp
             End Try
             ' Replies must come back as v2c. Any other version aborts the walk with False, and
             ' rows already stored stay in Resultat.
-            If (v1Packet.Version <> SnmpVersion.Ver2) Then
+            If (v2Packet.Version <> SnmpVersion.Ver2) Then
                 _erreur.Status = True
                 _erreur.Description = String.Format("Received wrong SNMP version response packet.")
                 targV2.Close()
                 Return False
             End If
             ' check for errors
-            If (v1Packet.Pdu.ErrorStatus <> 0) Then
+            If (v2Packet.Pdu.ErrorStatus <> 0) Then
                 _erreur.Status = True
-                _erreur.Description = String.Format("SNMP agent returned error {0} for request Vb index {1}", v1Packet.Pdu.ErrorStatus, v1Packet.Pdu.ErrorIndex)
+                _erreur.Description = String.Format("SNMP agent returned error {0} for request Vb index {1}", v2Packet.Pdu.ErrorStatus, v2Packet.Pdu.ErrorIndex)
                 targV2.Close()
                 Return False
             End If
-            For Each vb As Vb In v1Packet.Pdu.VbList
+            For Each vb As Vb In v2Packet.Pdu.VbList
 
                 ' store that in current oid so we can check it
                 ' if it is in the tree we are looking for
@@ -1157,19 +1157,19 @@ Public Class C_Snmp
                     oidInstance = SnmpSharpNet.Oid.GetChildIdentifiers(rootOid, vb.Oid)
                     ReDim oidInstanceDel(oidInstance.Length - 2)
                     Array.Copy(oidInstance, 1, oidInstanceDel, 0, oidInstance.Length - 1) ' on supprime l index de la colonnes
-                    Dim SImpleOidInstance As String = InstanceToString(oidInstanceDel)  ' On crée un oid simple sous forme de String
+                    Dim SimpleOidInstance As String = InstanceToString(oidInstanceDel)  ' On crée un oid simple sous forme de String
                     Dim SindCol As UInteger = oidInstance(0) ' on récupere l'Index de la colonnes
                     ' TabCol collects each column number once, in the order first seen.
                     If Not TabCol.Contains(SindCol) Then TabCol.Add(SindCol) ' on ajoute l'index de la colonnes dans la liste
 
                     ' On range la valaur dans le bon dictionnaire 
-                    If Resultat.ContainsKey(SImpleOidInstance) Then
+                    If Resultat.ContainsKey(SimpleOidInstance) Then
 
                         ' A repeated cell overwrites the earlier value for that row and column.
-                        Resultat(SImpleOidInstance).Item(SindCol) = DirectCast(vb.Value.Clone, SnmpSharpNet.AsnType)
+                        Resultat(SimpleOidInstance).Item(SindCol) = DirectCast(vb.Value.Clone, SnmpSharpNet.AsnType)
                     Else
-                        Resultat(SImpleOidInstance) = New Dictionary(Of UInteger, SnmpSharpNet.AsnType)
-                        Resultat(SImpleOidInstance).Item(SindCol) = DirectCast(vb.Value.Clone, SnmpSharpNet.AsnType)
+                        Resultat(SimpleOidInstance) = New Dictionary(Of UInteger, SnmpSharpNet.AsnType)
+                        Resultat(SimpleOidInstance).Item(SindCol) = DirectCast(vb.Value.Clone, SnmpSharpNet.AsnType)
                     End If
                 End If
             Next
@@ -1183,7 +1183,7 @@ Public Class C_Snmp
             End If
         Loop
         targV2.Close()
-        Return bResulat
+        Return bResultat
     End Function
 
 #End Region
@@ -1199,23 +1199,20 @@ Public Class C_Snmp
 
         ' OnItr pour une premiere compatibilité avec l'api existante
 
-        Dim bResulat As Boolean = True
+        Dim bResultat As Boolean = True
         Dim lig As Integer
         Dim col As Integer
 
         Dim rootOid As New SnmpSharpNet.Oid(RequestOid)
         Dim curOid As SnmpSharpNet.Oid = rootOid
-        Dim CurOidInstance As SnmpSharpNet.Oid = curOid
-        Dim CpltpOidInstance As New List(Of UInt32)
         Dim Oid1d As New List(Of KeyValuePair(Of SnmpSharpNet.Oid, SnmpSharpNet.AsnType))
         Dim nextOid = rootOid
         Dim Loop1 As Boolean = True
-        Dim targetOidStr As String
         Dim snmpNext As New SnmpSharpNet.SimpleSnmp(Host, _comunity_read)
 
 
         Dim CurOidInstanceTbl As UInteger()
-        Dim ss As Integer
+        Dim arcCount As Integer
 
         Dim ValLast As Integer
         Dim nextOidInstance As SnmpSharpNet.Oid
@@ -1228,10 +1225,10 @@ Public Class C_Snmp
         CptCol = 0
         nextOidInstance = rootOid
         Do While (Loop1)
-            Dim v1PacketD As Dictionary(Of SnmpSharpNet.Oid, SnmpSharpNet.AsnType) = snmpNext.GetNext(SnmpVersion.Ver2, {nextOidInstance.ToString})
+            Dim reply As Dictionary(Of SnmpSharpNet.Oid, SnmpSharpNet.AsnType) = snmpNext.GetNext(SnmpVersion.Ver2, {nextOidInstance.ToString})
 
-            If v1PacketD IsNot Nothing Then
-                For Each vs As KeyValuePair(Of SnmpSharpNet.Oid, SnmpSharpNet.AsnType) In v1PacketD
+            If reply IsNot Nothing Then
+                For Each vs As KeyValuePair(Of SnmpSharpNet.Oid, SnmpSharpNet.AsnType) In reply
                     If rootOid.IsRootOf(vs.Key) Then
                         nextOid = vs.Key
                         CptCol = CptCol + 1
@@ -1245,17 +1242,17 @@ Public Class C_Snmp
             End If
         Loop
         CurOidInstanceTbl = rootOid.ToArray
-        ss = CurOidInstanceTbl.Length
-        ValLast = CurOidInstanceTbl(ss - 1)
+        arcCount = CurOidInstanceTbl.Length
+        ValLast = CurOidInstanceTbl(arcCount - 1)
         curOid = rootOid
 
         ReDim TabRes(CptLigne, CptCol)
 
         For lig = 1 To CptLigne
             For col = 1 To CptCol
-                Dim v1Packet As Dictionary(Of SnmpSharpNet.Oid, SnmpSharpNet.AsnType) = snmpNext.GetNext(SnmpVersion.Ver2, {curOid.ToString})
-                If Not v1Packet Is Nothing Then
-                    For Each vs As KeyValuePair(Of SnmpSharpNet.Oid, SnmpSharpNet.AsnType) In v1Packet
+                Dim reply As Dictionary(Of SnmpSharpNet.Oid, SnmpSharpNet.AsnType) = snmpNext.GetNext(SnmpVersion.Ver2, {curOid.ToString})
+                If Not reply Is Nothing Then
+                    For Each vs As KeyValuePair(Of SnmpSharpNet.Oid, SnmpSharpNet.AsnType) In reply
                         Oid1d.Add(vs)
                         TabRes(lig, col) = vs.Value.ToString
                         If rootOid.IsRootOf(vs.Key) Then
@@ -1263,17 +1260,15 @@ Public Class C_Snmp
                         End If
                     Next
                 Else
-                    targetOidStr = ""
-
-                    TabRes(lig, col) = targetOidStr
+                    TabRes(lig, col) = ""
                 End If
             Next
-            CurOidInstanceTbl(ss - 1) = CurOidInstanceTbl(ss - 1) + 1
+            CurOidInstanceTbl(arcCount - 1) = CurOidInstanceTbl(arcCount - 1) + 1
             curOid = New SnmpSharpNet.Oid(CurOidInstanceTbl)
             rootOid = curOid
         Next
 
-        Return bResulat
+        Return bResultat
     End Function
 
 #End Region
@@ -1287,7 +1282,7 @@ Public Class C_Snmp
         ' comes back as the number of rows. Rows are found by walking column Index with GetNext.
         ' The values of that column become the row instances, so that column must hold each row's
         ' own index.
-        Dim bResulat As Boolean = True
+        Dim bResultat As Boolean = True
         Dim lig As Integer
         Dim col As Integer
 
@@ -1354,18 +1349,18 @@ Public Class C_Snmp
                         End If
                     Next
                 Else
-                    bResulat = False
+                    bResultat = False
                 End If
             End If
         End If
-        Return bResulat
+        Return bResultat
     End Function
 
     Public Function GetOidTable(ByVal Host As String, ByVal Oid As String, ByRef TabRes As TableSnmp(,), ByRef CptCol As Integer, ByVal CptLigne As Integer, ByVal SnmpTimeOut As Integer, ByVal SnmpRetry As Integer, Optional ByVal Index As String = "1") As Boolean
 
         ' Same layout as GetQuickTable. Here TabRes is sized and each cell's Oid written before
         ' the request, and Valeur is then filled in the same positions.
-        Dim bResulat As Boolean = True
+        Dim bResultat As Boolean = True
         Dim lig As Integer
         Dim col As Integer
 
@@ -1426,17 +1421,17 @@ Public Class C_Snmp
                         End If
                     Next
                 Else
-                    bResulat = False
+                    bResultat = False
                 End If
             End If
         End If
-        Return bResulat
+        Return bResultat
     End Function
 
     Public Function GetAssocTable(ByVal Host As String, ByVal Oid As String, ByRef TabRes As String(,), ByRef CptCol As Integer, ByVal CptLigne As Integer, ByVal SnmpTimeOut As Integer, ByVal SnmpRetry As Integer, Optional ByVal Index As String = "1") As Boolean
 
         ' Same as GetQuickTable, except values are not trimmed.
-        Dim bResulat As Boolean = True
+        Dim bResultat As Boolean = True
         Dim lig As Integer
         Dim col As Integer
 
@@ -1495,11 +1490,11 @@ Public Class C_Snmp
                         End If
                     Next
                 Else
-                    bResulat = False
+                    bResultat = False
                 End If
             End If
         End If
-        Return bResulat
+        Return bResultat
     End Function
 
 
@@ -1508,7 +1503,7 @@ Public Class C_Snmp
         ' Reads one GetBulk from rootOid and keeps the values still inside the subtree. Rows
         ' beyond what a single bulk reply holds are not fetched.
         Dim oid1d As Dictionary(Of SnmpSharpNet.Oid, SnmpSharpNet.AsnType)
-        Dim resulatS As String() = Nothing
+        Dim resultatS As String() = Nothing
         Dim iCpt As Integer = 0
         oid1d = snmp.GetBulk(New String() {rootOid.ToString})
         If oid1d IsNot Nothing Then
@@ -1517,13 +1512,13 @@ Public Class C_Snmp
                 If rootOid.IsRootOf(vs.Key) = False Then
                     Exit For    ' on sort on a dépassé la table
                 End If
-                ReDim Preserve resulatS(iCpt)
-                resulatS(iCpt) = vs.Value.ToString
+                ReDim Preserve resultatS(iCpt)
+                resultatS(iCpt) = vs.Value.ToString
                 iCpt += 1
             Next
         End If
 
-        Return resulatS
+        Return resultatS
     End Function
 
     ' Effectue un Get snmp Next sur les oid de niveaux 1
@@ -1532,8 +1527,8 @@ Public Class C_Snmp
         ' OIDs. It stops at the first OID outside the subtree or at a failed request. It returns
         ' Nothing when nothing lies under the root.
         Dim oid1d As Dictionary(Of Oid, AsnType)
-        Dim boolVar As Boolean
-        Dim resulatS As String() = Nothing
+        Dim bContinuer As Boolean
+        Dim resultatS As String() = Nothing
         Dim iCpt As Integer = 0
         Dim snmpNext As String() = {rootOid.ToString}
         Do
@@ -1543,23 +1538,23 @@ Public Class C_Snmp
                 ' pas de getmultipple donc measurement = 1
                 For Each vs As KeyValuePair(Of SnmpSharpNet.Oid, SnmpSharpNet.AsnType) In oid1d
                     If rootOid.IsRootOf(vs.Key) = True Then
-                        ReDim Preserve resulatS(iCpt)
-                        resulatS(iCpt) = vs.Value.ToString
+                        ReDim Preserve resultatS(iCpt)
+                        resultatS(iCpt) = vs.Value.ToString
                         iCpt += 1
                         ' The next GetNext starts from the OID just returned.
                         snmpNext(0) = vs.Key.ToString
-                        boolVar = True
+                        bContinuer = True
                     Else
-                        boolVar = False ' il faut sortir
+                        bContinuer = False ' il faut sortir
                         Exit For
                     End If
                 Next
             Else
-                boolVar = False
+                bContinuer = False
             End If
-        Loop While boolVar
+        Loop While bContinuer
 
-        Return resulatS
+        Return resultatS
     End Function
 
     ''' <summary>
