@@ -542,16 +542,16 @@ Imports System.Data.SqlClient
         '-----------------------------
         ' Retourne le Max ID
         '-----------------------------
-        Dim Maxx As Integer = 1
+        Dim Max As Integer = 1
         Using MyCoMaster As New SqlConnection(DalGlobal.MaConnectionString)
             MyCoMaster.Open()
             ' Reads the maximum over the whole Elements table, not just over this product.
             Dim MaCommand As New SqlCommand("SELECT MAX(UniqueID) FROM Elements", MyCoMaster)
-            DalGlobal.MaBaseSQL.ExecuteScalar(MaCommand, Maxx)
+            DalGlobal.MaBaseSQL.ExecuteScalar(MaCommand, Max)
             MyCoMaster.Close()
         End Using
         ' GetNext adds 1 to this value.
-        Return Maxx
+        Return Max
     End Function
 
     ''' <summary>
