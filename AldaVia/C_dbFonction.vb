@@ -1130,7 +1130,7 @@ Public Class C_dbFonction
 
         Dim Target As SnmpSharpNet.UdpTarget
         Dim tmpVbCollection As SnmpSharpNet.VbCollection
-        Dim UnpayResult As SnmpSharpNet.SnmpV2Packet
+        Dim tmpPacket As SnmpSharpNet.SnmpV2Packet
 
         Dim tmpErreur As New C_Erreur
 
@@ -1208,22 +1208,22 @@ Public Class C_dbFonction
 
             ' If there is no reply, or the request throws, the Catch below leaves the result
             ' False.
-            UnpayResult = DirectCast(Target.Request(tmpPdu, Parameters), SnmpSharpNet.SnmpV2Packet)
-            If UnpayResult IsNot Nothing Then
+            tmpPacket = DirectCast(Target.Request(tmpPdu, Parameters), SnmpSharpNet.SnmpV2Packet)
+            If tmpPacket IsNot Nothing Then
 
                 ' A non-zero error status leaves every field untouched and the result False. The
                 ' error is recorded in tmpErreur.
-                If UnpayResult.Pdu.ErrorStatus <> 0 Then
+                If tmpPacket.Pdu.ErrorStatus <> 0 Then
                     ' agent reported an error with the request
                     tmpErreur.Status = True
                     tmpErreur.Description = String.Format("Error in SNMP reply. Error {0} index {1}",
-                        UnpayResult.Pdu.ErrorStatus,
-                        UnpayResult.Pdu.ErrorIndex)
+                        tmpPacket.Pdu.ErrorStatus,
+                        tmpPacket.Pdu.ErrorIndex)
                 Else
                     ' Reply variables are returned in the same order as they were added
                     '  to the VbList
 
-                    tmpVbCollection = UnpayResult.Pdu.VbList
+                    tmpVbCollection = tmpPacket.Pdu.VbList
                     ' Resultat is set before the values are read. A conversion error while reading
                     ' them is caught below, and the method still returns True with whatever fields
                     ' were already assigned.
