@@ -512,7 +512,7 @@ Public Class C_dbFonctions
         Dim target As SnmpSharpNet.UdpTarget = Nothing
         Dim Reponse As SnmpSharpNet.VbCollection
         Dim Erreur As New AllanorErreur.C_Erreur
-        Dim InOctets As SnmpSharpNet.Pdu
+        Dim UnPdu As SnmpSharpNet.Pdu
         Dim dbFonction As C_dbFonction
         Dim count2 As Integer = 0
 
@@ -532,7 +532,7 @@ Public Class C_dbFonctions
             target.Retry = SnmpRetry
 
             ' Create Pdu and add query elements
-            InOctets = New SnmpSharpNet.Pdu(SnmpSharpNet.PduType.Get)
+            UnPdu = New SnmpSharpNet.Pdu(SnmpSharpNet.PduType.Get)
 
             ' Definit les requêtes SNMP
             Select Case Gamme
@@ -542,12 +542,12 @@ Public Class C_dbFonctions
                     dbFonction = Me(0)
                     Select Case dbFonction.Role
                         Case ProduitReseau.ProduitReseauGlobal.TypeRole.borne, ProduitReseau.ProduitReseauGlobal.TypeRole.bornestation, ProduitReseau.ProduitReseauGlobal.TypeRole.repeteur
-                            InOctets.VbList.Add("1.3.6.1.4.1.28097.1.1.3.3") ' Number of stations
+                            UnPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.3.3") ' Number of stations
                         Case ProduitReseau.ProduitReseauGlobal.TypeRole.cpl, ProduitReseau.ProduitReseauGlobal.TypeRole.extender, ProduitReseau.ProduitReseauGlobal.TypeRole.station
-                            InOctets.VbList.Add("1.3.6.1.4.1.28097.1.1.2.1") ' Read state
-                            InOctets.VbList.Add("1.3.6.1.4.1.28097.1.1.2.4") ' Signal dBm
-                            InOctets.VbList.Add("1.3.6.1.4.1.28097.1.1.2.5") ' Quality
-                            InOctets.VbList.Add("1.3.6.1.4.1.28097.1.1.2.2") ' Wifi client MAC address
+                            UnPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.2.1") ' Read state
+                            UnPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.2.4") ' Signal dBm
+                            UnPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.2.5") ' Quality
+                            UnPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.2.2") ' Wifi client MAC address
                     End Select
                 Case "n"
                     ' The order of the OIDs added here sets the reply positions read back
@@ -555,23 +555,23 @@ Public Class C_dbFonctions
                     For Each dbFonction In Me
                         Select Case dbFonction.Role
                             Case ProduitReseau.ProduitReseauGlobal.TypeRole.borne, ProduitReseau.ProduitReseauGlobal.TypeRole.bornestation, ProduitReseau.ProduitReseauGlobal.TypeRole.repeteur
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.5." & dbFonction.Index.ToString) ' Canal
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.11." & dbFonction.Index.ToString) ' Number of stations
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.13." & dbFonction.Index.ToString) ' MAC address
+                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.5." & dbFonction.Index.ToString) ' Canal
+                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.11." & dbFonction.Index.ToString) ' Number of stations
+                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.13." & dbFonction.Index.ToString) ' MAC address
                             Case ProduitReseau.ProduitReseauGlobal.TypeRole.cpl, ProduitReseau.ProduitReseauGlobal.TypeRole.extender, ProduitReseau.ProduitReseauGlobal.TypeRole.station
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.2." & dbFonction.Index.ToString) ' SSID
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.5." & dbFonction.Index.ToString) ' Canal
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.9." & dbFonction.Index.ToString) ' Sécurité
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.12." & dbFonction.Index.ToString) ' Quality
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.13." & dbFonction.Index.ToString) ' Wifi client MAC address
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.14." & dbFonction.Index.ToString) ' Read state
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.16." & dbFonction.Index.ToString) ' Signal dBm
+                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.2." & dbFonction.Index.ToString) ' SSID
+                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.5." & dbFonction.Index.ToString) ' Canal
+                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.9." & dbFonction.Index.ToString) ' Sécurité
+                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.12." & dbFonction.Index.ToString) ' Quality
+                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.13." & dbFonction.Index.ToString) ' Wifi client MAC address
+                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.14." & dbFonction.Index.ToString) ' Read state
+                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.16." & dbFonction.Index.ToString) ' Signal dBm
                         End Select
                     Next
             End Select
 
             ' Execute the command synchronously
-            Dim v As SnmpSharpNet.SnmpV2Packet = CType(target.Request(InOctets, AgentParam), SnmpSharpNet.SnmpV2Packet)
+            Dim v As SnmpSharpNet.SnmpV2Packet = CType(target.Request(UnPdu, AgentParam), SnmpSharpNet.SnmpV2Packet)
             ' If result is null then agent didn't reply or we couldn't parse the reply.
             If v IsNot Nothing Then
                 ' ErrorStatus other then 0 is an error returned by the Agent - see SnmpConstants for error definitions
@@ -684,7 +684,7 @@ Public Class C_dbFonctions
         Dim AgentParam As SnmpSharpNet.AgentParameters
         Dim Erreur As New AllanorErreur.C_Erreur
         Dim dbFonction As C_dbFonction
-        Dim InOctets As SnmpSharpNet.Pdu
+        Dim UnPdu As SnmpSharpNet.Pdu
         Dim Target As SnmpSharpNet.UdpTarget
 
         Try
@@ -708,7 +708,7 @@ Public Class C_dbFonctions
             Target.Retry = SnmpRetry
 
             ' Create Pdu and add query elements
-            InOctets = New SnmpSharpNet.Pdu(SnmpSharpNet.PduType.Get)
+            UnPdu = New SnmpSharpNet.Pdu(SnmpSharpNet.PduType.Get)
 
             ' Definit les requêtes SNMP
             Select Case Gamme
@@ -716,12 +716,12 @@ Public Class C_dbFonctions
                     dbFonction = Me(0)
                     Select Case dbFonction.Role
                         Case ProduitReseau.ProduitReseauGlobal.TypeRole.borne, ProduitReseau.ProduitReseauGlobal.TypeRole.bornestation, ProduitReseau.ProduitReseauGlobal.TypeRole.repeteur
-                            InOctets.VbList.Add("1.3.6.1.4.1.28097.1.1.3.3") ' Number of stations
+                            UnPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.3.3") ' Number of stations
                         Case ProduitReseau.ProduitReseauGlobal.TypeRole.cpl, ProduitReseau.ProduitReseauGlobal.TypeRole.extender, ProduitReseau.ProduitReseauGlobal.TypeRole.station
-                            InOctets.VbList.Add("1.3.6.1.4.1.28097.1.1.2.1") ' Read state
-                            InOctets.VbList.Add("1.3.6.1.4.1.28097.1.1.2.4") ' Signal dBm
-                            InOctets.VbList.Add("1.3.6.1.4.1.28097.1.1.2.5") ' Quality
-                            InOctets.VbList.Add("1.3.6.1.4.1.28097.1.1.2.2") ' Wifi client MAC address
+                            UnPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.2.1") ' Read state
+                            UnPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.2.4") ' Signal dBm
+                            UnPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.2.5") ' Quality
+                            UnPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.2.2") ' Wifi client MAC address
                     End Select
                 Case "n"
                     ' The order of the OIDs added here sets the positions RequestAsyncCallback
@@ -729,17 +729,17 @@ Public Class C_dbFonctions
                     For Each dbFonction In Me
                         Select Case dbFonction.Role
                             Case ProduitReseau.ProduitReseauGlobal.TypeRole.borne, ProduitReseau.ProduitReseauGlobal.TypeRole.bornestation, ProduitReseau.ProduitReseauGlobal.TypeRole.repeteur
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.5." & dbFonction.Index.ToString) ' Canal
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.11." & dbFonction.Index.ToString) ' Number of stations
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.13." & dbFonction.Index.ToString) ' MAC address
+                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.5." & dbFonction.Index.ToString) ' Canal
+                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.11." & dbFonction.Index.ToString) ' Number of stations
+                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.13." & dbFonction.Index.ToString) ' MAC address
                             Case ProduitReseau.ProduitReseauGlobal.TypeRole.cpl, ProduitReseau.ProduitReseauGlobal.TypeRole.extender, ProduitReseau.ProduitReseauGlobal.TypeRole.station
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.2." & dbFonction.Index.ToString) ' SSID
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.5." & dbFonction.Index.ToString) ' Canal
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.9." & dbFonction.Index.ToString) ' Sécurité
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.12." & dbFonction.Index.ToString) ' Quality
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.13." & dbFonction.Index.ToString) ' Wifi client MAC address
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.14." & dbFonction.Index.ToString) ' Read state
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.16." & dbFonction.Index.ToString) ' Signal dBm
+                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.2." & dbFonction.Index.ToString) ' SSID
+                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.5." & dbFonction.Index.ToString) ' Canal
+                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.9." & dbFonction.Index.ToString) ' Sécurité
+                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.12." & dbFonction.Index.ToString) ' Quality
+                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.13." & dbFonction.Index.ToString) ' Wifi client MAC address
+                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.14." & dbFonction.Index.ToString) ' Read state
+                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.16." & dbFonction.Index.ToString) ' Signal dBm
                         End Select
 
                     Next
@@ -751,7 +751,7 @@ Public Class C_dbFonctions
             ' callback may end first. If anything above throws, no request is sent and Lock
             ' keeps its previous value.
             _lock = True
-            Target.RequestAsync(InOctets, AgentParam, AddressOf RequestAsyncCallback)
+            Target.RequestAsync(UnPdu, AgentParam, AddressOf RequestAsyncCallback)
 
         Catch ex As Exception
         End Try
