@@ -507,7 +507,7 @@ Public Class C_dbFonctions
                                    host As String,
                                    Gamme As String,
                                    dbProduit As C_dbProduit) As Integer
-        Dim Comunity As SnmpSharpNet.OctetString
+        Dim Community As SnmpSharpNet.OctetString
         Dim AgentParam As SnmpSharpNet.AgentParameters
         Dim target As SnmpSharpNet.UdpTarget = Nothing
         Dim Reponse As SnmpSharpNet.VbCollection
@@ -518,11 +518,11 @@ Public Class C_dbFonctions
 
         Try
 
-            ' Prepare Comunity value
-            Comunity = New SnmpSharpNet.OctetString(UnSnmp.Comunity_Read)
+            ' Prepare Community value
+            Community = New SnmpSharpNet.OctetString(UnSnmp.Comunity_Read)
 
             ' Prepare target
-            AgentParam = New SnmpSharpNet.AgentParameters(Comunity)
+            AgentParam = New SnmpSharpNet.AgentParameters(Community)
             ' Ver2 is fixed here, and the reply is cast to SnmpV2Packet further down, so the
             ' two must change together.
             AgentParam.Version = SnmpSharpNet.SnmpVersion.Ver2
@@ -680,7 +680,7 @@ Public Class C_dbFonctions
                                         host As String,
                                         Gamme As String,
                                         dbProduit As C_dbProduit) As Integer
-        Dim Comunity As SnmpSharpNet.OctetString
+        Dim Community As SnmpSharpNet.OctetString
         Dim AgentParam As SnmpSharpNet.AgentParameters
         Dim Erreur As New AllanorErreur.C_Erreur
         Dim dbFonction As C_dbFonction
@@ -694,11 +694,11 @@ Public Class C_dbFonctions
             _gamme = Gamme
             _dbProduit = dbProduit
 
-            ' Prepare Comunity value
-            Comunity = New SnmpSharpNet.OctetString(UnSnmp.Comunity_Read)
+            ' Prepare Community value
+            Community = New SnmpSharpNet.OctetString(UnSnmp.Comunity_Read)
 
             ' Prepare target
-            AgentParam = New SnmpSharpNet.AgentParameters(Comunity)
+            AgentParam = New SnmpSharpNet.AgentParameters(Community)
             AgentParam.Version = SnmpSharpNet.SnmpVersion.Ver2
             ' Prepare target
             Target = New SnmpSharpNet.UdpTarget(Net.IPAddress.Parse(dbProduit.IpAddress))
