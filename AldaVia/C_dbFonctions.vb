@@ -913,62 +913,62 @@ Public Class C_dbFonctions
         Dim bResultat As Boolean = False
         Try
             Dim dbReader As SqlDataReader
-            Dim dbProduit As C_dbFonction
+            Dim dbFonction As C_dbFonction
 
             dbReader = DalGlobal.MaBaseSQL.GetDataReader(Cmd, CommandBehavior.Default)
             If dbReader IsNot Nothing Then
                 If DalGlobal.MaBaseSQL.Erreur.Status = False Then
                     If dbReader.HasRows Then
                         While dbReader.Read
-                            dbProduit = New C_dbFonction
+                            dbFonction = New C_dbFonction
 
-                            dbProduit.UniqueID = CType(IIf(Convert.IsDBNull(dbReader("UniqueID")), 0, dbReader("UniqueID")), Integer)
-                            dbProduit.ProduitID = CType(IIf(Convert.IsDBNull(dbReader("ProduitID")), String.Empty, dbReader("ProduitID")), String)
-                            dbProduit.ElementID = CType(IIf(Convert.IsDBNull(dbReader("ElementID")), 0, dbReader("ElementID")), Integer)
-                            dbProduit.ElementName = CType(IIf(Convert.IsDBNull(dbReader("Label")), String.Empty, dbReader("Label")), String)
-                            dbProduit.ElementStatus = CType(IIf(Convert.IsDBNull(dbReader("Status")), 0, dbReader("Status")), Integer)
-                            dbProduit.Index = CType(IIf(Convert.IsDBNull(dbReader("IndexFct")), 0, dbReader("IndexFct")), Integer)
-                            dbProduit.Gamme = CType(IIf(Convert.IsDBNull(dbReader("Gamme")), String.Empty, dbReader("Gamme")), String)
-                            dbProduit.Role = CType(IIf(Convert.IsDBNull(dbReader("Role")), 0, dbReader("Role")), Integer)
-                            dbProduit.SSID = CType(IIf(Convert.IsDBNull(dbReader("SSID")), String.Empty, dbReader("SSID")), String)
-                            dbProduit.BSSID = CType(IIf(Convert.IsDBNull(dbReader("BSSID")), String.Empty, dbReader("BSSID")), String)
-                            dbProduit.Canal = CType(IIf(Convert.IsDBNull(dbReader("Canal")), 0, dbReader("Canal")), Integer)
-                            dbProduit.CanalAuto = CType(IIf(Convert.IsDBNull(dbReader("CanalAuto")), False, dbReader("CanalAuto")), Boolean)
-                            dbProduit.Securite = CType(IIf(Convert.IsDBNull(dbReader("Securite")), 0, dbReader("Securite")), Integer)
-                            dbProduit.Band = CType(IIf(Convert.IsDBNull(dbReader("Bande")), 0, dbReader("Bande")), Integer)
-                            dbProduit.Association = CType(IIf(Convert.IsDBNull(dbReader("Association")), 0, dbReader("Association")), Integer)
-                            dbProduit.SignaldBm = CType(IIf(Convert.IsDBNull(dbReader("SignaldBm")), 0, dbReader("SignaldBm")), Integer)
-                            dbProduit.SignalPrct = CType(IIf(Convert.IsDBNull(dbReader("SignalPrct")), 0, dbReader("SignalPrct")), Integer)
-                            dbProduit.ReseauID = CType(IIf(Convert.IsDBNull(dbReader("ReseauID")), 0, dbReader("ReseauID")), Integer)
-                            dbProduit.ifIndex = CType(IIf(Convert.IsDBNull(dbReader("IfIndex")), 0, dbReader("IfIndex")), Integer)
-                            dbProduit.bIsolating = CType(IIf(Convert.IsDBNull(dbReader("Isolating")), False, dbReader("Isolating")), Boolean)
-                            dbProduit.StateConnected = CType(IIf(Convert.IsDBNull(dbReader("Connected")), False, dbReader("Connected")), Boolean)
-                            dbProduit.ProductName = CType(IIf(Convert.IsDBNull(dbReader("FirmwareName")), String.Empty, dbReader("FirmwareName")), String)
-                            dbProduit.ProductDescription = CType(IIf(Convert.IsDBNull(dbReader("Description")), String.Empty, dbReader("Description")), String)
-                            dbProduit.FirmwareExt = CType(IIf(Convert.IsDBNull(dbReader("FirmwareExt")), String.Empty, dbReader("FirmwareExt")), String)
-                            dbProduit.bHashValide = CType(IIf(Convert.IsDBNull(dbReader("bHashValide")), False, dbReader("bHashValide")), Boolean)
-                            dbProduit.bNew = CType(IIf(Convert.IsDBNull(dbReader("bNew")), False, dbReader("bNew")), Boolean)
-                            dbProduit.bDetected = CType(IIf(Convert.IsDBNull(dbReader("bDetected")), False, dbReader("bDetected")), Boolean)
-                            dbProduit.bIpconflit = CType(IIf(Convert.IsDBNull(dbReader("bIpConflit")), False, dbReader("bIpConflit")), Boolean)
-                            dbProduit.GroupeId = CType(IIf(Convert.IsDBNull(dbReader("Groupe")), 0, dbReader("Groupe")), Integer)
+                            dbFonction.UniqueID = CType(IIf(Convert.IsDBNull(dbReader("UniqueID")), 0, dbReader("UniqueID")), Integer)
+                            dbFonction.ProduitID = CType(IIf(Convert.IsDBNull(dbReader("ProduitID")), String.Empty, dbReader("ProduitID")), String)
+                            dbFonction.ElementID = CType(IIf(Convert.IsDBNull(dbReader("ElementID")), 0, dbReader("ElementID")), Integer)
+                            dbFonction.ElementName = CType(IIf(Convert.IsDBNull(dbReader("Label")), String.Empty, dbReader("Label")), String)
+                            dbFonction.ElementStatus = CType(IIf(Convert.IsDBNull(dbReader("Status")), 0, dbReader("Status")), Integer)
+                            dbFonction.Index = CType(IIf(Convert.IsDBNull(dbReader("IndexFct")), 0, dbReader("IndexFct")), Integer)
+                            dbFonction.Gamme = CType(IIf(Convert.IsDBNull(dbReader("Gamme")), String.Empty, dbReader("Gamme")), String)
+                            dbFonction.Role = CType(IIf(Convert.IsDBNull(dbReader("Role")), 0, dbReader("Role")), Integer)
+                            dbFonction.SSID = CType(IIf(Convert.IsDBNull(dbReader("SSID")), String.Empty, dbReader("SSID")), String)
+                            dbFonction.BSSID = CType(IIf(Convert.IsDBNull(dbReader("BSSID")), String.Empty, dbReader("BSSID")), String)
+                            dbFonction.Canal = CType(IIf(Convert.IsDBNull(dbReader("Canal")), 0, dbReader("Canal")), Integer)
+                            dbFonction.CanalAuto = CType(IIf(Convert.IsDBNull(dbReader("CanalAuto")), False, dbReader("CanalAuto")), Boolean)
+                            dbFonction.Securite = CType(IIf(Convert.IsDBNull(dbReader("Securite")), 0, dbReader("Securite")), Integer)
+                            dbFonction.Band = CType(IIf(Convert.IsDBNull(dbReader("Bande")), 0, dbReader("Bande")), Integer)
+                            dbFonction.Association = CType(IIf(Convert.IsDBNull(dbReader("Association")), 0, dbReader("Association")), Integer)
+                            dbFonction.SignaldBm = CType(IIf(Convert.IsDBNull(dbReader("SignaldBm")), 0, dbReader("SignaldBm")), Integer)
+                            dbFonction.SignalPrct = CType(IIf(Convert.IsDBNull(dbReader("SignalPrct")), 0, dbReader("SignalPrct")), Integer)
+                            dbFonction.ReseauID = CType(IIf(Convert.IsDBNull(dbReader("ReseauID")), 0, dbReader("ReseauID")), Integer)
+                            dbFonction.ifIndex = CType(IIf(Convert.IsDBNull(dbReader("IfIndex")), 0, dbReader("IfIndex")), Integer)
+                            dbFonction.bIsolating = CType(IIf(Convert.IsDBNull(dbReader("Isolating")), False, dbReader("Isolating")), Boolean)
+                            dbFonction.StateConnected = CType(IIf(Convert.IsDBNull(dbReader("Connected")), False, dbReader("Connected")), Boolean)
+                            dbFonction.ProductName = CType(IIf(Convert.IsDBNull(dbReader("FirmwareName")), String.Empty, dbReader("FirmwareName")), String)
+                            dbFonction.ProductDescription = CType(IIf(Convert.IsDBNull(dbReader("Description")), String.Empty, dbReader("Description")), String)
+                            dbFonction.FirmwareExt = CType(IIf(Convert.IsDBNull(dbReader("FirmwareExt")), String.Empty, dbReader("FirmwareExt")), String)
+                            dbFonction.bHashValide = CType(IIf(Convert.IsDBNull(dbReader("bHashValide")), False, dbReader("bHashValide")), Boolean)
+                            dbFonction.bNew = CType(IIf(Convert.IsDBNull(dbReader("bNew")), False, dbReader("bNew")), Boolean)
+                            dbFonction.bDetected = CType(IIf(Convert.IsDBNull(dbReader("bDetected")), False, dbReader("bDetected")), Boolean)
+                            dbFonction.bIpconflit = CType(IIf(Convert.IsDBNull(dbReader("bIpConflit")), False, dbReader("bIpConflit")), Boolean)
+                            dbFonction.GroupeId = CType(IIf(Convert.IsDBNull(dbReader("Groupe")), 0, dbReader("Groupe")), Integer)
                             ' The group is built from the joined row, so it carries only
                             ' UniqueID and Libelle.
-                            dbProduit.Groupe = New C_dbGroupe
-                            dbProduit.Groupe.UniqueID = dbProduit.GroupeId
-                            dbProduit.Groupe.Libelle = CType(IIf(Convert.IsDBNull(dbReader("Libelle")), String.Empty, dbReader("Libelle")), String)
+                            dbFonction.Groupe = New C_dbGroupe
+                            dbFonction.Groupe.UniqueID = dbFonction.GroupeId
+                            dbFonction.Groupe.Libelle = CType(IIf(Convert.IsDBNull(dbReader("Libelle")), String.Empty, dbReader("Libelle")), String)
 
                             Try
-                                dbProduit.ReseauID = CType(IIf(Convert.IsDBNull(dbReader("ReseauID")), 0, dbReader("ReseauID")), Integer)
-                                dbProduit.ifIndex = CType(IIf(Convert.IsDBNull(dbReader("IfIndex")), 0, dbReader("IfIndex")), Integer)
+                                dbFonction.ReseauID = CType(IIf(Convert.IsDBNull(dbReader("ReseauID")), 0, dbReader("ReseauID")), Integer)
+                                dbFonction.ifIndex = CType(IIf(Convert.IsDBNull(dbReader("IfIndex")), 0, dbReader("IfIndex")), Integer)
 
                             Catch ex As Exception
                                 ' Table pour l'update
                                 _bUpdateTable = True
-                                dbProduit.ReseauID = 0
-                                dbProduit.ifIndex = 0
+                                dbFonction.ReseauID = 0
+                                dbFonction.ifIndex = 0
                             End Try
 
-                            Me.Add(dbProduit)
+                            Me.Add(dbFonction)
 
                         End While
                         dbReader.Close()
