@@ -1024,7 +1024,7 @@ Public Class C_dbFonction
 
                                     ' Access-point style roles read only the association count.
                                     ' Their BSSID is taken from the product MAC address.
-                                    If UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.3.3", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                                    If UnSnmp.GetSnmp(host, C_Snmp.OID_G_WIFI_CLIENT_COUNT, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                         ' The reply text is converted to Integer implicitly. A
                                         ' non-numeric reply throws, and the outer Catch ends the
                                         ' poll.
@@ -1037,15 +1037,15 @@ Public Class C_dbFonction
                                     ' The three reads are separate requests. An exception in one
                                     ' skips the reads after it but keeps the values already read.
                                     Try
-                                        If UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.2.4", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                                        If UnSnmp.GetSnmp(host, C_Snmp.OID_G_WIFI_SIGNAL_DBM, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                             _signaldBm = UnSnmp.Result(0).Value.ToString
                                         End If
 
-                                        If UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.2.5", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                                        If UnSnmp.GetSnmp(host, C_Snmp.OID_G_WIFI_SIGNAL_POURCENT, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                             _signalPrct = UnSnmp.Result(0).Value.ToString
                                         End If
 
-                                        If UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.2.2", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                                        If UnSnmp.GetSnmp(host, C_Snmp.OID_G_WIFI_BSSID, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                             _BSSID = UnSnmp.Result(0).Value.ToString.Replace(" "c, ":"c)
                                         End If
 
@@ -1070,7 +1070,7 @@ Public Class C_dbFonction
                             Try
                                 ' Reads the whole table in one call, 21 columns wide, with rows
                                 ' numbered from 1 to NbLignes.
-                                If UnSnmp.GetQuickTable(host, "1.3.6.1.4.1.28097.7.2.1", Maliste, NbLignes, 21, SnmpTimeOut, SnmpRetry, "1") Then
+                                If UnSnmp.GetQuickTable(host, C_Snmp.OID_STATUS_IFWLAN_TABLE, Maliste, NbLignes, C_Snmp.CPT_STATUS_IFWLAN_TABLE_TAILLE, SnmpTimeOut, SnmpRetry, "1") Then
                                     For I As Integer = 1 To NbLignes
 
                                         ' Column 8 holds the function index. The first row whose
@@ -1159,16 +1159,16 @@ Public Class C_dbFonction
                         Select Case _role
                             Case TypeRole.AccessPoint, TypeRole.AccessPointIsolated, TypeRole.mesh
 
-                                tmpPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.3.3")
+                                tmpPdu.VbList.Add(C_Snmp.OID_G_WIFI_CLIENT_COUNT)
 
                             Case TypeRole.Infraclient, TypeRole.adHoc, TypeRole.Repeater
                                 ' Order matters: the reply is read back by position as state, dBm,
                                 ' percentage, then BSSID.
-                                tmpPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.2.1")
-                                tmpPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.2.4")
-                                tmpPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.2.5")
+                                tmpPdu.VbList.Add(C_Snmp.OID_G_WIFI_WLAN_STATE)
+                                tmpPdu.VbList.Add(C_Snmp.OID_G_WIFI_SIGNAL_DBM)
+                                tmpPdu.VbList.Add(C_Snmp.OID_G_WIFI_SIGNAL_POURCENT)
 
-                                tmpPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.2.2")
+                                tmpPdu.VbList.Add(C_Snmp.OID_G_WIFI_BSSID)
 
                         End Select
                     Case TypeElement.Ethernet
@@ -1185,17 +1185,17 @@ Public Class C_dbFonction
                                 ' Each column OID is suffixed with _index, so Index must hold the
                                 ' function's network index for the row to match. For example,
                                 ' index 2 reads column 11 at ".11.2".
-                                tmpPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.11." & _index.ToString)
-                                tmpPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.13." & _index.ToString)
+                                tmpPdu.VbList.Add(C_Snmp.OID_WLAN_TABLE_NPEERS & "." & _index.ToString)
+                                tmpPdu.VbList.Add(C_Snmp.OID_WLAN_TABLE_BSSID & "." & _index.ToString)
 
                             Case TypeRole.Infraclient, TypeRole.adHoc, TypeRole.Repeater
 
                                 ' Order matters: the reply is read back by position as column 12,
                                 ' 13, 14, then 16.
-                                tmpPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.12." & _index.ToString)
-                                tmpPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.13." & _index.ToString)
-                                tmpPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.14." & _index.ToString)
-                                tmpPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.16." & _index.ToString)
+                                tmpPdu.VbList.Add(C_Snmp.OID_WLAN_TABLE_QUALITY & "." & _index.ToString)
+                                tmpPdu.VbList.Add(C_Snmp.OID_WLAN_TABLE_BSSID & "." & _index.ToString)
+                                tmpPdu.VbList.Add(C_Snmp.OID_WLAN_TABLE_STATE & "." & _index.ToString)
+                                tmpPdu.VbList.Add(C_Snmp.OID_WLAN_TABLE_BEACON_SIGNAL & "." & _index.ToString)
 
                         End Select
                     Case TypeElement.Ethernet

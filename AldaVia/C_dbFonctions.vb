@@ -542,12 +542,12 @@ Public Class C_dbFonctions
                     dbFonction = Me(0)
                     Select Case dbFonction.Role
                         Case ProduitReseau.ProduitReseauGlobal.TypeRole.borne, ProduitReseau.ProduitReseauGlobal.TypeRole.bornestation, ProduitReseau.ProduitReseauGlobal.TypeRole.repeteur
-                            UnPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.3.3") ' Number of stations
+                            UnPdu.VbList.Add(Snmp.C_Snmp.OID_G_WIFI_CLIENT_COUNT) ' Number of stations
                         Case ProduitReseau.ProduitReseauGlobal.TypeRole.cpl, ProduitReseau.ProduitReseauGlobal.TypeRole.extender, ProduitReseau.ProduitReseauGlobal.TypeRole.station
-                            UnPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.2.1") ' Read state
-                            UnPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.2.4") ' Signal dBm
-                            UnPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.2.5") ' Quality
-                            UnPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.2.2") ' Wifi client MAC address
+                            UnPdu.VbList.Add(Snmp.C_Snmp.OID_G_WIFI_WLAN_STATE) ' Read state
+                            UnPdu.VbList.Add(Snmp.C_Snmp.OID_G_WIFI_SIGNAL_DBM) ' Signal dBm
+                            UnPdu.VbList.Add(Snmp.C_Snmp.OID_G_WIFI_SIGNAL_POURCENT) ' Quality
+                            UnPdu.VbList.Add(Snmp.C_Snmp.OID_G_WIFI_BSSID) ' Wifi client MAC address
                     End Select
                 Case "n"
                     ' The order of the OIDs added here sets the reply positions read back
@@ -555,17 +555,17 @@ Public Class C_dbFonctions
                     For Each dbFonction In Me
                         Select Case dbFonction.Role
                             Case ProduitReseau.ProduitReseauGlobal.TypeRole.borne, ProduitReseau.ProduitReseauGlobal.TypeRole.bornestation, ProduitReseau.ProduitReseauGlobal.TypeRole.repeteur
-                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.5." & dbFonction.Index.ToString) ' Canal
-                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.11." & dbFonction.Index.ToString) ' Number of stations
-                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.13." & dbFonction.Index.ToString) ' MAC address
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_CHANNEL & "." & dbFonction.Index.ToString) ' Canal
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_NPEERS & "." & dbFonction.Index.ToString) ' Number of stations
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_BSSID & "." & dbFonction.Index.ToString) ' MAC address
                             Case ProduitReseau.ProduitReseauGlobal.TypeRole.cpl, ProduitReseau.ProduitReseauGlobal.TypeRole.extender, ProduitReseau.ProduitReseauGlobal.TypeRole.station
-                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.2." & dbFonction.Index.ToString) ' SSID
-                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.5." & dbFonction.Index.ToString) ' Canal
-                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.9." & dbFonction.Index.ToString) ' Sécurité
-                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.12." & dbFonction.Index.ToString) ' Quality
-                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.13." & dbFonction.Index.ToString) ' Wifi client MAC address
-                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.14." & dbFonction.Index.ToString) ' Read state
-                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.16." & dbFonction.Index.ToString) ' Signal dBm
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_SSID & "." & dbFonction.Index.ToString) ' SSID
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_CHANNEL & "." & dbFonction.Index.ToString) ' Canal
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_SECURITY & "." & dbFonction.Index.ToString) ' Sécurité
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_QUALITY & "." & dbFonction.Index.ToString) ' Quality
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_BSSID & "." & dbFonction.Index.ToString) ' Wifi client MAC address
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_STATE & "." & dbFonction.Index.ToString) ' Read state
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_BEACON_SIGNAL & "." & dbFonction.Index.ToString) ' Signal dBm
                         End Select
                     Next
             End Select
@@ -716,12 +716,12 @@ Public Class C_dbFonctions
                     dbFonction = Me(0)
                     Select Case dbFonction.Role
                         Case ProduitReseau.ProduitReseauGlobal.TypeRole.borne, ProduitReseau.ProduitReseauGlobal.TypeRole.bornestation, ProduitReseau.ProduitReseauGlobal.TypeRole.repeteur
-                            UnPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.3.3") ' Number of stations
+                            UnPdu.VbList.Add(Snmp.C_Snmp.OID_G_WIFI_CLIENT_COUNT) ' Number of stations
                         Case ProduitReseau.ProduitReseauGlobal.TypeRole.cpl, ProduitReseau.ProduitReseauGlobal.TypeRole.extender, ProduitReseau.ProduitReseauGlobal.TypeRole.station
-                            UnPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.2.1") ' Read state
-                            UnPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.2.4") ' Signal dBm
-                            UnPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.2.5") ' Quality
-                            UnPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.2.2") ' Wifi client MAC address
+                            UnPdu.VbList.Add(Snmp.C_Snmp.OID_G_WIFI_WLAN_STATE) ' Read state
+                            UnPdu.VbList.Add(Snmp.C_Snmp.OID_G_WIFI_SIGNAL_DBM) ' Signal dBm
+                            UnPdu.VbList.Add(Snmp.C_Snmp.OID_G_WIFI_SIGNAL_POURCENT) ' Quality
+                            UnPdu.VbList.Add(Snmp.C_Snmp.OID_G_WIFI_BSSID) ' Wifi client MAC address
                     End Select
                 Case "n"
                     ' The order of the OIDs added here sets the positions RequestAsyncCallback
@@ -729,17 +729,17 @@ Public Class C_dbFonctions
                     For Each dbFonction In Me
                         Select Case dbFonction.Role
                             Case ProduitReseau.ProduitReseauGlobal.TypeRole.borne, ProduitReseau.ProduitReseauGlobal.TypeRole.bornestation, ProduitReseau.ProduitReseauGlobal.TypeRole.repeteur
-                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.5." & dbFonction.Index.ToString) ' Canal
-                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.11." & dbFonction.Index.ToString) ' Number of stations
-                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.13." & dbFonction.Index.ToString) ' MAC address
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_CHANNEL & "." & dbFonction.Index.ToString) ' Canal
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_NPEERS & "." & dbFonction.Index.ToString) ' Number of stations
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_BSSID & "." & dbFonction.Index.ToString) ' MAC address
                             Case ProduitReseau.ProduitReseauGlobal.TypeRole.cpl, ProduitReseau.ProduitReseauGlobal.TypeRole.extender, ProduitReseau.ProduitReseauGlobal.TypeRole.station
-                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.2." & dbFonction.Index.ToString) ' SSID
-                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.5." & dbFonction.Index.ToString) ' Canal
-                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.9." & dbFonction.Index.ToString) ' Sécurité
-                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.12." & dbFonction.Index.ToString) ' Quality
-                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.13." & dbFonction.Index.ToString) ' Wifi client MAC address
-                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.14." & dbFonction.Index.ToString) ' Read state
-                                UnPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.16." & dbFonction.Index.ToString) ' Signal dBm
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_SSID & "." & dbFonction.Index.ToString) ' SSID
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_CHANNEL & "." & dbFonction.Index.ToString) ' Canal
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_SECURITY & "." & dbFonction.Index.ToString) ' Sécurité
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_QUALITY & "." & dbFonction.Index.ToString) ' Quality
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_BSSID & "." & dbFonction.Index.ToString) ' Wifi client MAC address
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_STATE & "." & dbFonction.Index.ToString) ' Read state
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_BEACON_SIGNAL & "." & dbFonction.Index.ToString) ' Signal dBm
                         End Select
 
                     Next

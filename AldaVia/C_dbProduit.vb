@@ -560,12 +560,12 @@ Public Class C_dbProduit
         '=== Estce quil repond au SNMP
         Select Case _gamme
             Case "n"
-                txOid = "1.3.6.1.4.1.28097.2.1.0"   'oidMAC_NEW
+                txOid = C_Snmp.OID_N_MAC_ADDRESS   'oidMAC_NEW
             Case "g"
                 If _firmwareId.Contains("2080") Then        ' cas de la chaine oem
-                    txOid = "1.3.6.1.2.1.2.2.1.6.2"  'oidMAC_OLD
+                    txOid = C_Snmp.OID_MAC_ADDRESS  'oidMAC_OLD
                 Else
-                    txOid = "1.3.6.1.2.1.2.2.1.6.1"  'oidMAC_OLD
+                    txOid = C_Snmp.OID_MAC_ADDRESS_S  'oidMAC_OLD
                 End If
         End Select
         ' Reset before polling so that no reply, or a MAC that does not match, leaves CanSnmp
@@ -589,13 +589,13 @@ Public Class C_dbProduit
             If _uniqueID = UnMac.ToUpper() Then
                 _canSnmp = True
                 ' verif si description  1.3.6.1.4.1.28097.1.4.14
-                If UnSnmp.GetSnmp(_ipAddress.ToString(), "1.3.6.1.2.1.1.6.0", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                If UnSnmp.GetSnmp(_ipAddress.ToString(), C_Snmp.OID_SYSLOCATION, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                     _description = UnSnmp.Result.Item(0).Value.ToString()
                 Else
                     _description = ""
                 End If
                 '  verif si Version de firmware
-                If UnSnmp.GetSnmp(_ipAddress.ToString(), "1.3.6.1.2.1.1.1.0", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                If UnSnmp.GetSnmp(_ipAddress.ToString(), C_Snmp.OID_SYSDESCR, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                     Dim txInfo As String
                     Dim UnFirm As C_Firmware
                     txInfo = UnSnmp.Result.Item(0).Value.ToString()
@@ -612,7 +612,7 @@ Public Class C_dbProduit
             End If
             ' Lecture du hashcheking si on produit gamme N 
             If _gamme = "n" Then
-                If UnSnmp.GetSnmp(_ipAddress.ToString(), "1.3.6.1.4.1.28097.1.2.7.0", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                If UnSnmp.GetSnmp(_ipAddress.ToString(), C_Snmp.OID_CONFIG_HASH, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                     _hashLu = UnSnmp.Result.Item(0).Value.ToString()
                 End If
             Else
@@ -640,12 +640,12 @@ Public Class C_dbProduit
         '=== Estce quil repond au SNMP
         Select Case _gamme
             Case "n"
-                txOid = "1.3.6.1.4.1.28097.2.1.0"   'oidMAC_NEW
+                txOid = C_Snmp.OID_N_MAC_ADDRESS   'oidMAC_NEW
             Case "g"
                 If _firmwareId.Contains("2080") Then        ' cas de la chaine oem
-                    txOid = "1.3.6.1.2.1.2.2.1.6.2"  'oidMAC_OLD
+                    txOid = C_Snmp.OID_MAC_ADDRESS  'oidMAC_OLD
                 Else
-                    txOid = "1.3.6.1.2.1.2.2.1.6.1"  'oidMAC_OLD
+                    txOid = C_Snmp.OID_MAC_ADDRESS_S  'oidMAC_OLD
                 End If
         End Select
         _canSnmp = False        ' pas d'exception
@@ -662,10 +662,10 @@ Public Class C_dbProduit
             }
             Dim pdu = New SnmpSharpNet.Pdu(SnmpSharpNet.PduType.Get)
             pdu.VbList.Add(txOid)
-            pdu.VbList.Add("1.3.6.1.2.1.1.6.0")
-            pdu.VbList.Add("1.3.6.1.2.1.1.1.0")
+            pdu.VbList.Add(C_Snmp.OID_SYSLOCATION)
+            pdu.VbList.Add(C_Snmp.OID_SYSDESCR)
             If _gamme = "n" Then
-                pdu.VbList.Add("1.3.6.1.4.1.28097.1.2.7.0")
+                pdu.VbList.Add(C_Snmp.OID_CONFIG_HASH)
             End If
             ' Lock is raised before the request is queued, since the callback may end first, and it
             ' is cleared at the end of the callback whatever the outcome.
@@ -788,7 +788,7 @@ Public Class C_dbProduit
         Dim UnHash As String
         UnHash = ""
         If _gamme = "n" Then
-            If UnSnmp.GetSnmp(_ipAddress, "1.3.6.1.4.1.28097.1.2.7.0", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+            If UnSnmp.GetSnmp(_ipAddress, C_Snmp.OID_CONFIG_HASH, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                 UnHash = UnSnmp.Result.Item(0).Value.ToString().Trim
             End If
         End If
