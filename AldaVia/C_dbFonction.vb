@@ -210,21 +210,21 @@ Public Class C_dbFonction
             ' Role codes map to localised labels, and an unknown role gives empty text. Role 2
             ' with bIsolating set shares the label of role 8.
             Select Case _role
-                Case 1
+                Case TypeRole.InfraClient
                     Return ProduitReseau.ProduitReseauGlobal.LocRM.GetString("Role_Infraclient")
-                Case 2
+                Case TypeRole.AccessPoint
                     If _bIsolating Then
                         Return ProduitReseau.ProduitReseauGlobal.LocRM.GetString("Role_AccessPointIsolated")
                     Else
                         Return ProduitReseau.ProduitReseauGlobal.LocRM.GetString("Role_AccessPoint")
                     End If
-                Case 8
+                Case TypeRole.AccessPointIsolated
                     Return ProduitReseau.ProduitReseauGlobal.LocRM.GetString("Role_AccessPointIsolated")
-                Case 3
+                Case TypeRole.AdHoc
                     Return ProduitReseau.ProduitReseauGlobal.LocRM.GetString("Role_Adhoc")
-                Case 7
+                Case TypeRole.Repeater
                     Return ProduitReseau.ProduitReseauGlobal.LocRM.GetString("Role_Repeater")
-                Case 6
+                Case TypeRole.Mesh
                     Return ProduitReseau.ProduitReseauGlobal.LocRM.GetString("Role_Mesh")
                 Case Else
                     Return ""
@@ -347,13 +347,13 @@ Public Class C_dbFonction
                 Return _canal.ToString
             Else
                 Select Case _role
-                    Case 1
+                    Case TypeRole.InfraClient
                         Return "NC"
-                    Case 2
+                    Case TypeRole.AccessPoint
                         Return "..."
-                    Case 8
+                    Case TypeRole.AccessPointIsolated
                         Return "..."
-                    Case 3
+                    Case TypeRole.AdHoc
                         Return "NC"
                     Case Else
                         Return ""
@@ -466,7 +466,7 @@ Public Class C_dbFonction
             ' of 0, gives empty text. For example, 3 associations on role 2 give "3 " followed by
             ' the plural "Clients" label.
             Select Case _role
-                Case 2, 8
+                Case TypeRole.AccessPoint, TypeRole.AccessPointIsolated
                     Select Case _association
                         Case 0
                             Return ""
@@ -475,7 +475,7 @@ Public Class C_dbFonction
                         Case Else
                             Return _association.ToString + " " + AldaVia.AldaViaGlobal.DalRM.GetString("Clients")
                     End Select
-                Case 6
+                Case TypeRole.Mesh
                     Select Case _association
                         Case 0
                             Return ""
@@ -715,7 +715,7 @@ Public Class C_dbFonction
             Dim Valeur As Integer = 0
 
             Select Case _role
-                Case 1, 3, 7
+                Case TypeRole.InfraClient, TypeRole.AdHoc, TypeRole.Repeater
                     If _signaldBm <> 0 Then
 
                         Select Case _gamme
@@ -742,7 +742,7 @@ Public Class C_dbFonction
         Get
             Dim Valeur As String = ""
             Select Case _role
-                Case 1, 3, 7
+                Case TypeRole.InfraClient, TypeRole.AdHoc, TypeRole.Repeater
                     ' Both -100 (the poll reset) and 0 (a null column on load) mean no reading and
                     ' give empty text. An undetected function also gives empty text.
                     If _bDetected AndAlso _signaldBm <> -100 And _signaldBm <> 0 Then
@@ -764,7 +764,7 @@ Public Class C_dbFonction
         Get
             Dim Valeur As String = ""
             Select Case _role
-                Case 1, 3, 7
+                Case TypeRole.InfraClient, TypeRole.AdHoc, TypeRole.Repeater
                     ' A percentage of 0 is the poll reset and the load default, so it shows as
                     ' empty text.
                     If _bDetected And _signalPrct <> 0 Then
