@@ -301,15 +301,15 @@ Public Class C_dbFonction
             ' Unknown codes give empty text. Only code 1 uses a localised label; the others are
             ' fixed text.
             Select Case _securite
-                Case 1
+                Case TypeSecurity.None
                     Return ProduitReseau.ProduitReseauGlobal.LocRM.GetString("Security_none")
-                Case 5
+                Case TypeSecurity.sae
                     Return "SAE"
-                Case 2
+                Case TypeSecurity.Wep
                     Return "WEP"
-                Case 4
+                Case TypeSecurity.wpa_wpa2
                     Return " WPA/WPA2"
-                Case 3
+                Case TypeSecurity.wpa_wpa2_psk
                     Return "WPA/WPA2-PSK"
                 Case Else
                     Return ""
@@ -406,21 +406,21 @@ Public Class C_dbFonction
         Get
             ' Band codes map to fixed labels, and unknown codes give empty text.
             Select Case _band
-                Case 4
+                Case TypeWifiBand.a_only
                     Return "a-only"
-                Case 1
+                Case TypeWifiBand.b_only
                     Return "b-only"
-                Case 2
+                Case TypeWifiBand.g_only
                     Return "g-only"
-                Case 3
+                Case TypeWifiBand.mixed_b_g
                     Return "mixed b+g"
-                Case 12
+                Case TypeWifiBand.n_a
                     Return "mixed a+n"
-                Case 11
+                Case TypeWifiBand.n_bg
                     Return "mixed b+g+n"
-                Case 10
+                Case TypeWifiBand.n_g
                     Return "mixed g+n"
-                Case 16
+                Case TypeWifiBand.ac
                     Return "ac"
                 Case Else
                     Return ""
