@@ -90,9 +90,9 @@ Imports System.Data.SqlClient
             Dim R As String
             ' Any type other than 1 or 2, including the default 0, gives an empty label.
             Select Case _type
-                Case 1
+                Case ProduitReseau.TypeElement.Radio
                     R = "Radio"
-                Case 2
+                Case ProduitReseau.TypeElement.Ethernet
                     R = "Ethernet"
                 Case Else
                     R = ""
@@ -175,7 +175,7 @@ Imports System.Data.SqlClient
             ' types 1 and 2, and is empty otherwise. Status 2 gives "down" only for Ethernet.
             Select Case _status
                 Case 0
-                    If _type = 1 Then
+                    If _type = ProduitReseau.TypeElement.Radio Then
                         R = AldaViaGlobal.DalRM.GetString("Status_Disable")
                     Else                            'ethernet
                         R = AldaViaGlobal.DalRM.GetString("Status_Down")
@@ -183,14 +183,14 @@ Imports System.Data.SqlClient
 
                 Case 1
                     Select Case _type
-                        Case 1
+                        Case ProduitReseau.TypeElement.Radio
                             R = AldaViaGlobal.DalRM.GetString("Status_Enable")
-                        Case 2
+                        Case ProduitReseau.TypeElement.Ethernet
                             R = AldaViaGlobal.DalRM.GetString("Status_Up")
                     End Select
 
                 Case 2
-                    If _type = 2 Then
+                    If _type = ProduitReseau.TypeElement.Ethernet Then
                         R = AldaViaGlobal.DalRM.GetString("Status_Down")
                     Else
                         R = ""
@@ -264,21 +264,21 @@ Imports System.Data.SqlClient
             ' The mode codes are not contiguous. Any code not listed, including the default 0,
             ' gives an empty label.
             Select Case _mode
-                Case 4
+                Case ProduitReseau.TypeWifiBand.a_only
                     R = "a-only"
-                Case 1
+                Case ProduitReseau.TypeWifiBand.b_only
                     R = "b-only"
-                Case 2
+                Case ProduitReseau.TypeWifiBand.g_only
                     R = "g-only"
-                Case 3
+                Case ProduitReseau.TypeWifiBand.mixed_b_g
                     R = "mixed b+g"
-                Case 12
+                Case ProduitReseau.TypeWifiBand.n_a
                     R = "mixed a+n"
-                Case 11
+                Case ProduitReseau.TypeWifiBand.n_bg
                     R = "mixed b+g+n"
-                Case 10
+                Case ProduitReseau.TypeWifiBand.n_g
                     R = "mixed g+n"
-                Case 16
+                Case ProduitReseau.TypeWifiBand.ac
                     R = "ac"
                 Case Else
                     R = ""
