@@ -210,21 +210,21 @@ Public Class C_dbFonction
             ' Role codes map to localised labels, and an unknown role gives empty text. Role 2
             ' with bIsolating set shares the label of role 8.
             Select Case _role
-                Case 1
+                Case TypeRole.InfraClient
                     Return ProduitReseau.ProduitReseauGlobal.LocRM.GetString("Role_Infraclient")
-                Case 2
+                Case TypeRole.AccessPoint
                     If _bIsolating Then
                         Return ProduitReseau.ProduitReseauGlobal.LocRM.GetString("Role_AccessPointIsolated")
                     Else
                         Return ProduitReseau.ProduitReseauGlobal.LocRM.GetString("Role_AccessPoint")
                     End If
-                Case 8
+                Case TypeRole.AccessPointIsolated
                     Return ProduitReseau.ProduitReseauGlobal.LocRM.GetString("Role_AccessPointIsolated")
-                Case 3
+                Case TypeRole.AdHoc
                     Return ProduitReseau.ProduitReseauGlobal.LocRM.GetString("Role_Adhoc")
-                Case 7
+                Case TypeRole.Repeater
                     Return ProduitReseau.ProduitReseauGlobal.LocRM.GetString("Role_Repeater")
-                Case 6
+                Case TypeRole.Mesh
                     Return ProduitReseau.ProduitReseauGlobal.LocRM.GetString("Role_Mesh")
                 Case Else
                     Return ""
@@ -301,15 +301,15 @@ Public Class C_dbFonction
             ' Unknown codes give empty text. Only code 1 uses a localised label; the others are
             ' fixed text.
             Select Case _securite
-                Case 1
+                Case TypeSecurity.None
                     Return ProduitReseau.ProduitReseauGlobal.LocRM.GetString("Security_none")
-                Case 5
+                Case TypeSecurity.sae
                     Return "SAE"
-                Case 2
+                Case TypeSecurity.Wep
                     Return "WEP"
-                Case 4
+                Case TypeSecurity.wpa_wpa2
                     Return " WPA/WPA2"
-                Case 3
+                Case TypeSecurity.wpa_wpa2_psk
                     Return "WPA/WPA2-PSK"
                 Case Else
                     Return ""
@@ -347,13 +347,13 @@ Public Class C_dbFonction
                 Return _canal.ToString
             Else
                 Select Case _role
-                    Case 1
+                    Case TypeRole.InfraClient
                         Return "NC"
-                    Case 2
+                    Case TypeRole.AccessPoint
                         Return "..."
-                    Case 8
+                    Case TypeRole.AccessPointIsolated
                         Return "..."
-                    Case 3
+                    Case TypeRole.AdHoc
                         Return "NC"
                     Case Else
                         Return ""
@@ -406,21 +406,21 @@ Public Class C_dbFonction
         Get
             ' Band codes map to fixed labels, and unknown codes give empty text.
             Select Case _band
-                Case 4
+                Case TypeWifiBand.a_only
                     Return "a-only"
-                Case 1
+                Case TypeWifiBand.b_only
                     Return "b-only"
-                Case 2
+                Case TypeWifiBand.g_only
                     Return "g-only"
-                Case 3
+                Case TypeWifiBand.mixed_b_g
                     Return "mixed b+g"
-                Case 12
+                Case TypeWifiBand.n_a
                     Return "mixed a+n"
-                Case 11
+                Case TypeWifiBand.n_bg
                     Return "mixed b+g+n"
-                Case 10
+                Case TypeWifiBand.n_g
                     Return "mixed g+n"
-                Case 16
+                Case TypeWifiBand.ac
                     Return "ac"
                 Case Else
                     Return ""
@@ -466,7 +466,7 @@ Public Class C_dbFonction
             ' of 0, gives empty text. For example, 3 associations on role 2 give "3 " followed by
             ' the plural "Clients" label.
             Select Case _role
-                Case 2, 8
+                Case TypeRole.AccessPoint, TypeRole.AccessPointIsolated
                     Select Case _association
                         Case 0
                             Return ""
@@ -475,7 +475,7 @@ Public Class C_dbFonction
                         Case Else
                             Return _association.ToString + " " + AldaVia.AldaViaGlobal.DalRM.GetString("Clients")
                     End Select
-                Case 6
+                Case TypeRole.Mesh
                     Select Case _association
                         Case 0
                             Return ""
@@ -715,7 +715,7 @@ Public Class C_dbFonction
             Dim Valeur As Integer = 0
 
             Select Case _role
-                Case 1, 3, 7
+                Case TypeRole.InfraClient, TypeRole.AdHoc, TypeRole.Repeater
                     If _signaldBm <> 0 Then
 
                         Select Case _gamme
@@ -742,7 +742,7 @@ Public Class C_dbFonction
         Get
             Dim Valeur As String = ""
             Select Case _role
-                Case 1, 3, 7
+                Case TypeRole.InfraClient, TypeRole.AdHoc, TypeRole.Repeater
                     ' Both -100 (the poll reset) and 0 (a null column on load) mean no reading and
                     ' give empty text. An undetected function also gives empty text.
                     If _bDetected AndAlso _signaldBm <> -100 And _signaldBm <> 0 Then
@@ -764,7 +764,7 @@ Public Class C_dbFonction
         Get
             Dim Valeur As String = ""
             Select Case _role
-                Case 1, 3, 7
+                Case TypeRole.InfraClient, TypeRole.AdHoc, TypeRole.Repeater
                     ' A percentage of 0 is the poll reset and the load default, so it shows as
                     ' empty text.
                     If _bDetected And _signalPrct <> 0 Then
@@ -1024,7 +1024,7 @@ Public Class C_dbFonction
 
                                     ' Access-point style roles read only the association count.
                                     ' Their BSSID is taken from the product MAC address.
-                                    If UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.3.3", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                                    If UnSnmp.GetSnmp(host, C_Snmp.OID_G_WIFI_CLIENT_COUNT, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                         ' The reply text is converted to Integer implicitly. A
                                         ' non-numeric reply throws, and the outer Catch ends the
                                         ' poll.
@@ -1037,15 +1037,15 @@ Public Class C_dbFonction
                                     ' The three reads are separate requests. An exception in one
                                     ' skips the reads after it but keeps the values already read.
                                     Try
-                                        If UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.2.4", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                                        If UnSnmp.GetSnmp(host, C_Snmp.OID_G_WIFI_SIGNAL_DBM, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                             _signaldBm = UnSnmp.Result(0).Value.ToString
                                         End If
 
-                                        If UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.2.5", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                                        If UnSnmp.GetSnmp(host, C_Snmp.OID_G_WIFI_SIGNAL_POURCENT, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                             _signalPrct = UnSnmp.Result(0).Value.ToString
                                         End If
 
-                                        If UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.2.2", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                                        If UnSnmp.GetSnmp(host, C_Snmp.OID_G_WIFI_BSSID, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                             _BSSID = UnSnmp.Result(0).Value.ToString.Replace(" "c, ":"c)
                                         End If
 
@@ -1070,7 +1070,7 @@ Public Class C_dbFonction
                             Try
                                 ' Reads the whole table in one call, 21 columns wide, with rows
                                 ' numbered from 1 to NbLignes.
-                                If UnSnmp.GetQuickTable(host, "1.3.6.1.4.1.28097.7.2.1", Maliste, NbLignes, 21, SnmpTimeOut, SnmpRetry, "1") Then
+                                If UnSnmp.GetQuickTable(host, C_Snmp.OID_STATUS_IFWLAN_TABLE, Maliste, NbLignes, C_Snmp.CPT_STATUS_IFWLAN_TABLE_TAILLE, SnmpTimeOut, SnmpRetry, "1") Then
                                     For I As Integer = 1 To NbLignes
 
                                         ' Column 8 holds the function index. The first row whose
@@ -1130,7 +1130,7 @@ Public Class C_dbFonction
 
         Dim Target As SnmpSharpNet.UdpTarget
         Dim tmpVbCollection As SnmpSharpNet.VbCollection
-        Dim UnpayResult As SnmpSharpNet.SnmpV2Packet
+        Dim tmpPacket As SnmpSharpNet.SnmpV2Packet
 
         Dim tmpErreur As New C_Erreur
 
@@ -1159,16 +1159,16 @@ Public Class C_dbFonction
                         Select Case _role
                             Case TypeRole.AccessPoint, TypeRole.AccessPointIsolated, TypeRole.mesh
 
-                                tmpPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.3.3")
+                                tmpPdu.VbList.Add(C_Snmp.OID_G_WIFI_CLIENT_COUNT)
 
                             Case TypeRole.Infraclient, TypeRole.adHoc, TypeRole.Repeater
                                 ' Order matters: the reply is read back by position as state, dBm,
                                 ' percentage, then BSSID.
-                                tmpPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.2.1")
-                                tmpPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.2.4")
-                                tmpPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.2.5")
+                                tmpPdu.VbList.Add(C_Snmp.OID_G_WIFI_WLAN_STATE)
+                                tmpPdu.VbList.Add(C_Snmp.OID_G_WIFI_SIGNAL_DBM)
+                                tmpPdu.VbList.Add(C_Snmp.OID_G_WIFI_SIGNAL_POURCENT)
 
-                                tmpPdu.VbList.Add("1.3.6.1.4.1.28097.1.1.2.2")
+                                tmpPdu.VbList.Add(C_Snmp.OID_G_WIFI_BSSID)
 
                         End Select
                     Case TypeElement.Ethernet
@@ -1185,17 +1185,17 @@ Public Class C_dbFonction
                                 ' Each column OID is suffixed with _index, so Index must hold the
                                 ' function's network index for the row to match. For example,
                                 ' index 2 reads column 11 at ".11.2".
-                                tmpPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.11." & _index.ToString)
-                                tmpPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.13." & _index.ToString)
+                                tmpPdu.VbList.Add(C_Snmp.OID_WLAN_TABLE_NPEERS & "." & _index.ToString)
+                                tmpPdu.VbList.Add(C_Snmp.OID_WLAN_TABLE_BSSID & "." & _index.ToString)
 
                             Case TypeRole.Infraclient, TypeRole.adHoc, TypeRole.Repeater
 
                                 ' Order matters: the reply is read back by position as column 12,
                                 ' 13, 14, then 16.
-                                tmpPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.12." & _index.ToString)
-                                tmpPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.13." & _index.ToString)
-                                tmpPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.14." & _index.ToString)
-                                tmpPdu.VbList.Add("1.3.6.1.4.1.28097.7.2.1.16." & _index.ToString)
+                                tmpPdu.VbList.Add(C_Snmp.OID_WLAN_TABLE_QUALITY & "." & _index.ToString)
+                                tmpPdu.VbList.Add(C_Snmp.OID_WLAN_TABLE_BSSID & "." & _index.ToString)
+                                tmpPdu.VbList.Add(C_Snmp.OID_WLAN_TABLE_STATE & "." & _index.ToString)
+                                tmpPdu.VbList.Add(C_Snmp.OID_WLAN_TABLE_BEACON_SIGNAL & "." & _index.ToString)
 
                         End Select
                     Case TypeElement.Ethernet
@@ -1208,22 +1208,22 @@ Public Class C_dbFonction
 
             ' If there is no reply, or the request throws, the Catch below leaves the result
             ' False.
-            UnpayResult = DirectCast(Target.Request(tmpPdu, Parameters), SnmpSharpNet.SnmpV2Packet)
-            If UnpayResult IsNot Nothing Then
+            tmpPacket = DirectCast(Target.Request(tmpPdu, Parameters), SnmpSharpNet.SnmpV2Packet)
+            If tmpPacket IsNot Nothing Then
 
                 ' A non-zero error status leaves every field untouched and the result False. The
                 ' error is recorded in tmpErreur.
-                If UnpayResult.Pdu.ErrorStatus <> 0 Then
+                If tmpPacket.Pdu.ErrorStatus <> 0 Then
                     ' agent reported an error with the request
                     tmpErreur.Status = True
                     tmpErreur.Description = String.Format("Error in SNMP reply. Error {0} index {1}",
-                        UnpayResult.Pdu.ErrorStatus,
-                        UnpayResult.Pdu.ErrorIndex)
+                        tmpPacket.Pdu.ErrorStatus,
+                        tmpPacket.Pdu.ErrorIndex)
                 Else
                     ' Reply variables are returned in the same order as they were added
                     '  to the VbList
 
-                    tmpVbCollection = UnpayResult.Pdu.VbList
+                    tmpVbCollection = tmpPacket.Pdu.VbList
                     ' Resultat is set before the values are read. A conversion error while reading
                     ' them is caught below, and the method still returns True with whatever fields
                     ' were already assigned.

@@ -507,22 +507,22 @@ Public Class C_dbFonctions
                                    host As String,
                                    Gamme As String,
                                    dbProduit As C_dbProduit) As Integer
-        Dim Comunity As SnmpSharpNet.OctetString
+        Dim Community As SnmpSharpNet.OctetString
         Dim AgentParam As SnmpSharpNet.AgentParameters
         Dim target As SnmpSharpNet.UdpTarget = Nothing
         Dim Reponse As SnmpSharpNet.VbCollection
         Dim Erreur As New AllanorErreur.C_Erreur
-        Dim InOctets As SnmpSharpNet.Pdu
+        Dim UnPdu As SnmpSharpNet.Pdu
         Dim dbFonction As C_dbFonction
         Dim count2 As Integer = 0
 
         Try
 
-            ' Prepare Comunity value
-            Comunity = New SnmpSharpNet.OctetString(UnSnmp.Comunity_Read)
+            ' Prepare Community value
+            Community = New SnmpSharpNet.OctetString(UnSnmp.Comunity_Read)
 
             ' Prepare target
-            AgentParam = New SnmpSharpNet.AgentParameters(Comunity)
+            AgentParam = New SnmpSharpNet.AgentParameters(Community)
             ' Ver2 is fixed here, and the reply is cast to SnmpV2Packet further down, so the
             ' two must change together.
             AgentParam.Version = SnmpSharpNet.SnmpVersion.Ver2
@@ -532,7 +532,7 @@ Public Class C_dbFonctions
             target.Retry = SnmpRetry
 
             ' Create Pdu and add query elements
-            InOctets = New SnmpSharpNet.Pdu(SnmpSharpNet.PduType.Get)
+            UnPdu = New SnmpSharpNet.Pdu(SnmpSharpNet.PduType.Get)
 
             ' Definit les requêtes SNMP
             Select Case Gamme
@@ -542,12 +542,12 @@ Public Class C_dbFonctions
                     dbFonction = Me(0)
                     Select Case dbFonction.Role
                         Case ProduitReseau.ProduitReseauGlobal.TypeRole.borne, ProduitReseau.ProduitReseauGlobal.TypeRole.bornestation, ProduitReseau.ProduitReseauGlobal.TypeRole.repeteur
-                            InOctets.VbList.Add("1.3.6.1.4.1.28097.1.1.3.3") ' Number of stations
+                            UnPdu.VbList.Add(Snmp.C_Snmp.OID_G_WIFI_CLIENT_COUNT) ' Number of stations
                         Case ProduitReseau.ProduitReseauGlobal.TypeRole.cpl, ProduitReseau.ProduitReseauGlobal.TypeRole.extender, ProduitReseau.ProduitReseauGlobal.TypeRole.station
-                            InOctets.VbList.Add("1.3.6.1.4.1.28097.1.1.2.1") ' Read state
-                            InOctets.VbList.Add("1.3.6.1.4.1.28097.1.1.2.4") ' Signal dBm
-                            InOctets.VbList.Add("1.3.6.1.4.1.28097.1.1.2.5") ' Quality
-                            InOctets.VbList.Add("1.3.6.1.4.1.28097.1.1.2.2") ' Wifi client MAC address
+                            UnPdu.VbList.Add(Snmp.C_Snmp.OID_G_WIFI_WLAN_STATE) ' Read state
+                            UnPdu.VbList.Add(Snmp.C_Snmp.OID_G_WIFI_SIGNAL_DBM) ' Signal dBm
+                            UnPdu.VbList.Add(Snmp.C_Snmp.OID_G_WIFI_SIGNAL_POURCENT) ' Quality
+                            UnPdu.VbList.Add(Snmp.C_Snmp.OID_G_WIFI_BSSID) ' Wifi client MAC address
                     End Select
                 Case "n"
                     ' The order of the OIDs added here sets the reply positions read back
@@ -555,23 +555,23 @@ Public Class C_dbFonctions
                     For Each dbFonction In Me
                         Select Case dbFonction.Role
                             Case ProduitReseau.ProduitReseauGlobal.TypeRole.borne, ProduitReseau.ProduitReseauGlobal.TypeRole.bornestation, ProduitReseau.ProduitReseauGlobal.TypeRole.repeteur
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.5." & dbFonction.Index.ToString) ' Canal
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.11." & dbFonction.Index.ToString) ' Number of stations
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.13." & dbFonction.Index.ToString) ' MAC address
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_CHANNEL & "." & dbFonction.Index.ToString) ' Canal
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_NPEERS & "." & dbFonction.Index.ToString) ' Number of stations
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_BSSID & "." & dbFonction.Index.ToString) ' MAC address
                             Case ProduitReseau.ProduitReseauGlobal.TypeRole.cpl, ProduitReseau.ProduitReseauGlobal.TypeRole.extender, ProduitReseau.ProduitReseauGlobal.TypeRole.station
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.2." & dbFonction.Index.ToString) ' SSID
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.5." & dbFonction.Index.ToString) ' Canal
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.9." & dbFonction.Index.ToString) ' Sécurité
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.12." & dbFonction.Index.ToString) ' Quality
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.13." & dbFonction.Index.ToString) ' Wifi client MAC address
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.14." & dbFonction.Index.ToString) ' Read state
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.16." & dbFonction.Index.ToString) ' Signal dBm
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_SSID & "." & dbFonction.Index.ToString) ' SSID
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_CHANNEL & "." & dbFonction.Index.ToString) ' Canal
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_SECURITY & "." & dbFonction.Index.ToString) ' Sécurité
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_QUALITY & "." & dbFonction.Index.ToString) ' Quality
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_BSSID & "." & dbFonction.Index.ToString) ' Wifi client MAC address
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_STATE & "." & dbFonction.Index.ToString) ' Read state
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_BEACON_SIGNAL & "." & dbFonction.Index.ToString) ' Signal dBm
                         End Select
                     Next
             End Select
 
             ' Execute the command synchronously
-            Dim v As SnmpSharpNet.SnmpV2Packet = CType(target.Request(InOctets, AgentParam), SnmpSharpNet.SnmpV2Packet)
+            Dim v As SnmpSharpNet.SnmpV2Packet = CType(target.Request(UnPdu, AgentParam), SnmpSharpNet.SnmpV2Packet)
             ' If result is null then agent didn't reply or we couldn't parse the reply.
             If v IsNot Nothing Then
                 ' ErrorStatus other then 0 is an error returned by the Agent - see SnmpConstants for error definitions
@@ -680,11 +680,11 @@ Public Class C_dbFonctions
                                         host As String,
                                         Gamme As String,
                                         dbProduit As C_dbProduit) As Integer
-        Dim Comunity As SnmpSharpNet.OctetString
+        Dim Community As SnmpSharpNet.OctetString
         Dim AgentParam As SnmpSharpNet.AgentParameters
         Dim Erreur As New AllanorErreur.C_Erreur
         Dim dbFonction As C_dbFonction
-        Dim InOctets As SnmpSharpNet.Pdu
+        Dim UnPdu As SnmpSharpNet.Pdu
         Dim Target As SnmpSharpNet.UdpTarget
 
         Try
@@ -694,11 +694,11 @@ Public Class C_dbFonctions
             _gamme = Gamme
             _dbProduit = dbProduit
 
-            ' Prepare Comunity value
-            Comunity = New SnmpSharpNet.OctetString(UnSnmp.Comunity_Read)
+            ' Prepare Community value
+            Community = New SnmpSharpNet.OctetString(UnSnmp.Comunity_Read)
 
             ' Prepare target
-            AgentParam = New SnmpSharpNet.AgentParameters(Comunity)
+            AgentParam = New SnmpSharpNet.AgentParameters(Community)
             AgentParam.Version = SnmpSharpNet.SnmpVersion.Ver2
             ' Prepare target
             Target = New SnmpSharpNet.UdpTarget(Net.IPAddress.Parse(dbProduit.IpAddress))
@@ -708,7 +708,7 @@ Public Class C_dbFonctions
             Target.Retry = SnmpRetry
 
             ' Create Pdu and add query elements
-            InOctets = New SnmpSharpNet.Pdu(SnmpSharpNet.PduType.Get)
+            UnPdu = New SnmpSharpNet.Pdu(SnmpSharpNet.PduType.Get)
 
             ' Definit les requêtes SNMP
             Select Case Gamme
@@ -716,12 +716,12 @@ Public Class C_dbFonctions
                     dbFonction = Me(0)
                     Select Case dbFonction.Role
                         Case ProduitReseau.ProduitReseauGlobal.TypeRole.borne, ProduitReseau.ProduitReseauGlobal.TypeRole.bornestation, ProduitReseau.ProduitReseauGlobal.TypeRole.repeteur
-                            InOctets.VbList.Add("1.3.6.1.4.1.28097.1.1.3.3") ' Number of stations
+                            UnPdu.VbList.Add(Snmp.C_Snmp.OID_G_WIFI_CLIENT_COUNT) ' Number of stations
                         Case ProduitReseau.ProduitReseauGlobal.TypeRole.cpl, ProduitReseau.ProduitReseauGlobal.TypeRole.extender, ProduitReseau.ProduitReseauGlobal.TypeRole.station
-                            InOctets.VbList.Add("1.3.6.1.4.1.28097.1.1.2.1") ' Read state
-                            InOctets.VbList.Add("1.3.6.1.4.1.28097.1.1.2.4") ' Signal dBm
-                            InOctets.VbList.Add("1.3.6.1.4.1.28097.1.1.2.5") ' Quality
-                            InOctets.VbList.Add("1.3.6.1.4.1.28097.1.1.2.2") ' Wifi client MAC address
+                            UnPdu.VbList.Add(Snmp.C_Snmp.OID_G_WIFI_WLAN_STATE) ' Read state
+                            UnPdu.VbList.Add(Snmp.C_Snmp.OID_G_WIFI_SIGNAL_DBM) ' Signal dBm
+                            UnPdu.VbList.Add(Snmp.C_Snmp.OID_G_WIFI_SIGNAL_POURCENT) ' Quality
+                            UnPdu.VbList.Add(Snmp.C_Snmp.OID_G_WIFI_BSSID) ' Wifi client MAC address
                     End Select
                 Case "n"
                     ' The order of the OIDs added here sets the positions RequestAsyncCallback
@@ -729,17 +729,17 @@ Public Class C_dbFonctions
                     For Each dbFonction In Me
                         Select Case dbFonction.Role
                             Case ProduitReseau.ProduitReseauGlobal.TypeRole.borne, ProduitReseau.ProduitReseauGlobal.TypeRole.bornestation, ProduitReseau.ProduitReseauGlobal.TypeRole.repeteur
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.5." & dbFonction.Index.ToString) ' Canal
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.11." & dbFonction.Index.ToString) ' Number of stations
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.13." & dbFonction.Index.ToString) ' MAC address
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_CHANNEL & "." & dbFonction.Index.ToString) ' Canal
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_NPEERS & "." & dbFonction.Index.ToString) ' Number of stations
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_BSSID & "." & dbFonction.Index.ToString) ' MAC address
                             Case ProduitReseau.ProduitReseauGlobal.TypeRole.cpl, ProduitReseau.ProduitReseauGlobal.TypeRole.extender, ProduitReseau.ProduitReseauGlobal.TypeRole.station
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.2." & dbFonction.Index.ToString) ' SSID
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.5." & dbFonction.Index.ToString) ' Canal
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.9." & dbFonction.Index.ToString) ' Sécurité
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.12." & dbFonction.Index.ToString) ' Quality
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.13." & dbFonction.Index.ToString) ' Wifi client MAC address
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.14." & dbFonction.Index.ToString) ' Read state
-                                InOctets.VbList.Add("1.3.6.1.4.1.28097.7.2.1.16." & dbFonction.Index.ToString) ' Signal dBm
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_SSID & "." & dbFonction.Index.ToString) ' SSID
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_CHANNEL & "." & dbFonction.Index.ToString) ' Canal
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_SECURITY & "." & dbFonction.Index.ToString) ' Sécurité
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_QUALITY & "." & dbFonction.Index.ToString) ' Quality
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_BSSID & "." & dbFonction.Index.ToString) ' Wifi client MAC address
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_STATE & "." & dbFonction.Index.ToString) ' Read state
+                                UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_BEACON_SIGNAL & "." & dbFonction.Index.ToString) ' Signal dBm
                         End Select
 
                     Next
@@ -751,7 +751,7 @@ Public Class C_dbFonctions
             ' callback may end first. If anything above throws, no request is sent and Lock
             ' keeps its previous value.
             _lock = True
-            Target.RequestAsync(InOctets, AgentParam, AddressOf RequestAsyncCallback)
+            Target.RequestAsync(UnPdu, AgentParam, AddressOf RequestAsyncCallback)
 
         Catch ex As Exception
         End Try
@@ -913,62 +913,62 @@ Public Class C_dbFonctions
         Dim bResultat As Boolean = False
         Try
             Dim dbReader As SqlDataReader
-            Dim dbProduit As C_dbFonction
+            Dim dbFonction As C_dbFonction
 
             dbReader = DalGlobal.MaBaseSQL.GetDataReader(Cmd, CommandBehavior.Default)
             If dbReader IsNot Nothing Then
                 If DalGlobal.MaBaseSQL.Erreur.Status = False Then
                     If dbReader.HasRows Then
                         While dbReader.Read
-                            dbProduit = New C_dbFonction
+                            dbFonction = New C_dbFonction
 
-                            dbProduit.UniqueID = CType(IIf(Convert.IsDBNull(dbReader("UniqueID")), 0, dbReader("UniqueID")), Integer)
-                            dbProduit.ProduitID = CType(IIf(Convert.IsDBNull(dbReader("ProduitID")), String.Empty, dbReader("ProduitID")), String)
-                            dbProduit.ElementID = CType(IIf(Convert.IsDBNull(dbReader("ElementID")), 0, dbReader("ElementID")), Integer)
-                            dbProduit.ElementName = CType(IIf(Convert.IsDBNull(dbReader("Label")), String.Empty, dbReader("Label")), String)
-                            dbProduit.ElementStatus = CType(IIf(Convert.IsDBNull(dbReader("Status")), 0, dbReader("Status")), Integer)
-                            dbProduit.Index = CType(IIf(Convert.IsDBNull(dbReader("IndexFct")), 0, dbReader("IndexFct")), Integer)
-                            dbProduit.Gamme = CType(IIf(Convert.IsDBNull(dbReader("Gamme")), String.Empty, dbReader("Gamme")), String)
-                            dbProduit.Role = CType(IIf(Convert.IsDBNull(dbReader("Role")), 0, dbReader("Role")), Integer)
-                            dbProduit.SSID = CType(IIf(Convert.IsDBNull(dbReader("SSID")), String.Empty, dbReader("SSID")), String)
-                            dbProduit.BSSID = CType(IIf(Convert.IsDBNull(dbReader("BSSID")), String.Empty, dbReader("BSSID")), String)
-                            dbProduit.Canal = CType(IIf(Convert.IsDBNull(dbReader("Canal")), 0, dbReader("Canal")), Integer)
-                            dbProduit.CanalAuto = CType(IIf(Convert.IsDBNull(dbReader("CanalAuto")), False, dbReader("CanalAuto")), Boolean)
-                            dbProduit.Securite = CType(IIf(Convert.IsDBNull(dbReader("Securite")), 0, dbReader("Securite")), Integer)
-                            dbProduit.Band = CType(IIf(Convert.IsDBNull(dbReader("Bande")), 0, dbReader("Bande")), Integer)
-                            dbProduit.Association = CType(IIf(Convert.IsDBNull(dbReader("Association")), 0, dbReader("Association")), Integer)
-                            dbProduit.SignaldBm = CType(IIf(Convert.IsDBNull(dbReader("SignaldBm")), 0, dbReader("SignaldBm")), Integer)
-                            dbProduit.SignalPrct = CType(IIf(Convert.IsDBNull(dbReader("SignalPrct")), 0, dbReader("SignalPrct")), Integer)
-                            dbProduit.ReseauID = CType(IIf(Convert.IsDBNull(dbReader("ReseauID")), 0, dbReader("ReseauID")), Integer)
-                            dbProduit.ifIndex = CType(IIf(Convert.IsDBNull(dbReader("IfIndex")), 0, dbReader("IfIndex")), Integer)
-                            dbProduit.bIsolating = CType(IIf(Convert.IsDBNull(dbReader("Isolating")), False, dbReader("Isolating")), Boolean)
-                            dbProduit.StateConnected = CType(IIf(Convert.IsDBNull(dbReader("Connected")), False, dbReader("Connected")), Boolean)
-                            dbProduit.ProductName = CType(IIf(Convert.IsDBNull(dbReader("FirmwareName")), String.Empty, dbReader("FirmwareName")), String)
-                            dbProduit.ProductDescription = CType(IIf(Convert.IsDBNull(dbReader("Description")), String.Empty, dbReader("Description")), String)
-                            dbProduit.FirmwareExt = CType(IIf(Convert.IsDBNull(dbReader("FirmwareExt")), String.Empty, dbReader("FirmwareExt")), String)
-                            dbProduit.bHashValide = CType(IIf(Convert.IsDBNull(dbReader("bHashValide")), False, dbReader("bHashValide")), Boolean)
-                            dbProduit.bNew = CType(IIf(Convert.IsDBNull(dbReader("bNew")), False, dbReader("bNew")), Boolean)
-                            dbProduit.bDetected = CType(IIf(Convert.IsDBNull(dbReader("bDetected")), False, dbReader("bDetected")), Boolean)
-                            dbProduit.bIpconflit = CType(IIf(Convert.IsDBNull(dbReader("bIpConflit")), False, dbReader("bIpConflit")), Boolean)
-                            dbProduit.GroupeId = CType(IIf(Convert.IsDBNull(dbReader("Groupe")), 0, dbReader("Groupe")), Integer)
+                            dbFonction.UniqueID = CType(IIf(Convert.IsDBNull(dbReader("UniqueID")), 0, dbReader("UniqueID")), Integer)
+                            dbFonction.ProduitID = CType(IIf(Convert.IsDBNull(dbReader("ProduitID")), String.Empty, dbReader("ProduitID")), String)
+                            dbFonction.ElementID = CType(IIf(Convert.IsDBNull(dbReader("ElementID")), 0, dbReader("ElementID")), Integer)
+                            dbFonction.ElementName = CType(IIf(Convert.IsDBNull(dbReader("Label")), String.Empty, dbReader("Label")), String)
+                            dbFonction.ElementStatus = CType(IIf(Convert.IsDBNull(dbReader("Status")), 0, dbReader("Status")), Integer)
+                            dbFonction.Index = CType(IIf(Convert.IsDBNull(dbReader("IndexFct")), 0, dbReader("IndexFct")), Integer)
+                            dbFonction.Gamme = CType(IIf(Convert.IsDBNull(dbReader("Gamme")), String.Empty, dbReader("Gamme")), String)
+                            dbFonction.Role = CType(IIf(Convert.IsDBNull(dbReader("Role")), 0, dbReader("Role")), Integer)
+                            dbFonction.SSID = CType(IIf(Convert.IsDBNull(dbReader("SSID")), String.Empty, dbReader("SSID")), String)
+                            dbFonction.BSSID = CType(IIf(Convert.IsDBNull(dbReader("BSSID")), String.Empty, dbReader("BSSID")), String)
+                            dbFonction.Canal = CType(IIf(Convert.IsDBNull(dbReader("Canal")), 0, dbReader("Canal")), Integer)
+                            dbFonction.CanalAuto = CType(IIf(Convert.IsDBNull(dbReader("CanalAuto")), False, dbReader("CanalAuto")), Boolean)
+                            dbFonction.Securite = CType(IIf(Convert.IsDBNull(dbReader("Securite")), 0, dbReader("Securite")), Integer)
+                            dbFonction.Band = CType(IIf(Convert.IsDBNull(dbReader("Bande")), 0, dbReader("Bande")), Integer)
+                            dbFonction.Association = CType(IIf(Convert.IsDBNull(dbReader("Association")), 0, dbReader("Association")), Integer)
+                            dbFonction.SignaldBm = CType(IIf(Convert.IsDBNull(dbReader("SignaldBm")), 0, dbReader("SignaldBm")), Integer)
+                            dbFonction.SignalPrct = CType(IIf(Convert.IsDBNull(dbReader("SignalPrct")), 0, dbReader("SignalPrct")), Integer)
+                            dbFonction.ReseauID = CType(IIf(Convert.IsDBNull(dbReader("ReseauID")), 0, dbReader("ReseauID")), Integer)
+                            dbFonction.ifIndex = CType(IIf(Convert.IsDBNull(dbReader("IfIndex")), 0, dbReader("IfIndex")), Integer)
+                            dbFonction.bIsolating = CType(IIf(Convert.IsDBNull(dbReader("Isolating")), False, dbReader("Isolating")), Boolean)
+                            dbFonction.StateConnected = CType(IIf(Convert.IsDBNull(dbReader("Connected")), False, dbReader("Connected")), Boolean)
+                            dbFonction.ProductName = CType(IIf(Convert.IsDBNull(dbReader("FirmwareName")), String.Empty, dbReader("FirmwareName")), String)
+                            dbFonction.ProductDescription = CType(IIf(Convert.IsDBNull(dbReader("Description")), String.Empty, dbReader("Description")), String)
+                            dbFonction.FirmwareExt = CType(IIf(Convert.IsDBNull(dbReader("FirmwareExt")), String.Empty, dbReader("FirmwareExt")), String)
+                            dbFonction.bHashValide = CType(IIf(Convert.IsDBNull(dbReader("bHashValide")), False, dbReader("bHashValide")), Boolean)
+                            dbFonction.bNew = CType(IIf(Convert.IsDBNull(dbReader("bNew")), False, dbReader("bNew")), Boolean)
+                            dbFonction.bDetected = CType(IIf(Convert.IsDBNull(dbReader("bDetected")), False, dbReader("bDetected")), Boolean)
+                            dbFonction.bIpconflit = CType(IIf(Convert.IsDBNull(dbReader("bIpConflit")), False, dbReader("bIpConflit")), Boolean)
+                            dbFonction.GroupeId = CType(IIf(Convert.IsDBNull(dbReader("Groupe")), 0, dbReader("Groupe")), Integer)
                             ' The group is built from the joined row, so it carries only
                             ' UniqueID and Libelle.
-                            dbProduit.Groupe = New C_dbGroupe
-                            dbProduit.Groupe.UniqueID = dbProduit.GroupeId
-                            dbProduit.Groupe.Libelle = CType(IIf(Convert.IsDBNull(dbReader("Libelle")), String.Empty, dbReader("Libelle")), String)
+                            dbFonction.Groupe = New C_dbGroupe
+                            dbFonction.Groupe.UniqueID = dbFonction.GroupeId
+                            dbFonction.Groupe.Libelle = CType(IIf(Convert.IsDBNull(dbReader("Libelle")), String.Empty, dbReader("Libelle")), String)
 
                             Try
-                                dbProduit.ReseauID = CType(IIf(Convert.IsDBNull(dbReader("ReseauID")), 0, dbReader("ReseauID")), Integer)
-                                dbProduit.ifIndex = CType(IIf(Convert.IsDBNull(dbReader("IfIndex")), 0, dbReader("IfIndex")), Integer)
+                                dbFonction.ReseauID = CType(IIf(Convert.IsDBNull(dbReader("ReseauID")), 0, dbReader("ReseauID")), Integer)
+                                dbFonction.ifIndex = CType(IIf(Convert.IsDBNull(dbReader("IfIndex")), 0, dbReader("IfIndex")), Integer)
 
                             Catch ex As Exception
                                 ' Table pour l'update
                                 _bUpdateTable = True
-                                dbProduit.ReseauID = 0
-                                dbProduit.ifIndex = 0
+                                dbFonction.ReseauID = 0
+                                dbFonction.ifIndex = 0
                             End Try
 
-                            Me.Add(dbProduit)
+                            Me.Add(dbFonction)
 
                         End While
                         dbReader.Close()
