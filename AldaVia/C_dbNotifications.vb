@@ -38,13 +38,13 @@ Public Class C_dbNotifications : Inherits List(Of C_dbNotification)
             Reader = MaBaseSQL.GetDataReader(Cmd, CommandBehavior.Default)
             If Reader IsNot Nothing AndAlso Reader.HasRows Then
                 While Reader.Read()
-                    Dim Notitication As New C_dbNotification
-                    Notitication.UniqueID = If(Convert.IsDBNull(Reader("UniqueID")), 0, Reader("UniqueID"))
-                    Notitication.ProductID = If(Convert.IsDBNull(Reader("ProduitID")), String.Empty, Reader("ProduitID"))
-                    Notitication.Notification = If(Convert.IsDBNull(Reader("Notification")), 0, Reader("Notification"))
-                    Notitication.DateNotification = If(Convert.IsDBNull(Reader("DateNotification")), Nothing, (Reader("DateNotification")))
-                    Notitication.Etat = If(Convert.IsDBNull(Reader("Etat")), False, Reader("Etat"))
-                    Me.Add(Notitication)
+                    Dim UneNotification As New C_dbNotification
+                    UneNotification.UniqueID = If(Convert.IsDBNull(Reader("UniqueID")), 0, Reader("UniqueID"))
+                    UneNotification.ProductID = If(Convert.IsDBNull(Reader("ProduitID")), String.Empty, Reader("ProduitID"))
+                    UneNotification.Notification = If(Convert.IsDBNull(Reader("Notification")), 0, Reader("Notification"))
+                    UneNotification.DateNotification = If(Convert.IsDBNull(Reader("DateNotification")), Nothing, (Reader("DateNotification")))
+                    UneNotification.Etat = If(Convert.IsDBNull(Reader("Etat")), False, Reader("Etat"))
+                    Me.Add(UneNotification)
                 End While
                 Reader.Close()
                 Return True
