@@ -118,14 +118,14 @@ Public Class C_dbGroupe
 
     ''' <summary>Recherche l'identifiant max de la table (tous sites confondus).</summary>
     Public Function GetMax() As Integer
-        Dim variable As Integer = 1
+        Dim Max As Integer = 1
         Using DbConnexion As New SqlConnection(MaConnectionString)
             DbConnexion.Open()
             Dim cmd As New SqlCommand("SELECT MAX(UniqueID) FROM Groupes", DbConnexion)
-            MaBaseSQL.ExecuteScalar(cmd, variable)
+            MaBaseSQL.ExecuteScalar(cmd, Max)
             DbConnexion.Close()
         End Using
-        Return variable
+        Return Max
     End Function
 
     ''' <summary>Indique le prochain identifiant non utilisé de la table.</summary>
