@@ -212,13 +212,13 @@ Public Class C_Stats
 				Select Case Role
 					' Roles 2 and 8 both count as access points. A role not listed here adds to no
 					' counter, so the role totals can be smaller than the number of functions.
-					Case 2, 8
+					Case ProduitReseau.TypeRole.AccessPoint, ProduitReseau.TypeRole.AccessPointIsolated
 						_cptPA += 1
-					Case 1
+					Case ProduitReseau.TypeRole.InfraClient
 						_cptClient += 1
-					Case 6
+					Case ProduitReseau.TypeRole.Mesh
 						_cptMesh += 1
-					Case 3
+					Case ProduitReseau.TypeRole.AdHoc
 						_cptAdHoc += 1
 				End Select
 			Next
@@ -306,13 +306,13 @@ Public Class C_Stats
 					Role = Config.Role
 					' - On incrémente le compteur
 					Select Case Role
-						Case 2, 8
+						Case ProduitReseau.TypeRole.AccessPoint, ProduitReseau.TypeRole.AccessPointIsolated
 							_cptPA += 1
-						Case 1
+						Case ProduitReseau.TypeRole.InfraClient
 							_cptClient += 1
-						Case 6
+						Case ProduitReseau.TypeRole.Mesh
 							_cptMesh += 1
-						Case 3
+						Case ProduitReseau.TypeRole.AdHoc
 							_cptAdHoc += 1
 					End Select
 				End If
