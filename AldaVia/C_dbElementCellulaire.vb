@@ -80,21 +80,21 @@ Public Class C_dbElementCellulaire
     Public ReadOnly Property LibelleMode() As String
         Get
             Select Case _mode
-                Case 4
+                Case ProduitReseau.TypeWifiBand.a_only
                     Return "a-only"
-                Case 1
+                Case ProduitReseau.TypeWifiBand.b_only
                     Return "b-only"
-                Case 2
+                Case ProduitReseau.TypeWifiBand.g_only
                     Return "g-only"
-                Case 3
+                Case ProduitReseau.TypeWifiBand.mixed_b_g
                     Return "mixed b+g"
-                Case 12
+                Case ProduitReseau.TypeWifiBand.n_a
                     Return "mixed a+n"
-                Case 11
+                Case ProduitReseau.TypeWifiBand.n_bg
                     Return "mixed b+g+n"
-                Case 10
+                Case ProduitReseau.TypeWifiBand.n_g
                     Return "mixed g+n"
-                Case 16
+                Case ProduitReseau.TypeWifiBand.ac
                     Return "ac"
                 Case Else
                     Return ""

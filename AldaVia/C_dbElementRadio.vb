@@ -77,14 +77,14 @@ Public Class C_dbElementRadio
     Public ReadOnly Property LibelleMode As String
         Get
             Select Case _mode
-                Case 4 : Return "a-only"
-                Case 1 : Return "b-only"
-                Case 2 : Return "g-only"
-                Case 3 : Return "mixed b+g"
-                Case 12 : Return "mixed a+n"
-                Case 11 : Return "mixed b+g+n"
-                Case 10 : Return "mixed g+n"
-                Case 16 : Return "ac"
+                Case ProduitReseau.TypeWifiBand.a_only : Return "a-only"
+                Case ProduitReseau.TypeWifiBand.b_only : Return "b-only"
+                Case ProduitReseau.TypeWifiBand.g_only : Return "g-only"
+                Case ProduitReseau.TypeWifiBand.mixed_b_g : Return "mixed b+g"
+                Case ProduitReseau.TypeWifiBand.n_a : Return "mixed a+n"
+                Case ProduitReseau.TypeWifiBand.n_bg : Return "mixed b+g+n"
+                Case ProduitReseau.TypeWifiBand.n_g : Return "mixed g+n"
+                Case ProduitReseau.TypeWifiBand.ac : Return "ac"
                 Case Else
             End Select
             Return ""

@@ -81,28 +81,28 @@ Public Class C_dbElementReseau
             Dim Libelle As String
             ' Codes not listed, including the constructor's default of 0, give an empty label.
             Select Case _mode
-                Case 4
+                Case ProduitReseau.TypeWifiBand.a_only
                     Libelle = "a-only"
                     Exit Select
-                Case 1
+                Case ProduitReseau.TypeWifiBand.b_only
                     Libelle = "b-only"
                     Exit Select
-                Case 2
+                Case ProduitReseau.TypeWifiBand.g_only
                     Libelle = "g-only"
                     Exit Select
-                Case 3
+                Case ProduitReseau.TypeWifiBand.mixed_b_g
                     Libelle = "mixed b+g"
                     Exit Select
-                Case 12
+                Case ProduitReseau.TypeWifiBand.n_a
                     Libelle = "mixed a+n"
                     Exit Select
-                Case 11
+                Case ProduitReseau.TypeWifiBand.n_bg
                     Libelle = "mixed b+g+n"
                     Exit Select
-                Case 10
+                Case ProduitReseau.TypeWifiBand.n_g
                     Libelle = "mixed g+n"
                     Exit Select
-                Case 16
+                Case ProduitReseau.TypeWifiBand.ac
                     Libelle = "ac"
                     Exit Select
                 Case Else
