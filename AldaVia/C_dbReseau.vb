@@ -113,9 +113,9 @@ Public Class C_dbReseau
             ' 1 gives the localized static label and 2 the fixed text "Dhcp". Any other value,
             ' including the default 0, gives an empty string.
             Select Case _ipMode
-                Case 1
+                Case C_Reseau.TypeModeAdressage.Static
                     Return ProduitReseauGlobal.LocRM.GetString("Mode_Static")
-                Case 2
+                Case C_Reseau.TypeModeAdressage.Dhcp
                     Return "Dhcp"
                 Case Else
                     Return ""
