@@ -414,24 +414,24 @@ Public Class C_Produit
             _arguments.Clear()
             _s = New System.Net.Sockets.Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
 
-            _FrameGetSetIp.UdapDatagram.setDestinationAddress(1, _macAddress, 0, False)
+            _FrameGetSetIp.UdapDatagram.setDestinationAddress(UdapDatagram.AdrEncoding.Ethernet, _macAddress, 0, False)
 
             If _localIP Is Nothing Then
                 _localIP = New System.Net.IPAddress(New Byte(3) {})
             End If
             _localPort = _FrameGetSetIp.GetFreePort(_s, _localIP, 11000, bPortAvailable)
-            _FrameGetSetIp.UdapDatagram.setSourceAddress(2, _localIP.ToString, _localPort)
+            _FrameGetSetIp.UdapDatagram.setSourceAddress(UdapDatagram.AdrEncoding.UDP, _localIP.ToString, _localPort)
 
             _FrameGetSetIp.UdapDatagram.setSequenceNumber(0)
-            _FrameGetSetIp.UdapDatagram.setType(49153)
+            _FrameGetSetIp.UdapDatagram.setType(C_Udap.UDAP_TYPE_UCP)
 
             _FrameGetSetIp.UcpDatagram.Flags = &HFF
             _FrameGetSetIp.UcpDatagram.InterfaceClassNumber = &H10001
-            _FrameGetSetIp.UcpDatagram.MethodeNumber = 2
+            _FrameGetSetIp.UcpDatagram.MethodeNumber = C_Udap.UCP_METHOD_GET_IP
 
             _Buffer = _FrameGetSetIp.GetBytes
 
-            Dim RemoteEpBcast As New IPEndPoint(_adresseBroadcast, 17784)
+            Dim RemoteEpBcast As New IPEndPoint(_adresseBroadcast, C_Udap.UDAP_DEFAULT_PORT)
             _s.EnableBroadcast = True
             _s.SendTo(_Buffer, RemoteEpBcast)
             _s.EnableBroadcast = False
@@ -452,7 +452,7 @@ Public Class C_Produit
 
     Private Sub _TraiteArgumentsIP()
 
-        If (_FrameGetSetIp.UcpDatagram.MethodeNumber = 2) Then
+        If (_FrameGetSetIp.UcpDatagram.MethodeNumber = C_Udap.UCP_METHOD_GET_IP) Then
             If (((_FrameGetSetIp.UdapDatagram.AdresseDestination = _localIP.ToString()) Or (_FrameGetSetIp.UdapDatagram.AdresseDestination = "127.0.1.1")) And _FrameGetSetIp.UdapDatagram.MACAdresseSource = _macAddress) Then
                 For Each Argument As C_Tlv In _arguments
 
@@ -491,23 +491,23 @@ Public Class C_Produit
             _s = New System.Net.Sockets.Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
 
             'Renseignement du Datagramme Udap
-            _FrameGetSetIp.UdapDatagram.setDestinationAddress(0, AdresseIP, 17784, True)
+            _FrameGetSetIp.UdapDatagram.setDestinationAddress(UdapDatagram.AdrEncoding.RAW, AdresseIP, C_Udap.UDAP_DEFAULT_PORT, True)
 
             If _localIP Is Nothing Then
                 _localIP = New System.Net.IPAddress(New Byte(3) {})
             End If
             _localPort = _FrameGetSetIp.GetFreePort(_s, _localIP, 11000, bPortAvailable)
 
-            _FrameGetSetIp.UdapDatagram.setSourceAddress(2, _localIP.ToString, _localPort)
+            _FrameGetSetIp.UdapDatagram.setSourceAddress(UdapDatagram.AdrEncoding.UDP, _localIP.ToString, _localPort)
             _FrameGetSetIp.UdapDatagram.setSequenceNumber(0)
-            _FrameGetSetIp.UdapDatagram.setType(49153)
+            _FrameGetSetIp.UdapDatagram.setType(C_Udap.UDAP_TYPE_UCP)
 
             _FrameGetSetIp.UcpDatagram.Flags = &HFF
             _FrameGetSetIp.UcpDatagram.InterfaceClassNumber = &H10001
-            _FrameGetSetIp.UcpDatagram.MethodeNumber = 1
+            _FrameGetSetIp.UcpDatagram.MethodeNumber = C_Udap.UCP_METHOD_DISCOVER
 
             _Buffer = _FrameGetSetIp.GetBytes
-            Dim RemoteEP As New IPEndPoint(IpEndPoint, 17784)
+            Dim RemoteEP As New IPEndPoint(IpEndPoint, C_Udap.UDAP_DEFAULT_PORT)
             _s.EnableBroadcast = False
             _s.SendTo(_Buffer, RemoteEP)
 
@@ -542,20 +542,20 @@ Public Class C_Produit
                 Return False
             End If
 
-            _FrameGetSetIp.UdapDatagram.setDestinationAddress(1, _macAddress.ToString, 17784, False)
-            _FrameGetSetIp.UdapDatagram.setSourceAddress(2, _localIP.ToString, _localPort)
+            _FrameGetSetIp.UdapDatagram.setDestinationAddress(UdapDatagram.AdrEncoding.Ethernet, _macAddress.ToString, C_Udap.UDAP_DEFAULT_PORT, False)
+            _FrameGetSetIp.UdapDatagram.setSourceAddress(UdapDatagram.AdrEncoding.UDP, _localIP.ToString, _localPort)
             _FrameGetSetIp.UdapDatagram.setSequenceNumber(0)
-            _FrameGetSetIp.UdapDatagram.setType(49153)
+            _FrameGetSetIp.UdapDatagram.setType(C_Udap.UDAP_TYPE_UCP)
 
             _FrameGetSetIp.UcpDatagram.Flags = &HFF
             _FrameGetSetIp.UcpDatagram.InterfaceClassNumber = &H10001
-            _FrameGetSetIp.UcpDatagram.MethodeNumber = 3
+            _FrameGetSetIp.UcpDatagram.MethodeNumber = C_Udap.UCP_METHOD_SET_IP
 
             _Buffer = _FrameGetSetIp.GetBytes
 
             AjouteArguments()
 
-            Dim RemoteEpBcast As New IPEndPoint(_adresseBroadcast, 17784)
+            Dim RemoteEpBcast As New IPEndPoint(_adresseBroadcast, C_Udap.UDAP_DEFAULT_PORT)
             _s.EnableBroadcast = True
             _s.ReceiveTimeout = Me._TimeOutGetIP
             Try
@@ -641,15 +641,15 @@ Public Class C_Produit
             _s = New System.Net.Sockets.Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
             _localPort = _FrameGetSetIp.GetFreePort(_s, _localIP, 11000, bPortAvailable)
 
-            _FrameGetSetIp.UdapDatagram.setDestinationAddress(1, _macAddress.ToString, 17784, False)
-            _FrameGetSetIp.UdapDatagram.setSourceAddress(2, _localIP.ToString, _localPort)
+            _FrameGetSetIp.UdapDatagram.setDestinationAddress(UdapDatagram.AdrEncoding.Ethernet, _macAddress.ToString, C_Udap.UDAP_DEFAULT_PORT, False)
+            _FrameGetSetIp.UdapDatagram.setSourceAddress(UdapDatagram.AdrEncoding.UDP, _localIP.ToString, _localPort)
 
             _FrameGetSetIp.UdapDatagram.setSequenceNumber(0)
-            _FrameGetSetIp.UdapDatagram.setType(49153)
+            _FrameGetSetIp.UdapDatagram.setType(C_Udap.UDAP_TYPE_UCP)
 
             _FrameGetSetIp.UcpDatagram.Flags = &HFF
             _FrameGetSetIp.UcpDatagram.InterfaceClassNumber = &H10001
-            _FrameGetSetIp.UcpDatagram.MethodeNumber = 10
+            _FrameGetSetIp.UcpDatagram.MethodeNumber = C_Udap.UCP_METHOD_IDEN_PRODUCT
 
             _Buffer = _FrameGetSetIp.GetBytes
             indexTraite = _Buffer.Length
@@ -666,7 +666,7 @@ Public Class C_Produit
                 indexTraite = indexTraite + 1
             Next
 
-            RemoteEP = New IPEndPoint(_adresseBroadcast, 17784)
+            RemoteEP = New IPEndPoint(_adresseBroadcast, C_Udap.UDAP_DEFAULT_PORT)
             _s.EnableBroadcast = True
             Try
                 _s.SendTo(_Buffer, RemoteEP)
@@ -710,15 +710,15 @@ Public Class C_Produit
             _s = New System.Net.Sockets.Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
             _localPort = _FrameGetSetIp.GetFreePort(_s, InterfaceIP, 11000, bPortAvailable)
 
-            _FrameGetSetIp.UdapDatagram.setDestinationAddress(1, _uniqueID, 17784, False)
-            _FrameGetSetIp.UdapDatagram.setSourceAddress(2, InterfaceIP.ToString, _localPort)
+            _FrameGetSetIp.UdapDatagram.setDestinationAddress(UdapDatagram.AdrEncoding.Ethernet, _uniqueID, C_Udap.UDAP_DEFAULT_PORT, False)
+            _FrameGetSetIp.UdapDatagram.setSourceAddress(UdapDatagram.AdrEncoding.UDP, InterfaceIP.ToString, _localPort)
 
             _FrameGetSetIp.UdapDatagram.setSequenceNumber(0)
-            _FrameGetSetIp.UdapDatagram.setType(49153)
+            _FrameGetSetIp.UdapDatagram.setType(C_Udap.UDAP_TYPE_UCP)
 
             _FrameGetSetIp.UcpDatagram.Flags = &HFF
             _FrameGetSetIp.UcpDatagram.InterfaceClassNumber = &H10001
-            _FrameGetSetIp.UcpDatagram.MethodeNumber = 10
+            _FrameGetSetIp.UcpDatagram.MethodeNumber = C_Udap.UCP_METHOD_IDEN_PRODUCT
 
             _Buffer = _FrameGetSetIp.GetBytes
             indexTraite = _Buffer.Length
@@ -735,7 +735,7 @@ Public Class C_Produit
                 indexTraite = indexTraite + 1
             Next
 
-            RemoteEP = New IPEndPoint(_adresseBroadcast, 17784)
+            RemoteEP = New IPEndPoint(_adresseBroadcast, C_Udap.UDAP_DEFAULT_PORT)
             _s.EnableBroadcast = True
             Try
                 _s.SendTo(_Buffer, RemoteEP)

@@ -371,23 +371,23 @@ Public Class C_Produits
             ' fails with a SocketException.
             _s.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.Broadcast, True)        'Socket en mode broadcast
 
-            _FrameBuilder.UdapDatagram.setDestinationAddress(0, "", 0, True)
+            _FrameBuilder.UdapDatagram.setDestinationAddress(UdapDatagram.AdrEncoding.RAW, "", 0, True)
             ' Replies come back to this address and port, so GetFreePort must run first and
             ' set _localPort.
-            _FrameBuilder.UdapDatagram.setSourceAddress(2, _localIP.ToString, _localPort)
+            _FrameBuilder.UdapDatagram.setSourceAddress(UdapDatagram.AdrEncoding.UDP, _localIP.ToString, _localPort)
             _FrameBuilder.UdapDatagram.setSequenceNumber(0)
-            _FrameBuilder.UdapDatagram.setType(&HC001US)
+            _FrameBuilder.UdapDatagram.setType(C_Udap.UDAP_TYPE_UCP)
             _FrameBuilder.UcpDatagram.Flags = 255
             _FrameBuilder.UcpDatagram.InterfaceClassNumber = &H10001UI
             ' MessageReceived keeps only replies with method 1, so this value and that check
             ' must change together.
-            _FrameBuilder.UcpDatagram.MethodeNumber = 1
+            _FrameBuilder.UcpDatagram.MethodeNumber = C_Udap.UCP_METHOD_DISCOVER
             Buffer = _FrameBuilder.getBytes
             '-------------------------------------------------------------
             'Cree l'objet IPEndpoint (mode broadcast pour emission)
             '-------------------------------------------------------------
             Try
-                Dest = New IPEndPoint(_adresseBroadcast, 17784)
+                Dest = New IPEndPoint(_adresseBroadcast, C_Udap.UDAP_DEFAULT_PORT)
                 _s.SendTo(Buffer, Dest)   'Emission broadcast udap
 
                 InitReceive()
@@ -461,7 +461,7 @@ Public Class C_Produits
 
         FrameUdap.setBytes(DataReceive)
 
-        If FrameUdap.UcpDatagram.MethodeNumber = 1 AndAlso _
+        If FrameUdap.UcpDatagram.MethodeNumber = C_Udap.UCP_METHOD_DISCOVER AndAlso _
            ((FrameUdap.UdapDatagram.AdresseDestination = _localIP.ToString Or FrameUdap.UdapDatagram.AdresseDestination = "127.0.1.1") _
            And FrameUdap.UdapDatagram.MACAdresseSource <> "") Then
             p = New C_Produit
