@@ -419,7 +419,7 @@ Public Class C_Produit
             If _localIP Is Nothing Then
                 _localIP = New System.Net.IPAddress(New Byte(3) {})
             End If
-            _localPort = _FrameGetSetIp.GetFreePort(_s, _localIP, 11000, bPortAvailable)
+            _localPort = _FrameGetSetIp.GetFreePort(_s, _localIP, C_Udap.listenPort, bPortAvailable)
             _FrameGetSetIp.UdapDatagram.setSourceAddress(UdapDatagram.AdrEncoding.UDP, _localIP.ToString, _localPort)
 
             _FrameGetSetIp.UdapDatagram.setSequenceNumber(0)
@@ -496,7 +496,7 @@ Public Class C_Produit
             If _localIP Is Nothing Then
                 _localIP = New System.Net.IPAddress(New Byte(3) {})
             End If
-            _localPort = _FrameGetSetIp.GetFreePort(_s, _localIP, 11000, bPortAvailable)
+            _localPort = _FrameGetSetIp.GetFreePort(_s, _localIP, C_Udap.listenPort, bPortAvailable)
 
             _FrameGetSetIp.UdapDatagram.setSourceAddress(UdapDatagram.AdrEncoding.UDP, _localIP.ToString, _localPort)
             _FrameGetSetIp.UdapDatagram.setSequenceNumber(0)
@@ -536,7 +536,7 @@ Public Class C_Produit
 
         Try
             _s = New System.Net.Sockets.Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
-            _localPort = _FrameGetSetIp.GetFreePort(_s, _localIP, 11000, bPortAvailable)
+            _localPort = _FrameGetSetIp.GetFreePort(_s, _localIP, C_Udap.listenPort, bPortAvailable)
             If bPortAvailable = False Then
                 _errorCode = 999
                 Return False
@@ -639,7 +639,7 @@ Public Class C_Produit
 
         Try
             _s = New System.Net.Sockets.Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
-            _localPort = _FrameGetSetIp.GetFreePort(_s, _localIP, 11000, bPortAvailable)
+            _localPort = _FrameGetSetIp.GetFreePort(_s, _localIP, C_Udap.listenPort, bPortAvailable)
 
             _FrameGetSetIp.UdapDatagram.setDestinationAddress(UdapDatagram.AdrEncoding.Ethernet, _macAddress.ToString, C_Udap.UDAP_DEFAULT_PORT, False)
             _FrameGetSetIp.UdapDatagram.setSourceAddress(UdapDatagram.AdrEncoding.UDP, _localIP.ToString, _localPort)
@@ -708,7 +708,7 @@ Public Class C_Produit
 
         Try
             _s = New System.Net.Sockets.Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
-            _localPort = _FrameGetSetIp.GetFreePort(_s, InterfaceIP, 11000, bPortAvailable)
+            _localPort = _FrameGetSetIp.GetFreePort(_s, InterfaceIP, C_Udap.listenPort, bPortAvailable)
 
             _FrameGetSetIp.UdapDatagram.setDestinationAddress(UdapDatagram.AdrEncoding.Ethernet, _uniqueID, C_Udap.UDAP_DEFAULT_PORT, False)
             _FrameGetSetIp.UdapDatagram.setSourceAddress(UdapDatagram.AdrEncoding.UDP, InterfaceIP.ToString, _localPort)

@@ -366,7 +366,7 @@ Public Class C_Produits
 
         Try
             _s = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
-            _localPort = _FrameBuilder.GetFreePort(_s, _localIP, 11000, bpt)       'Affectation automatique du premier port libre
+            _localPort = _FrameBuilder.GetFreePort(_s, _localIP, C_Udap.listenPort, bpt)       'Affectation automatique du premier port libre
             ' Broadcast must be enabled before SendTo to AdresseBroadcast, or the send
             ' fails with a SocketException.
             _s.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.Broadcast, True)        'Socket en mode broadcast
