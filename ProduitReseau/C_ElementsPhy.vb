@@ -244,11 +244,11 @@ Public Class C_ElementPhys
                                 Dim BSSID As String
 
                                 'SSID
-                                Retour = UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.1.1", VersionSnmp, SnmpTimeOut, SnmpRetry)
+                                Retour = UnSnmp.GetSnmp(host, Snmp.C_Snmp.OID_G_WIFI_SSID, VersionSnmp, SnmpTimeOut, SnmpRetry)
                                 If Retour Then
                                     uneFonctionwlan.SSID = UnSnmp.Result(0).Value.ToString
                                     'Role
-                                    Retour = UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.1.2", VersionSnmp, SnmpTimeOut, SnmpRetry)
+                                    Retour = UnSnmp.GetSnmp(host, Snmp.C_Snmp.OID_G_WIFI_MODE, VersionSnmp, SnmpTimeOut, SnmpRetry)
                                     If Retour Then
                                         uneFonctionwlan.Role = CInt(UnSnmp.Result(0).Value.ToString)
                                         Select Case uneFonctionwlan.Role
@@ -259,7 +259,7 @@ Public Class C_ElementPhys
                                                 ' Role 1 is refined by a second scalar: value 2
                                                 ' turns the entry into role 7 (repeater), and any
                                                 ' other value keeps role 1.
-                                                retour = UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.2.7", VersionSnmp, SnmpTimeOut, SnmpRetry)
+                                                retour = UnSnmp.GetSnmp(host, Snmp.C_Snmp.OID_G_WIFI_WIRELESS_MODE, VersionSnmp, SnmpTimeOut, SnmpRetry)
                                                 retour2 = CInt(UnSnmp.Result(0).Value.ToString)
                                                 If (retour2 = 2) Then 'Sinon role = InfraClient
                                                     uneFonctionwlan.Role = 7 'Role 7 = Repeteur
@@ -273,28 +273,28 @@ Public Class C_ElementPhys
                                         End Select
                                     End If
                                     'Canal
-                                    Retour = UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.1.3", VersionSnmp, SnmpTimeOut, SnmpRetry)
+                                    Retour = UnSnmp.GetSnmp(host, Snmp.C_Snmp.OID_G_WIFI_CANAL, VersionSnmp, SnmpTimeOut, SnmpRetry)
                                     If Retour Then
                                         uneFonctionwlan.Canal = CInt(UnSnmp.Result(0).Value.ToString)
                                     End If
                                     'BAND 
-                                    Retour = UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.1.4", VersionSnmp, SnmpTimeOut, SnmpRetry)
+                                    Retour = UnSnmp.GetSnmp(host, Snmp.C_Snmp.OID_G_WIFI_BAND, VersionSnmp, SnmpTimeOut, SnmpRetry)
                                     If Retour Then
                                         uneFonctionwlan.Band = CInt(UnSnmp.Result(0).Value.ToString)
                                     End If
                                     'ENABLE / DISABLE
-                                    Retour = UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.1.6", VersionSnmp, SnmpTimeOut, SnmpRetry)
+                                    Retour = UnSnmp.GetSnmp(host, Snmp.C_Snmp.OID_G_WIFI_ENABLE, VersionSnmp, SnmpTimeOut, SnmpRetry)
                                     If Retour Then
                                         uneFonctionwlan.Enable = CInt(UnSnmp.Result(0).Value.ToString)
                                     End If
                                     'SECURITY MODE
-                                    Retour = UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.1.9.1", VersionSnmp, SnmpTimeOut, SnmpRetry)
+                                    Retour = UnSnmp.GetSnmp(host, Snmp.C_Snmp.OID_G_WIFI_SECURITY, VersionSnmp, SnmpTimeOut, SnmpRetry)
                                     If Retour Then
                                         uneFonctionwlan.SecurityMode = CInt(UnSnmp.Result(0).Value.ToString)
                                     End If
                                     'Association et cMe
                                     If uneFonctionwlan.Role = 2 Or uneFonctionwlan.Role = 8 Or uneFonctionwlan.Role = 6 Then
-                                        Retour = UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.3.3", VersionSnmp, SnmpTimeOut, SnmpRetry)
+                                        Retour = UnSnmp.GetSnmp(host, Snmp.C_Snmp.OID_G_WIFI_CLIENT_COUNT, VersionSnmp, SnmpTimeOut, SnmpRetry)
                                         If Retour Then
                                             uneFonctionwlan.Association = CInt(UnSnmp.Result(0).Value.ToString)
 
@@ -309,18 +309,18 @@ Public Class C_ElementPhys
                                     If uneFonctionwlan.Role = 1 Or uneFonctionwlan.Role = 3 Or uneFonctionwlan.Role = 7 Then
 
                                         'cMe
-                                        Retour = UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.2.4", VersionSnmp, SnmpTimeOut, SnmpRetry)
+                                        Retour = UnSnmp.GetSnmp(host, Snmp.C_Snmp.OID_G_WIFI_SIGNAL_DBM, VersionSnmp, SnmpTimeOut, SnmpRetry)
                                         If Retour Then
                                             uneFonctionwlan.SignaldBm = CInt(UnSnmp.Result(0).Value.ToString)
                                         End If
 
-                                        Retour = UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.2.5", VersionSnmp, SnmpTimeOut, SnmpRetry)
+                                        Retour = UnSnmp.GetSnmp(host, Snmp.C_Snmp.OID_G_WIFI_SIGNAL_POURCENT, VersionSnmp, SnmpTimeOut, SnmpRetry)
                                         If Retour Then
                                             uneFonctionwlan.SignalPrct = CInt(UnSnmp.Result(0).Value.ToString)
                                         End If
 
                                         'BSSID
-                                        Retour = UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.2.2", VersionSnmp, SnmpTimeOut, SnmpRetry)
+                                        Retour = UnSnmp.GetSnmp(host, Snmp.C_Snmp.OID_G_WIFI_BSSID, VersionSnmp, SnmpTimeOut, SnmpRetry)
                                         If Retour Then
                                             BSSID = UnSnmp.Result(0).Value.ToString.Replace(" ", ":")
                                             uneFonctionwlan.BSSID = BSSID.Replace("-", ":")
@@ -339,7 +339,7 @@ Public Class C_ElementPhys
                                         ' Has its own Catch so that a failed client table still
                                         ' lets the interface be added below.
                                         Try
-                                            Retour = UnSnmp.GetAllTable(host, "1.3.6.1.4.1.28097.1.1.3.1.1.1", tab, nbElt, 4)
+                                            Retour = UnSnmp.GetAllTable(host, Snmp.C_Snmp.OID_G_ASSOCIATION_TABLE, tab, nbElt, 4)
                                             If Retour = True Then
                                                 If nbElt > 0 Then
                                                     Dim index As Integer = 0
@@ -387,7 +387,7 @@ Public Class C_ElementPhys
                             ' Column 1 is the interface index, 2 the SSID, 3 the role, 4 the band,
                             ' 5 the channel, 7 the state, 9 the security mode, 11 the client
                             ' count, 13 the BSSID, 20 the name and 21 the ifIndex.
-                            retour = UnSnmp.GetQuickTable(host, "1.3.6.1.4.1.28097.7.2.1", tab, nbElt, 21, SnmpTimeOut, SnmpRetry, "1")
+                            retour = UnSnmp.GetQuickTable(host, Snmp.C_Snmp.OID_STATUS_IFWLAN_TABLE, tab, nbElt, 21, SnmpTimeOut, SnmpRetry, "1")
                             If retour = True Then
                                 For i = 1 To nbElt
                                     Dim uneFonctionwlan As New C_Fonction
@@ -461,7 +461,7 @@ Public Class C_ElementPhys
                                     ' interface's BSSID. Column 2 is the client MAC, 3 the SSID, 4
                                     ' the BSSID the client is attached to, 5 a label and 6 the
                                     ' signal in dBm.
-                                    retour = UnSnmp.GetQuickTable(host, "1.3.6.1.4.1.28097.7.9.1", tabAssoc, nbEltAssoc, 8, SnmpTimeOut, SnmpRetry, "1")
+                                    retour = UnSnmp.GetQuickTable(host, Snmp.C_Snmp.OID_ASSOCIATION_TABLE, tabAssoc, nbEltAssoc, 8, SnmpTimeOut, SnmpRetry, "1")
                                     If retour Then
                                         If nbEltAssoc > 0 Then
                                             For Each uneFonctionwlan As C_Fonction In Fonctions
@@ -529,12 +529,12 @@ Public Class C_ElementPhys
                             Try
                                 If _UniteSignal = 0 Then
                                     'Signal dBm
-                                    If UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.2.4", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                                    If UnSnmp.GetSnmp(host, Snmp.C_Snmp.OID_G_WIFI_SIGNAL_DBM, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                         Signal = CInt(UnSnmp.Result(0).Value.ToString)
                                     End If
                                 Else
                                     'Signal %
-                                    If UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.2.5", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                                    If UnSnmp.GetSnmp(host, Snmp.C_Snmp.OID_G_WIFI_SIGNAL_POURCENT, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                         Signal = CInt(UnSnmp.Result(0).Value.ToString)
                                     End If
                                 End If
@@ -550,7 +550,7 @@ Public Class C_ElementPhys
                             Dim nbElt As Integer
 
                             Try
-                                If UnSnmp.GetQuickTable(host, "1.3.6.1.4.1.28097.7.2.1", tab, nbElt, 21, SnmpTimeOut, SnmpRetry, "1") Then
+                                If UnSnmp.GetQuickTable(host, Snmp.C_Snmp.OID_STATUS_IFWLAN_TABLE, tab, nbElt, 21, SnmpTimeOut, SnmpRetry, "1") Then
                                     For i = 1 To nbElt
                                         ' Uses the first row whose column 8 equals Index and
                                         ' ignores any later matches.
@@ -1061,7 +1061,7 @@ Public Class C_Fonction
                     Dim Retour As Boolean
                     ' In the "g" range the client table is not filtered by BSSID. Every row is
                     ' taken as a client of this interface and given this interface's SSID.
-                    Retour = UnSnmp.GetAllTable(host, "1.3.6.1.4.1.28097.1.1.3.1.1.1", tab, nbElt, 4)
+                    Retour = UnSnmp.GetAllTable(host, Snmp.C_Snmp.OID_G_ASSOCIATION_TABLE, tab, nbElt, 4)
                     If Retour = True Then
                         If nbElt > 0 Then
                             k = 0
@@ -1086,7 +1086,7 @@ Public Class C_Fonction
                 Try
                     Dim retour As Boolean
 
-                    retour = UnSnmp.GetQuickTable(host, "1.3.6.1.4.1.28097.7.9.1", tab, nbElt, 8, SnmpTimeOut, SnmpRetry, "1")
+                    retour = UnSnmp.GetQuickTable(host, Snmp.C_Snmp.OID_ASSOCIATION_TABLE, tab, nbElt, 8, SnmpTimeOut, SnmpRetry, "1")
                     If retour Then
                         If nbElt > 0 Then
                             k = 0
@@ -1147,7 +1147,7 @@ Public Class C_Fonction
         Try
             Dim retour As Boolean
 
-            retour = UnSnmp.GetQuickTable(host, "1.3.6.1.4.1.28097.7.11.1", tab, nbElt, 14, SnmpTimeOut, SnmpRetry, "1")
+            retour = UnSnmp.GetQuickTable(host, Snmp.C_Snmp.OID_VOISIN_TABLE, tab, nbElt, 14, SnmpTimeOut, SnmpRetry, "1")
             If retour Then
                 If nbElt > 0 Then
                     k = 0

@@ -591,13 +591,13 @@ Public Class C_Produit
         host = IpAddress.ToString
 
         If bMode Then
-            unSnmpItem = New SnmpSharpNet.Vb(New SnmpSharpNet.Oid("1.3.6.1.4.1.28097.1.5.1.0"), New SnmpSharpNet.Integer32(2))
+            unSnmpItem = New SnmpSharpNet.Vb(New SnmpSharpNet.Oid(C_Snmp.OID_LAN_IPADDRMODE), New SnmpSharpNet.Integer32(2))
             If UnSnmp.SetSnmp(host, unSnmpItem, VersionSnmp, SnmpTimeOut, SnmpRetry) = True Then
                 rst = True
             End If
 
         Else
-            unSnmpItem = New SnmpSharpNet.Vb(New SnmpSharpNet.Oid("1.3.6.1.4.1.28097.1.5.1.0"), New SnmpSharpNet.Integer32(1))
+            unSnmpItem = New SnmpSharpNet.Vb(New SnmpSharpNet.Oid(C_Snmp.OID_LAN_IPADDRMODE), New SnmpSharpNet.Integer32(1))
             If UnSnmp.SetSnmp(host, unSnmpItem, VersionSnmp, SnmpTimeOut, SnmpRetry) = True Then
                 rst = True
             Else
@@ -605,19 +605,19 @@ Public Class C_Produit
                 _Erreur.Status = UnSnmp.Erreur.Status
             End If
             If bIP Then
-                unSnmpItem = New SnmpSharpNet.Vb(New SnmpSharpNet.Oid("1.3.6.1.4.1.28097.1.5.2.0"), New SnmpSharpNet.IpAddress(_ipNewAddress))
+                unSnmpItem = New SnmpSharpNet.Vb(New SnmpSharpNet.Oid(C_Snmp.OID_LAN_IPADDR), New SnmpSharpNet.IpAddress(_ipNewAddress))
                 If UnSnmp.SetSnmp(host, unSnmpItem, VersionSnmp, SnmpTimeOut, SnmpRetry) = True Then
                     rst = True
                 End If
             End If
             If bMask Then
-                unSnmpItem = New SnmpSharpNet.Vb(New SnmpSharpNet.Oid("1.3.6.1.4.1.28097.1.5.3.0"), New SnmpSharpNet.IpAddress(_ipMask))
+                unSnmpItem = New SnmpSharpNet.Vb(New SnmpSharpNet.Oid(C_Snmp.OID_LAN_SUBNETMASK), New SnmpSharpNet.IpAddress(_ipMask))
                 If UnSnmp.SetSnmp(host, unSnmpItem, VersionSnmp, SnmpTimeOut, SnmpRetry) = True Then
                     rst = True
                 End If
             End If
             If bGateway Then
-                unSnmpItem = New SnmpSharpNet.Vb(New SnmpSharpNet.Oid("1.3.6.1.4.1.28097.1.5.4.0"), New SnmpSharpNet.IpAddress(_ipGateway))
+                unSnmpItem = New SnmpSharpNet.Vb(New SnmpSharpNet.Oid(C_Snmp.OID_LAN_GATEWAY), New SnmpSharpNet.IpAddress(_ipGateway))
                 If UnSnmp.SetSnmp(host, unSnmpItem, VersionSnmp, SnmpTimeOut, SnmpRetry) = True Then
                     rst = True
                 End If
@@ -798,7 +798,7 @@ Public Class C_Produit
                 Select Case _gamme
                     Case "n"
                         If _canSnmp Then
-                            If UnSnmp.GetSnmp(_ipAddress.ToString, "1.3.6.1.4.1.28097.12.0", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                            If UnSnmp.GetSnmp(_ipAddress.ToString, C_Snmp.OID_INTERNAL_SERIAL, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                 Status = True
                                 If ((UnSnmp.Result(0).Value).ToString.Trim <> "NotFound") Then
                                     _serial = (UnSnmp.Result(0).Value).ToString
@@ -839,7 +839,7 @@ Public Class C_Produit
                                 _target = New UdpTarget(_ipAddress) With {.Timeout = SnmpTimeOut, .Retry = SnmpRetry}
 
                                 Dim pdu As Pdu = New Pdu(PduType.Get)
-                                pdu.VbList.Add("1.3.6.1.4.1.28097.12.0")
+                                pdu.VbList.Add(C_Snmp.OID_INTERNAL_SERIAL)
                                 _target.RequestAsync(pdu, unAgent, AddressOf GetSerialAsyncCallBack)
                                 Status = True
                             Catch
@@ -921,10 +921,10 @@ Public Class C_Produit
             _target = New UdpTarget(_ipAddress) With {.Timeout = SnmpTimeOut, .Retry = SnmpRetry}
 
             Dim unPdu As Pdu = New Pdu(PduType.Get)
-            unPdu.VbList.Add("1.3.6.1.2.1.1.6.0")
+            unPdu.VbList.Add(C_Snmp.OID_SYSLOCATION)
             If _gamme = "n" Then
-                unPdu.VbList.Add("1.3.6.1.4.1.28097.12.0")
-                unPdu.VbList.Add("1.3.6.1.4.1.28097.1.2.7.0")
+                unPdu.VbList.Add(C_Snmp.OID_INTERNAL_SERIAL)
+                unPdu.VbList.Add(C_Snmp.OID_CONFIG_HASH)
             End If
             pdu = CType(_target.Request(unPdu, unAgent), SnmpV2Packet)
 
@@ -984,17 +984,17 @@ Public Class C_Produit
         host = IpAddress.ToString
 
         Try
-            If UnSnmp.GetSnmp(_ipAddress.ToString, "1.3.6.1.4.1.28097.3.0", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+            If UnSnmp.GetSnmp(_ipAddress.ToString, C_Snmp.OID_PRODUCT_CODE, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                 _productCode = CInt((UnSnmp.Result(0).Value).ToString)
                 _canSnmp = True
 
-                If UnSnmp.GetSnmp(_ipAddress.ToString, "1.3.6.1.2.1.1.6.0", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                If UnSnmp.GetSnmp(_ipAddress.ToString, C_Snmp.OID_SYSLOCATION, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                     _sysLocation = (UnSnmp.Result(0).Value).ToString
                 Else
                     _sysLocation = ""
                 End If
 
-                If UnSnmp.GetSnmp(_ipAddress.ToString, "1.3.6.1.2.1.1.1.0", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                If UnSnmp.GetSnmp(_ipAddress.ToString, C_Snmp.OID_SYSDESCR, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
 
                     _sysDescr = (UnSnmp.Result(0).Value).ToString
                     If _sysDescr <> "" Then
@@ -1016,7 +1016,7 @@ Public Class C_Produit
                     Select Case _gamme
                         Case "g"
                             _standardNdm = True
-                            If UnSnmp.GetSnmp(_ipAddress.ToString, "1.3.6.1.2.1.2.2.1.6.2", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                            If UnSnmp.GetSnmp(_ipAddress.ToString, C_Snmp.OID_MAC_ADDRESS, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                 _macAddress = (UnSnmp.Result(0).Value).ToString
                             End If
                             _realmac = _macAddress
@@ -1025,17 +1025,17 @@ Public Class C_Produit
 
                             _serial = ""
 
-                            If UnSnmp.GetSnmp(_ipAddress.ToString, "1.3.6.1.4.1.28097.1.5.3.0", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                            If UnSnmp.GetSnmp(_ipAddress.ToString, C_Snmp.OID_G_SUBNET_MASK, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                 Valeur = (UnSnmp.Result(0).Value).ToString
                                 _ipMask = System.Net.IPAddress.Parse(Valeur)
                             End If
 
-                            If UnSnmp.GetSnmp(_ipAddress.ToString, "1.3.6.1.4.1.28097.1.5.4.0", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                            If UnSnmp.GetSnmp(_ipAddress.ToString, C_Snmp.OID_G_GATEWAY, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                 Valeur = (UnSnmp.Result(0).Value).ToString
                                 _ipGateway = System.Net.IPAddress.Parse(Valeur)
                             End If
 
-                            If UnSnmp.GetSnmp(_ipAddress.ToString, "1.3.6.1.4.1.28097.1.5.1.0", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                            If UnSnmp.GetSnmp(_ipAddress.ToString, C_Snmp.OID_G_ADDR_MODE, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                 If CInt((UnSnmp.Result(0).Value).ToString) = 2 Then
                                     _isDhcpEnable = True
                                 Else
@@ -1045,7 +1045,7 @@ Public Class C_Produit
 
                         Case "n"
                             _standardNdm = True
-                            If UnSnmp.GetSnmp(_ipAddress.ToString, "1.3.6.1.4.1.28097.8.1.1.1.5.3.108.97.110", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                            If UnSnmp.GetSnmp(_ipAddress.ToString, C_Snmp.OID_N_SUBNET_MASK, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                 Valeur = (UnSnmp.Result(0).Value).ToString
                                 Try
                                     _ipMask = System.Net.IPAddress.Parse(Valeur)
@@ -1054,7 +1054,7 @@ Public Class C_Produit
                                 End Try
                             End If
 
-                            If UnSnmp.GetSnmp(_ipAddress.ToString, "1.3.6.1.4.1.28097.8.1.1.1.9.3.108.97.110", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                            If UnSnmp.GetSnmp(_ipAddress.ToString, C_Snmp.OID_N_GATEWAY, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                 Valeur = (UnSnmp.Result(0).Value).ToString
                                 Try
                                     _ipGateway = System.Net.IPAddress.Parse(Valeur)
@@ -1063,7 +1063,7 @@ Public Class C_Produit
                                 End Try
                             End If
 
-                            If UnSnmp.GetSnmp(_ipAddress.ToString, "1.3.6.1.4.1.28097.8.1.1.1.3.3.108.97.110", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                            If UnSnmp.GetSnmp(_ipAddress.ToString, C_Snmp.OID_N_ADDR_MODE, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                 If CInt((UnSnmp.Result(0).Value).ToString) = 2 Then
                                     _isDhcpEnable = True
                                 Else
@@ -1071,11 +1071,11 @@ Public Class C_Produit
                                 End If
                             End If
 
-                            If UnSnmp.GetSnmp(_ipAddress.ToString, "1.3.6.1.4.1.28097.2.1.0", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                            If UnSnmp.GetSnmp(_ipAddress.ToString, C_Snmp.OID_N_MAC_ADDRESS, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                 _macAddress = (UnSnmp.Result(0).Value).ToString
 
                             End If
-                            If UnSnmp.GetSnmp(_ipAddress.ToString, "1.3.6.1.4.1.28097.2.1.0", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                            If UnSnmp.GetSnmp(_ipAddress.ToString, C_Snmp.OID_N_UNIQUE_ID, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                 _realmac = (UnSnmp.Result(0).Value).ToString
                             Else
                                 _realmac = _macAddress
@@ -1085,7 +1085,7 @@ Public Class C_Produit
 
                             _serial = ""
 
-                            If UnSnmp.GetSnmp(_ipAddress.ToString, "1.3.6.1.4.1.28097.12.0", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                            If UnSnmp.GetSnmp(_ipAddress.ToString, C_Snmp.OID_INTERNAL_SERIAL, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                 If ((UnSnmp.Result(0).Value).ToString <> "NotFound") Then
                                     _serial = (UnSnmp.Result(0).Value).ToString
 
@@ -1121,7 +1121,7 @@ Public Class C_Produit
     Public Function GetProductID(ByVal UnSnmp As C_Snmp, ByVal VersionSnmp As Integer, ByVal SnmpTimeOut As Integer, ByVal SnmpRetry As Integer) As Integer
         Dim rst As Integer = &HFFFFFFFF
         Try
-            If UnSnmp.GetSnmp(_ipAddress.ToString, "1.3.6.1.4.1.28097.3.0", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+            If UnSnmp.GetSnmp(_ipAddress.ToString, C_Snmp.OID_PRODUCT_CODE, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                 _productCode = CInt((UnSnmp.Result(0).Value).ToString)
                 rst = CInt((UnSnmp.Result(0).Value).ToString)
             End If
@@ -1135,7 +1135,7 @@ Public Class C_Produit
 
         If Gamme = "n" Then
 
-            If UnSnmp.GetSnmp(_ipAddress.ToString, "1.3.6.1.4.1.28097.1.2.7.0", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+            If UnSnmp.GetSnmp(_ipAddress.ToString, C_Snmp.OID_CONFIG_HASH, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                 _hashConf = (UnSnmp.Result(0).Value).ToString
             End If
 
@@ -1167,7 +1167,7 @@ Public Class C_Produit
                         Dim Colonnes As Integer
                         Dim incColonne As Integer
 
-                        If UnSnmp.GetQuickTable(host, "1.3.6.1.2.1.2.2.1", Tab2D, Lignes, 8, SnmpTimeOut, SnmpRetry, "1") Then
+                        If UnSnmp.GetQuickTable(host, C_Snmp.OID_INTERFACE_TABLE, Tab2D, Lignes, 8, SnmpTimeOut, SnmpRetry, "1") Then
                             For incLigne As Integer = 1 To Lignes
                                 Dim tmpElementPhy As New C_ElementPhys
                                 incElPhy = incElPhy + 1
@@ -1189,9 +1189,9 @@ Public Class C_Produit
                                                 Case 188
                                                     tmpElementPhy.Type = 1
                                                     tmpElementPhy.Name = "radio0"
-                                                    UnSnmp.GetSnmp(_ipAddress.ToString, "1.3.6.1.4.1.28097.1.1.1.3", VersionSnmp, SnmpTimeOut, SnmpRetry)
+                                                    UnSnmp.GetSnmp(_ipAddress.ToString, C_Snmp.OID_G_WIFI_CANAL, VersionSnmp, SnmpTimeOut, SnmpRetry)
                                                     tmpElementPhy.Canal = CInt((UnSnmp.Result(0).Value).ToString)
-                                                    UnSnmp.GetSnmp(_ipAddress.ToString, "1.3.6.1.4.1.28097.1.1.1.4", VersionSnmp, SnmpTimeOut, SnmpRetry)
+                                                    UnSnmp.GetSnmp(_ipAddress.ToString, C_Snmp.OID_G_WIFI_BAND, VersionSnmp, SnmpTimeOut, SnmpRetry)
                                                     tmpElementPhy.Mode = CInt((UnSnmp.Result(0).Value).ToString)
                                                 Case Else
                                                     tmpElementPhy.Type = 0
@@ -1218,7 +1218,7 @@ Public Class C_Produit
                         Dim Colonnes As Integer
                         Dim incColonne As Integer
                         'Nous allons chercher les caratéristiques de la radio
-                        If UnSnmp.GetQuickTable(host, "1.3.6.1.4.1.28097.7.3.1", Tab2D, Lignes, 8, SnmpTimeOut, SnmpRetry, "1") Then
+                        If UnSnmp.GetQuickTable(host, C_Snmp.OID_STATUS_PHY_WIFI_TABLE, Tab2D, Lignes, 8, SnmpTimeOut, SnmpRetry, "1") Then
                             For incLigne As Integer = 1 To Lignes
                                 Dim tmpElementPhy As New C_ElementPhys
                                 incElPhy = incElPhy + 1
@@ -1256,7 +1256,7 @@ Public Class C_Produit
                         'Nous allons chercher les carcatéristiques des interfaces ethernet
                         Lignes = 0
                         Tab2D = Nothing
-                        If UnSnmp.GetQuickTable(host, "1.3.6.1.4.1.28097.7.10.1", Tab2D, Lignes, 4, SnmpTimeOut, SnmpRetry, "1") Then
+                        If UnSnmp.GetQuickTable(host, C_Snmp.OID_STATUS_PHY_LAN_TABLE, Tab2D, Lignes, 4, SnmpTimeOut, SnmpRetry, "1") Then
                             For incLigne As Integer = 1 To Lignes
                                 Dim tmpElementPhy As New C_ElementPhys
                                 incElPhy = incElPhy + 1
@@ -1282,7 +1282,7 @@ Public Class C_Produit
 
                         Lignes = 0
                         Tab2D = Nothing
-                        If UnSnmp.GetQuickTable(host, "1.3.6.1.2.1.2.2.1", Tab2D, Lignes, 8, SnmpTimeOut, SnmpRetry, "1") Then
+                        If UnSnmp.GetQuickTable(host, C_Snmp.OID_INTERFACE_TABLE, Tab2D, Lignes, 8, SnmpTimeOut, SnmpRetry, "1") Then
                             For Each elementsphys As C_ElementPhys In _Elements
                                 Dim ligneTrouvee As Integer
                                 If elementsphys.Type = 2 Then
@@ -1332,16 +1332,16 @@ Public Class C_Produit
                     unElementfonction.Gamme = Gamme
                     Dim Valeur As String
                     Try
-                        If UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.1.1", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                        If UnSnmp.GetSnmp(host, C_Snmp.OID_G_WIFI_SSID, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                             unElementfonction.SSID = (UnSnmp.Result(0).Value).ToString
-                            If UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.1.2", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                            If UnSnmp.GetSnmp(host, C_Snmp.OID_G_WIFI_MODE, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
 
                                 unElementfonction.Role = CInt((UnSnmp.Result(0).Value).ToString)
                                 Select Case unElementfonction.Role
                                     Case 2
                                         unElementfonction.bIsolating = False
                                     Case 1
-                                        UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.2.7", VersionSnmp, SnmpTimeOut, SnmpRetry)
+                                        UnSnmp.GetSnmp(host, C_Snmp.OID_G_WIFI_WIRELESS_MODE, VersionSnmp, SnmpTimeOut, SnmpRetry)
                                         Dim nbClient As Integer = CInt((UnSnmp.Result(0).Value).ToString)
                                         If nbClient = 2 Then
                                             unElementfonction.Role = 7
@@ -1352,27 +1352,27 @@ Public Class C_Produit
                                 End Select
                             End If
 
-                            If UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.1.3", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                            If UnSnmp.GetSnmp(host, C_Snmp.OID_G_WIFI_CANAL, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                 If CInt((UnSnmp.Result(0).Value).ToString) > 0 Then
                                     unElementfonction.Canal = CInt((UnSnmp.Result(0).Value).ToString)
                                 End If
                             End If
 
-                            If UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.1.4", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                            If UnSnmp.GetSnmp(host, C_Snmp.OID_G_WIFI_BAND, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                 unElementfonction.Band = CInt((UnSnmp.Result(0).Value).ToString)
                             End If
 
-                            If UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.1.6", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                            If UnSnmp.GetSnmp(host, C_Snmp.OID_G_WIFI_ENABLE, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                 unElementfonction.Enable = CInt((UnSnmp.Result(0).Value).ToString)
                             End If
 
-                            If UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.1.9.1", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                            If UnSnmp.GetSnmp(host, C_Snmp.OID_G_WIFI_SECURITY, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                 unElementfonction.SecurityMode = CInt((UnSnmp.Result(0).Value).ToString)
                             End If
                             If unElementfonction.Role = 2 Or unElementfonction.Role = 8 Or unElementfonction.Role = 6 Then
 
 
-                                If UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.3.3", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                                If UnSnmp.GetSnmp(host, C_Snmp.OID_G_WIFI_CLIENT_COUNT, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                     unElementfonction.Association = CInt((UnSnmp.Result(0).Value).ToString)
                                     unElementfonction.SignaldBm = 0
                                     unElementfonction.SignalPrct = 0
@@ -1380,16 +1380,16 @@ Public Class C_Produit
                             End If
                             If unElementfonction.Role = 1 Or unElementfonction.Role = 3 Or unElementfonction.Role = 7 Then
 
-                                If UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.2.4", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                                If UnSnmp.GetSnmp(host, C_Snmp.OID_G_WIFI_SIGNAL_DBM, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                     unElementfonction.SignaldBm = CInt((UnSnmp.Result(0).Value).ToString)
                                 End If
 
 
-                                If UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.2.5", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                                If UnSnmp.GetSnmp(host, C_Snmp.OID_G_WIFI_SIGNAL_POURCENT, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                     unElementfonction.SignalPrct = CInt((UnSnmp.Result(0).Value).ToString)
                                 End If
 
-                                If UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.2.2", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                                If UnSnmp.GetSnmp(host, C_Snmp.OID_G_WIFI_BSSID, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                     Valeur = (UnSnmp.Result(0).Value).ToString.Replace(" ", ":")
                                     unElementfonction.BSSID = Valeur.Replace("-", ":")
                                 End If
@@ -1407,7 +1407,7 @@ Public Class C_Produit
 
                                 Try
 
-                                    If UnSnmp.GetAllTable(host, "1.3.6.1.4.1.28097.1.1.3.1.1.1", Tab2D, Lignes, 4) Then
+                                    If UnSnmp.GetAllTable(host, C_Snmp.OID_G_ASSOCIATION_TABLE, Tab2D, Lignes, 4) Then
                                         If Lignes > 0 Then
                                             Cpt = 0
                                             For i = 1 To Lignes
@@ -1439,7 +1439,7 @@ Public Class C_Produit
                 Case "n"
                     Dim Tab2D As String(,) = Nothing
                     Dim Lignes As Integer
-                    If UnSnmp.GetQuickTable(host, "1.3.6.1.4.1.28097.7.2.1", Tab2D, Lignes, 21, SnmpTimeOut, SnmpRetry, "1") Then
+                    If UnSnmp.GetQuickTable(host, C_Snmp.OID_STATUS_IFWLAN_TABLE, Tab2D, Lignes, 21, SnmpTimeOut, SnmpRetry, "1") Then
                         Dim Valeur As String
                         For i = 1 To Lignes
                             Dim unElementfonction As New C_Fonction
@@ -1485,7 +1485,7 @@ Public Class C_Produit
                         Dim Tab2DClients As String(,) = Nothing
                         Dim LignesClients As Integer
                         Try
-                            If UnSnmp.GetQuickTable(host, "1.3.6.1.4.1.28097.7.9.1", Tab2DClients, LignesClients, 8, SnmpTimeOut, SnmpRetry, "1") Then
+                            If UnSnmp.GetQuickTable(host, C_Snmp.OID_ASSOCIATION_TABLE, Tab2DClients, LignesClients, 8, SnmpTimeOut, SnmpRetry, "1") Then
                                 If LignesClients > 0 Then
 
                                     For Each unElementFonction As C_Fonction In Fonctions
@@ -1563,14 +1563,14 @@ Public Class C_Produit
                     ReDim Tab(0 To Cpt)
                     CptOid = 1
                     'Ajout du ssid
-                    Tab(Cpt).Oid = "1.3.6.1.4.1.28097.1.1.1.1"
-                    UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.1.1", VersionSnmp, SnmpTimeOut, SnmpRetry)
+                    Tab(Cpt).Oid = C_Snmp.OID_G_WIFI_SSID
+                    UnSnmp.GetSnmp(host, C_Snmp.OID_G_WIFI_SSID, VersionSnmp, SnmpTimeOut, SnmpRetry)
                     Tab(Cpt).Valeur = (UnSnmp.Result(0).Value).ToString
 
                     If bSecurity Then
                         Cpt = Cpt + 1
                         ReDim Preserve Tab(0 To Cpt)
-                        Tab(Cpt).Oid = "1.3.6.1.4.1.28097.1.1.1.9.1.0"
+                        Tab(Cpt).Oid = C_Snmp.OID_G_WIFI_SECURITY_MODE
                         Select Case (ModeSecurity)
                             Case 0
                                 Tab(Cpt).Valeur = "1"
@@ -1582,7 +1582,7 @@ Public Class C_Produit
 
                         Cpt = Cpt + 1
                         ReDim Preserve Tab(0 To Cpt)
-                        Tab(Cpt).Oid = "1.3.6.1.4.1.28097.1.1.1.9.3.4.0"
+                        Tab(Cpt).Oid = C_Snmp.OID_G_WIFI_SECURITY_TYPEWPA
                         Select Case (ModeSecurity)
                             Case 1, 2
                                 Tab(Cpt).Valeur = ModeSecurity.ToString
@@ -1592,7 +1592,7 @@ Public Class C_Produit
 
                         Cpt = Cpt + 1
                         ReDim Preserve Tab(0 To Cpt)
-                        Tab(Cpt).Oid = "1.3.6.1.4.1.28097.1.1.1.9.3.1.1.0"
+                        Tab(Cpt).Oid = C_Snmp.OID_G_WIFI_SECURITY_WPAKEY
                         Tab(Cpt).Valeur = KeySecurity.ToString
                     End If
 
@@ -1600,7 +1600,7 @@ Public Class C_Produit
                     Cpt = 0
                     'Nous recherchons les tunnels WDS
                     colonnes = 18
-                    If UnSnmp.GetOidTable(host, "1.3.6.1.4.1.28097.8.3.4.1", Tab2D, lignesWds, colonnes, SnmpTimeOut, SnmpRetry, "1") Then
+                    If UnSnmp.GetOidTable(host, C_Snmp.OID_CONFIG_AP_TABLE, Tab2D, lignesWds, colonnes, SnmpTimeOut, SnmpRetry, "1") Then
                         If lignesWds > 0 Then
                             For i = 1 To lignesWds
                                 CptOid = CptOid + 1
@@ -1644,7 +1644,7 @@ Public Class C_Produit
                     End If
                     'Nous recherchons les Bssid
                     colonnes = 22
-                    If UnSnmp.GetOidTable(host, "1.3.6.1.4.1.28097.8.3.3.1", Tab2D, lignesBssid, colonnes, SnmpTimeOut, SnmpRetry, "1") Then
+                    If UnSnmp.GetOidTable(host, C_Snmp.OID_CONFIG_STA_TABLE, Tab2D, lignesBssid, colonnes, SnmpTimeOut, SnmpRetry, "1") Then
                         If lignesBssid > 0 Then
                             For i = 1 To lignesBssid
 
@@ -1680,7 +1680,7 @@ Public Class C_Produit
                     End If
                     'Nous recherchons les Wlans
                     colonnes = 15
-                    If UnSnmp.GetOidTable(host, "1.3.6.1.4.1.28097.8.3.5.1", Tab2D, lignesWlan, colonnes, SnmpTimeOut, SnmpRetry, "1") Then
+                    If UnSnmp.GetOidTable(host, C_Snmp.OID_CONFIG_MESH_TABLE, Tab2D, lignesWlan, colonnes, SnmpTimeOut, SnmpRetry, "1") Then
                         If lignesWlan > 0 Then
                             For i = 1 To lignesWlan
 
@@ -1778,13 +1778,13 @@ Public Class C_Produit
                     i = 1
                     colonnes = 1
                     ReDim Tab(0 To i - 1)
-                    Tab(0).Oid = "1.3.6.1.4.1.28097.1.1.1.3"
-                    UnSnmp.GetSnmp(host, "1.3.6.1.4.1.28097.1.1.1.3", VersionSnmp, SnmpTimeOut, SnmpRetry)
+                    Tab(0).Oid = C_Snmp.OID_G_WIFI_CANAL
+                    UnSnmp.GetSnmp(host, C_Snmp.OID_G_WIFI_CANAL, VersionSnmp, SnmpTimeOut, SnmpRetry)
                     Tab(0).Valeur = (UnSnmp.Result(0).Value).ToString
 
                 Case "n" 'WDS4xx - WDS3xx
                     colonnes = 8
-                    If UnSnmp.GetOidTable(host, "1.3.6.1.4.1.28097.8.2.1.1", Tab2D, i, colonnes, SnmpTimeOut, SnmpRetry, "2") Then
+                    If UnSnmp.GetOidTable(host, C_Snmp.OID_CONFIG_PHY_WIFI_TABLE, Tab2D, i, colonnes, SnmpTimeOut, SnmpRetry, "2") Then
                         If i > 0 Then
                             ReDim Tab(0 To i - 1)
                             For lignes As Integer = 1 To i
@@ -1831,7 +1831,7 @@ Public Class C_Produit
             Select Case Gamme
                 Case "g"
                 Case "n"
-                    Dim unVb As New SnmpSharpNet.Vb("1.3.6.1.4.1.28097.1.2.9.0")
+                    Dim unVb As New SnmpSharpNet.Vb(C_Snmp.OID_TRACKING)
                     unVb.Value = New SnmpSharpNet.Integer32(Duree)
                     bStatus = UnSnmp.SetSnmp(host, unVb, VersionSnmp, SnmpTimeOut, SnmpRetry)
             End Select
@@ -1845,12 +1845,12 @@ Public Class C_Produit
         Dim macINterface As String = ""
         Select Case _gamme
             Case "n"
-                OidId = "1.3.6.1.4.1.28097.2.1.0"
+                OidId = C_Snmp.OID_N_UNIQUE_ID
             Case "g"
                 If (Me.FirmwareId.Contains("2080")) Then
-                    OidId = "1.3.6.1.2.1.2.2.1.6.2"
+                    OidId = C_Snmp.OID_G_UNIQUE_ID_ETHERNET
                 Else
-                    OidId = "1.3.6.1.2.1.2.2.1.6.1"
+                    OidId = C_Snmp.OID_G_UNIQUE_ID_SERIE
                 End If
         End Select
 
@@ -1866,13 +1866,13 @@ Public Class C_Produit
 
                 _canSnmp = True
 
-                If UnSnmp.GetSnmp(_ipAddress.ToString, "1.3.6.1.2.1.1.6.0", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                If UnSnmp.GetSnmp(_ipAddress.ToString, C_Snmp.OID_SYSLOCATION, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                     _sysLocation = (UnSnmp.Result(0).Value).ToString
                 Else
                     _sysLocation = ""
                 End If
 
-                If UnSnmp.GetSnmp(_ipAddress.ToString, "1.3.6.1.2.1.1.1.0", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                If UnSnmp.GetSnmp(_ipAddress.ToString, C_Snmp.OID_SYSDESCR, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                     _sysDescr = (UnSnmp.Result(0).Value).ToString
                     If _sysDescr <> "" Then
                         _firmwareInfo = New C_Firmware
@@ -1887,7 +1887,7 @@ Public Class C_Produit
 
 
             If _gamme = "n" Then
-                If UnSnmp.GetSnmp(_ipAddress.ToString, "1.3.6.1.4.1.28097.1.2.7.0", VersionSnmp, SnmpTimeOut, SnmpRetry) Then
+                If UnSnmp.GetSnmp(_ipAddress.ToString, C_Snmp.OID_CONFIG_HASH, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                     _hashLu = (UnSnmp.Result(0).Value).ToString
                 End If
 
@@ -1906,12 +1906,12 @@ Public Class C_Produit
 
         Select Case _gamme
             Case "n"
-                OidId = "1.3.6.1.4.1.28097.2.1.0"
+                OidId = C_Snmp.OID_N_UNIQUE_ID
             Case "g"
                 If (Me.FirmwareId.Contains("2080")) Then
-                    OidId = "1.3.6.1.2.1.2.2.1.6.2"
+                    OidId = C_Snmp.OID_G_UNIQUE_ID_ETHERNET
                 Else
-                    OidId = "1.3.6.1.2.1.2.2.1.6.1"
+                    OidId = C_Snmp.OID_G_UNIQUE_ID_SERIE
                 End If
         End Select
 
@@ -1925,9 +1925,9 @@ Public Class C_Produit
 
             Dim pdu As Pdu = New Pdu(PduType.Get)
             pdu.VbList.Add(OidId)
-            pdu.VbList.Add("1.3.6.1.2.1.1.6.0")
-            pdu.VbList.Add("1.3.6.1.2.1.1.1.0")
-            If _gamme = "n" Then pdu.VbList.Add("1.3.6.1.4.1.28097.1.2.7.0")
+            pdu.VbList.Add(C_Snmp.OID_SYSLOCATION)
+            pdu.VbList.Add(C_Snmp.OID_SYSDESCR)
+            If _gamme = "n" Then pdu.VbList.Add(C_Snmp.OID_CONFIG_HASH)
             _target.RequestAsync(pdu, unAgent, AddressOf DetecteAsyncCallBack)
             _lock = True
         Catch

@@ -225,7 +225,7 @@ Public Class C_Reseau
             Select Case Gamme
                 Case "g"
                     If UnSnmp.GetQuickTable(host,
-                                            "1.3.6.1.2.1.2.2.1",
+                                            C_Snmp.OID_INTERFACE_TABLE,
                                             VarBind,
                                             nbIf,
                                             8,
@@ -248,7 +248,7 @@ Public Class C_Reseau
                 Case "n"
                     Try
                         If UnSnmp.GetQuickTable(host,
-                                                "1.3.6.1.2.1.2.2.1",
+                                                C_Snmp.OID_INTERFACE_TABLE,
                                                 VarBind,
                                                 nbIf,
                                                 8,
@@ -336,7 +336,7 @@ Public Class C_Reseaux
                     Reseaux.IfIndex = 2
                     Try
                         If UnSnmp.GetSnmp(host,
-                                          "1.3.6.1.4.1.28097.1.5.1.0",
+                                          C_Snmp.OID_G_ADDR_MODE,
                                           VersionSnmp,
                                           SnmpTimeOut,
                                           SnmpRetry) Then
@@ -345,21 +345,21 @@ Public Class C_Reseaux
                             ' A non-numeric mode throws and skips the remaining reads.
                             Reseaux.Mode = (UnSnmp.Result(0).Value.ToString())
                             If UnSnmp.GetSnmp(host,
-                                          "1.3.6.1.4.1.28097.1.5.2.0",
+                                          C_Snmp.OID_G_IP_ADDRESS,
                                           VersionSnmp,
                                           SnmpTimeOut,
                                           SnmpRetry) Then
                                 Reseaux.AdresseIP = UnSnmp.Result(0).Value.ToString()
                             End If
                             If UnSnmp.GetSnmp(host,
-                                          "1.3.6.1.4.1.28097.1.5.3.0",
+                                          C_Snmp.OID_G_SUBNET_MASK,
                                           VersionSnmp,
                                           SnmpTimeOut,
                                           SnmpRetry) Then
                                 Reseaux.Masque = UnSnmp.Result(0).Value.ToString()
                             End If
                             If UnSnmp.GetSnmp(host,
-                                          "1.3.6.1.4.1.28097.1.5.4.0",
+                                          C_Snmp.OID_G_GATEWAY,
                                           VersionSnmp,
                                           SnmpTimeOut,
                                           SnmpRetry) Then
@@ -374,7 +374,7 @@ Public Class C_Reseaux
                 Case "n"
                     Try
                         If UnSnmp.GetQuickTable(host,
-                                                "1.3.6.1.4.1.28097.7.1.1",
+                                                C_Snmp.OID_STATUS_IP_SUBNET_TABLE,
                                                 VarBind,
                                                 nb,
                                                 10,
@@ -451,7 +451,7 @@ Public Class C_Reseaux
         Try
             For Each unRes As C_Reseau In Me
                 If UnSnmp.GetQuickTable(host,
-                                        "1.3.6.1.2.1.2.2.1",
+                                        C_Snmp.OID_INTERFACE_TABLE,
                                         VarBind,
                                         nbIf,
                                         8,
