@@ -339,7 +339,7 @@ Public Class C_ElementPhys
                                         ' Has its own Catch so that a failed client table still
                                         ' lets the interface be added below.
                                         Try
-                                            Retour = UnSnmp.GetAllTable(host, Snmp.C_Snmp.OID_G_ASSOCIATION_TABLE, tab, nbElt, 4)
+                                            Retour = UnSnmp.GetAllTable(host, Snmp.C_Snmp.OID_G_ASSOCIATION_TABLE, tab, nbElt, Snmp.C_Snmp.CPT_G_ASSOCIATION_TABLE_TAILLE)
                                             If Retour = True Then
                                                 If nbElt > 0 Then
                                                     Dim index As Integer = 0
@@ -387,7 +387,7 @@ Public Class C_ElementPhys
                             ' Column 1 is the interface index, 2 the SSID, 3 the role, 4 the band,
                             ' 5 the channel, 7 the state, 9 the security mode, 11 the client
                             ' count, 13 the BSSID, 20 the name and 21 the ifIndex.
-                            retour = UnSnmp.GetQuickTable(host, Snmp.C_Snmp.OID_STATUS_IFWLAN_TABLE, tab, nbElt, 21, SnmpTimeOut, SnmpRetry, "1")
+                            retour = UnSnmp.GetQuickTable(host, Snmp.C_Snmp.OID_STATUS_IFWLAN_TABLE, tab, nbElt, Snmp.C_Snmp.CPT_STATUS_IFWLAN_TABLE_TAILLE, SnmpTimeOut, SnmpRetry, "1")
                             If retour = True Then
                                 For i = 1 To nbElt
                                     Dim uneFonctionwlan As New C_Fonction
@@ -461,7 +461,7 @@ Public Class C_ElementPhys
                                     ' interface's BSSID. Column 2 is the client MAC, 3 the SSID, 4
                                     ' the BSSID the client is attached to, 5 a label and 6 the
                                     ' signal in dBm.
-                                    retour = UnSnmp.GetQuickTable(host, Snmp.C_Snmp.OID_ASSOCIATION_TABLE, tabAssoc, nbEltAssoc, 8, SnmpTimeOut, SnmpRetry, "1")
+                                    retour = UnSnmp.GetQuickTable(host, Snmp.C_Snmp.OID_ASSOCIATION_TABLE, tabAssoc, nbEltAssoc, Snmp.C_Snmp.CPT_ASSOCIATION_TABLE_TAILLE, SnmpTimeOut, SnmpRetry, "1")
                                     If retour Then
                                         If nbEltAssoc > 0 Then
                                             For Each uneFonctionwlan As C_Fonction In Fonctions
@@ -550,7 +550,7 @@ Public Class C_ElementPhys
                             Dim nbElt As Integer
 
                             Try
-                                If UnSnmp.GetQuickTable(host, Snmp.C_Snmp.OID_STATUS_IFWLAN_TABLE, tab, nbElt, 21, SnmpTimeOut, SnmpRetry, "1") Then
+                                If UnSnmp.GetQuickTable(host, Snmp.C_Snmp.OID_STATUS_IFWLAN_TABLE, tab, nbElt, Snmp.C_Snmp.CPT_STATUS_IFWLAN_TABLE_TAILLE, SnmpTimeOut, SnmpRetry, "1") Then
                                     For i = 1 To nbElt
                                         ' Uses the first row whose column 8 equals Index and
                                         ' ignores any later matches.
@@ -1061,7 +1061,7 @@ Public Class C_Fonction
                     Dim Retour As Boolean
                     ' In the "g" range the client table is not filtered by BSSID. Every row is
                     ' taken as a client of this interface and given this interface's SSID.
-                    Retour = UnSnmp.GetAllTable(host, Snmp.C_Snmp.OID_G_ASSOCIATION_TABLE, tab, nbElt, 4)
+                    Retour = UnSnmp.GetAllTable(host, Snmp.C_Snmp.OID_G_ASSOCIATION_TABLE, tab, nbElt, Snmp.C_Snmp.CPT_G_ASSOCIATION_TABLE_TAILLE)
                     If Retour = True Then
                         If nbElt > 0 Then
                             k = 0
@@ -1086,7 +1086,7 @@ Public Class C_Fonction
                 Try
                     Dim retour As Boolean
 
-                    retour = UnSnmp.GetQuickTable(host, Snmp.C_Snmp.OID_ASSOCIATION_TABLE, tab, nbElt, 8, SnmpTimeOut, SnmpRetry, "1")
+                    retour = UnSnmp.GetQuickTable(host, Snmp.C_Snmp.OID_ASSOCIATION_TABLE, tab, nbElt, Snmp.C_Snmp.CPT_ASSOCIATION_TABLE_TAILLE, SnmpTimeOut, SnmpRetry, "1")
                     If retour Then
                         If nbElt > 0 Then
                             k = 0
@@ -1147,7 +1147,7 @@ Public Class C_Fonction
         Try
             Dim retour As Boolean
 
-            retour = UnSnmp.GetQuickTable(host, Snmp.C_Snmp.OID_VOISIN_TABLE, tab, nbElt, 14, SnmpTimeOut, SnmpRetry, "1")
+            retour = UnSnmp.GetQuickTable(host, Snmp.C_Snmp.OID_VOISIN_TABLE, tab, nbElt, Snmp.C_Snmp.CPT_VOISIN_TABLE_TAILLE, SnmpTimeOut, SnmpRetry, "1")
             If retour Then
                 If nbElt > 0 Then
                     k = 0

@@ -1167,11 +1167,11 @@ Public Class C_Produit
                         Dim Colonnes As Integer
                         Dim incColonne As Integer
 
-                        If UnSnmp.GetQuickTable(host, C_Snmp.OID_INTERFACE_TABLE, Tab2D, Lignes, 8, SnmpTimeOut, SnmpRetry, "1") Then
+                        If UnSnmp.GetQuickTable(host, C_Snmp.OID_INTERFACE_TABLE, Tab2D, Lignes, C_Snmp.CPT_INTERFACE_TABLE_TAILLE, SnmpTimeOut, SnmpRetry, "1") Then
                             For incLigne As Integer = 1 To Lignes
                                 Dim tmpElementPhy As New C_ElementPhys
                                 incElPhy = incElPhy + 1
-                                For incColonne = 1 To 8
+                                For incColonne = 1 To C_Snmp.CPT_INTERFACE_TABLE_TAILLE
                                     Select Case incColonne
                                         Case 1
                                             tmpElementPhy.IfIndex = CInt(Tab2D(incColonne, incLigne))
@@ -1218,11 +1218,11 @@ Public Class C_Produit
                         Dim Colonnes As Integer
                         Dim incColonne As Integer
                         'Nous allons chercher les caratéristiques de la radio
-                        If UnSnmp.GetQuickTable(host, C_Snmp.OID_STATUS_PHY_WIFI_TABLE, Tab2D, Lignes, 8, SnmpTimeOut, SnmpRetry, "1") Then
+                        If UnSnmp.GetQuickTable(host, C_Snmp.OID_STATUS_PHY_WIFI_TABLE, Tab2D, Lignes, C_Snmp.CPT_STATUS_PHY_WIFI_TABLE_TAILLE, SnmpTimeOut, SnmpRetry, "1") Then
                             For incLigne As Integer = 1 To Lignes
                                 Dim tmpElementPhy As New C_ElementPhys
                                 incElPhy = incElPhy + 1
-                                For incColonne = 1 To 8
+                                For incColonne = 1 To C_Snmp.CPT_STATUS_PHY_WIFI_TABLE_TAILLE
                                     Select Case incColonne
                                         Case 2
                                             tmpElementPhy.Label = (Tab2D(incColonne, incLigne))
@@ -1256,11 +1256,11 @@ Public Class C_Produit
                         'Nous allons chercher les carcatéristiques des interfaces ethernet
                         Lignes = 0
                         Tab2D = Nothing
-                        If UnSnmp.GetQuickTable(host, C_Snmp.OID_STATUS_PHY_LAN_TABLE, Tab2D, Lignes, 4, SnmpTimeOut, SnmpRetry, "1") Then
+                        If UnSnmp.GetQuickTable(host, C_Snmp.OID_STATUS_PHY_LAN_TABLE, Tab2D, Lignes, C_Snmp.CPT_STATUS_PHY_LAN_TABLE_TAILLE, SnmpTimeOut, SnmpRetry, "1") Then
                             For incLigne As Integer = 1 To Lignes
                                 Dim tmpElementPhy As New C_ElementPhys
                                 incElPhy = incElPhy + 1
-                                For incColonne = 1 To 4
+                                For incColonne = 1 To C_Snmp.CPT_STATUS_PHY_LAN_TABLE_TAILLE
                                     Select Case incColonne
                                         Case 2
                                             tmpElementPhy.Name = (Tab2D(incColonne, incLigne))
@@ -1282,7 +1282,7 @@ Public Class C_Produit
 
                         Lignes = 0
                         Tab2D = Nothing
-                        If UnSnmp.GetQuickTable(host, C_Snmp.OID_INTERFACE_TABLE, Tab2D, Lignes, 8, SnmpTimeOut, SnmpRetry, "1") Then
+                        If UnSnmp.GetQuickTable(host, C_Snmp.OID_INTERFACE_TABLE, Tab2D, Lignes, C_Snmp.CPT_INTERFACE_TABLE_TAILLE, SnmpTimeOut, SnmpRetry, "1") Then
                             For Each elementsphys As C_ElementPhys In _Elements
                                 Dim ligneTrouvee As Integer
                                 If elementsphys.Type = 2 Then
@@ -1407,7 +1407,7 @@ Public Class C_Produit
 
                                 Try
 
-                                    If UnSnmp.GetAllTable(host, C_Snmp.OID_G_ASSOCIATION_TABLE, Tab2D, Lignes, 4) Then
+                                    If UnSnmp.GetAllTable(host, C_Snmp.OID_G_ASSOCIATION_TABLE, Tab2D, Lignes, C_Snmp.CPT_G_ASSOCIATION_TABLE_TAILLE) Then
                                         If Lignes > 0 Then
                                             Cpt = 0
                                             For i = 1 To Lignes
@@ -1439,7 +1439,7 @@ Public Class C_Produit
                 Case "n"
                     Dim Tab2D As String(,) = Nothing
                     Dim Lignes As Integer
-                    If UnSnmp.GetQuickTable(host, C_Snmp.OID_STATUS_IFWLAN_TABLE, Tab2D, Lignes, 21, SnmpTimeOut, SnmpRetry, "1") Then
+                    If UnSnmp.GetQuickTable(host, C_Snmp.OID_STATUS_IFWLAN_TABLE, Tab2D, Lignes, C_Snmp.CPT_STATUS_IFWLAN_TABLE_TAILLE, SnmpTimeOut, SnmpRetry, "1") Then
                         Dim Valeur As String
                         For i = 1 To Lignes
                             Dim unElementfonction As New C_Fonction
@@ -1485,7 +1485,7 @@ Public Class C_Produit
                         Dim Tab2DClients As String(,) = Nothing
                         Dim LignesClients As Integer
                         Try
-                            If UnSnmp.GetQuickTable(host, C_Snmp.OID_ASSOCIATION_TABLE, Tab2DClients, LignesClients, 8, SnmpTimeOut, SnmpRetry, "1") Then
+                            If UnSnmp.GetQuickTable(host, C_Snmp.OID_ASSOCIATION_TABLE, Tab2DClients, LignesClients, C_Snmp.CPT_ASSOCIATION_TABLE_TAILLE, SnmpTimeOut, SnmpRetry, "1") Then
                                 If LignesClients > 0 Then
 
                                     For Each unElementFonction As C_Fonction In Fonctions
@@ -1599,7 +1599,7 @@ Public Class C_Produit
                 Case "n" 'WDS4xx - WDS3xx
                     Cpt = 0
                     'Nous recherchons les tunnels WDS
-                    colonnes = 18
+                    colonnes = C_Snmp.CPT_CONFIG_AP_TABLE_TAILLE
                     If UnSnmp.GetOidTable(host, C_Snmp.OID_CONFIG_AP_TABLE, Tab2D, lignesWds, colonnes, SnmpTimeOut, SnmpRetry, "1") Then
                         If lignesWds > 0 Then
                             For i = 1 To lignesWds
@@ -1643,7 +1643,7 @@ Public Class C_Produit
                         End If
                     End If
                     'Nous recherchons les Bssid
-                    colonnes = 22
+                    colonnes = C_Snmp.CPT_CONFIG_STA_TABLE_TAILLE
                     If UnSnmp.GetOidTable(host, C_Snmp.OID_CONFIG_STA_TABLE, Tab2D, lignesBssid, colonnes, SnmpTimeOut, SnmpRetry, "1") Then
                         If lignesBssid > 0 Then
                             For i = 1 To lignesBssid
@@ -1679,7 +1679,7 @@ Public Class C_Produit
 
                     End If
                     'Nous recherchons les Wlans
-                    colonnes = 15
+                    colonnes = C_Snmp.CPT_CONFIG_MESH_TABLE_TAILLE
                     If UnSnmp.GetOidTable(host, C_Snmp.OID_CONFIG_MESH_TABLE, Tab2D, lignesWlan, colonnes, SnmpTimeOut, SnmpRetry, "1") Then
                         If lignesWlan > 0 Then
                             For i = 1 To lignesWlan
@@ -1783,7 +1783,7 @@ Public Class C_Produit
                     Tab(0).Valeur = (UnSnmp.Result(0).Value).ToString
 
                 Case "n" 'WDS4xx - WDS3xx
-                    colonnes = 8
+                    colonnes = C_Snmp.CPT_CONFIG_PHY_WIFI_TABLE
                     If UnSnmp.GetOidTable(host, C_Snmp.OID_CONFIG_PHY_WIFI_TABLE, Tab2D, i, colonnes, SnmpTimeOut, SnmpRetry, "2") Then
                         If i > 0 Then
                             ReDim Tab(0 To i - 1)

@@ -228,7 +228,7 @@ Public Class C_Reseau
                                             C_Snmp.OID_INTERFACE_TABLE,
                                             VarBind,
                                             nbIf,
-                                            8,
+                                            C_Snmp.CPT_INTERFACE_TABLE_TAILLE,
                                             SnmpTimeOut,
                                             SnmpRetry,
                                             "1") Then
@@ -251,7 +251,7 @@ Public Class C_Reseau
                                                 C_Snmp.OID_INTERFACE_TABLE,
                                                 VarBind,
                                                 nbIf,
-                                                8,
+                                                C_Snmp.CPT_INTERFACE_TABLE_TAILLE,
                                                 SnmpTimeOut,
                                                 SnmpRetry,
                                                 "1") Then
@@ -377,7 +377,7 @@ Public Class C_Reseaux
                                                 C_Snmp.OID_STATUS_IP_SUBNET_TABLE,
                                                 VarBind,
                                                 nb,
-                                                10,
+                                                C_Snmp.CPT_STATUS_IP_SUBNET_TABLE_TAILLE,
                                                 SnmpTimeOut,
                                                 SnmpRetry,
                                                 "1") Then
@@ -454,7 +454,7 @@ Public Class C_Reseaux
                                         C_Snmp.OID_INTERFACE_TABLE,
                                         VarBind,
                                         nbIf,
-                                        8,
+                                        C_Snmp.CPT_INTERFACE_TABLE_TAILLE,
                                         SnmpTimeOut,
                                         SnmpRetry,
                                         "1") Then
