@@ -1842,7 +1842,7 @@ Public Class C_Produit
 
     Public Sub Detecte(ByVal UnSnmp As C_Snmp, ByVal VersionSnmp As Integer, ByVal SnmpTimeOut As Integer, ByVal SnmpRetry As Integer)
         Dim OidId As String = ""
-        Dim macINterface As String = ""
+        Dim macInterface As String = ""
         Select Case _gamme
             Case "n"
                 OidId = C_Snmp.OID_N_UNIQUE_ID
@@ -1857,12 +1857,12 @@ Public Class C_Produit
         _canSnmp = False
         _lock = False
         If UnSnmp.GetSnmp(_ipAddress.ToString, OidId, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
-            macINterface = (UnSnmp.Result(0).Value).ToString
+            macInterface = (UnSnmp.Result(0).Value).ToString
             If (UnSnmp.Result(0).Value).ToString <> String.Empty Then
-                macINterface = (UnSnmp.Result(0).Value).ToString().Replace("-", "").Replace(" ", "")
+                macInterface = (UnSnmp.Result(0).Value).ToString().Replace("-", "").Replace(" ", "")
             End If
 
-            If _uniqueID = macINterface.ToUpper Then
+            If _uniqueID = macInterface.ToUpper Then
 
                 _canSnmp = True
 
@@ -2162,7 +2162,7 @@ Public Class C_Produit
     Private Sub AjouteArguments()
         Dim idTraite As Integer
         Dim i As Integer
-        Dim idMd5 As Integer
+        Dim idUserName As Integer
         Dim Tab() As Byte
         Dim Username() As Byte
         Dim bytes() As Byte
@@ -2214,8 +2214,8 @@ Public Class C_Produit
                 ReDim Preserve _Buffer(0 To idTraite + _UserName.Length - 1)
                 Username = New Byte(0 To _UserName.Length - 1) {}
                 Username = Encoding.UTF8.GetBytes(_UserName)
-                For idMd5 = 0 To _UserName.Length - 1
-                    _Buffer(idTraite) = Username(idMd5) : idTraite = idTraite + 1
+                For idUserName = 0 To _UserName.Length - 1
+                    _Buffer(idTraite) = Username(idUserName) : idTraite = idTraite + 1
 
                 Next
 
@@ -2276,9 +2276,9 @@ Public Class C_Produit
 
     End Sub
     Private Function HexToByteArray(ByVal hex As String) As Byte()
-        Dim lengte As Integer = hex.Length
-        Dim bytes((lengte \ 2) - 1) As Byte
-        For i As Integer = 0 To lengte - 1 Step 2
+        Dim length As Integer = hex.Length
+        Dim bytes((length \ 2) - 1) As Byte
+        For i As Integer = 0 To length - 1 Step 2
             bytes(i \ 2) = Convert.ToByte(hex.Substring(i, 2), 16)
         Next
         Return bytes

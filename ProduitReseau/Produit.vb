@@ -333,18 +333,18 @@ Public Class C_Produits
     ''' reads back from it.
     ''' </summary>
     Public Sub SetBytes(ByVal Buffer As Byte())
-        Dim Buff1(19) As Byte
-        ' Buff2 gets Length - 20 elements (its upper bound is Length - 21). A 64-byte buffer
+        Dim BuffUdap(19) As Byte
+        ' BuffUcp gets Length - 20 elements (its upper bound is Length - 21). A 64-byte buffer
         ' splits into a 20-byte UDAP header and a 44-byte UCP part. A buffer shorter than 20
         ' bytes throws.
-        Dim Buff2(Buffer.Length - 21) As Byte
+        Dim BuffUcp(Buffer.Length - 21) As Byte
         Dim Count As Integer = Buffer.Length
 
-        Array.Copy(Buffer, 0, Buff1, 0, 20)
-        _FrameBuilder.UdapDatagram.SetBytes(Buff1)
+        Array.Copy(Buffer, 0, BuffUdap, 0, 20)
+        _FrameBuilder.UdapDatagram.SetBytes(BuffUdap)
 
-        Array.Copy(Buffer, 20, Buff2, 0, Count - 20)
-        _FrameBuilder.UcpDatagram.SetBytes(Buff2)
+        Array.Copy(Buffer, 20, BuffUcp, 0, Count - 20)
+        _FrameBuilder.UcpDatagram.SetBytes(BuffUcp)
     End Sub
     ''' <summary>
     ''' Returns the method number from the last SetBytes, or 1 after a Discover.
@@ -359,14 +359,14 @@ Public Class C_Produits
     Private Function _Discover() As Integer
         Dim Dest As IPEndPoint
         Dim Buffer() As Byte
-        Dim bpt As Boolean
+        Dim bPortAvailable As Boolean
         '--------------------------------------------------
         ' constitution trame udap
         '--------------------------------------------------
 
         Try
             _s = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
-            _localPort = _FrameBuilder.GetFreePort(_s, _localIP, C_Udap.listenPort, bpt)       'Affectation automatique du premier port libre
+            _localPort = _FrameBuilder.GetFreePort(_s, _localIP, C_Udap.listenPort, bPortAvailable)       'Affectation automatique du premier port libre
             ' Broadcast must be enabled before SendTo to AdresseBroadcast, or the send
             ' fails with a SocketException.
             _s.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.Broadcast, True)        'Socket en mode broadcast
