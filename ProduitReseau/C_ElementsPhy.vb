@@ -255,13 +255,13 @@ Public Class C_ElementPhys
                                             Case 2 ' Role 2 = AP.
                                                 uneFonctionwlan.bIsolating = False
                                             Case 1 'Role = InfraClient
-                                                Dim retour2 As Integer
+                                                Dim wirelessMode As Integer
                                                 ' Role 1 is refined by a second scalar: value 2
                                                 ' turns the entry into role 7 (repeater), and any
                                                 ' other value keeps role 1.
-                                                retour = UnSnmp.GetSnmp(host, Snmp.C_Snmp.OID_G_WIFI_WIRELESS_MODE, VersionSnmp, SnmpTimeOut, SnmpRetry)
-                                                retour2 = CInt(UnSnmp.Result(0).Value.ToString)
-                                                If (retour2 = 2) Then 'Sinon role = InfraClient
+                                                Retour = UnSnmp.GetSnmp(host, Snmp.C_Snmp.OID_G_WIFI_WIRELESS_MODE, VersionSnmp, SnmpTimeOut, SnmpRetry)
+                                                wirelessMode = CInt(UnSnmp.Result(0).Value.ToString)
+                                                If (wirelessMode = 2) Then 'Sinon role = InfraClient
                                                     uneFonctionwlan.Role = 7 'Role 7 = Repeteur
                                                 End If
                                             ' Role 8 is stored as 2 with bIsolating set, so later

@@ -481,7 +481,7 @@ Public Class C_Produit
         End If
     End Sub
     Public Sub GetMAC(ByVal AdresseIP As String)
-        Dim IpEndPoint As System.Net.IPAddress = System.Net.IPAddress.Parse(AdresseIP)
+        Dim IpDestination As System.Net.IPAddress = System.Net.IPAddress.Parse(AdresseIP)
         Dim bPortAvailable As Boolean
 
         Try
@@ -507,7 +507,7 @@ Public Class C_Produit
             _FrameGetSetIp.UcpDatagram.MethodeNumber = C_Udap.UCP_METHOD_DISCOVER
 
             _Buffer = _FrameGetSetIp.GetBytes
-            Dim RemoteEP As New IPEndPoint(IpEndPoint, C_Udap.UDAP_DEFAULT_PORT)
+            Dim RemoteEP As New IPEndPoint(IpDestination, C_Udap.UDAP_DEFAULT_PORT)
             _s.EnableBroadcast = False
             _s.SendTo(_Buffer, RemoteEP)
 
@@ -978,7 +978,7 @@ Public Class C_Produit
         Dim catalogueElement As New C_ElementCatalogue
         Dim ContentOid As New Dictionary(Of String, Dictionary(Of UInt32, SnmpSharpNet.AsnType))
         Dim ListeIndex As New List(Of UInt32)
-        Dim _realmac As String = ""
+        Dim realMac As String = ""
         Dim host As String
 
         host = IpAddress.ToString
@@ -1019,7 +1019,7 @@ Public Class C_Produit
                             If UnSnmp.GetSnmp(_ipAddress.ToString, C_Snmp.OID_MAC_ADDRESS, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                 _macAddress = (UnSnmp.Result(0).Value).ToString
                             End If
-                            _realmac = _macAddress
+                            realMac = _macAddress
                             _macAddress = _macAddress.Replace(" ", ":")
                             _macAddress = _macAddress.Replace("-", ":")
 
@@ -1076,9 +1076,9 @@ Public Class C_Produit
 
                             End If
                             If UnSnmp.GetSnmp(_ipAddress.ToString, C_Snmp.OID_N_UNIQUE_ID, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
-                                _realmac = (UnSnmp.Result(0).Value).ToString
+                                realMac = (UnSnmp.Result(0).Value).ToString
                             Else
-                                _realmac = _macAddress
+                                realMac = _macAddress
                             End If
                             _macAddress = _macAddress.Replace(" ", ":")
                             _macAddress = _macAddress.Replace("-", ":")
@@ -1111,9 +1111,9 @@ Public Class C_Produit
 
         End Try
 
-        If _realmac <> String.Empty Then
-            _realmac = _realmac.Replace(":", "")
-            _uniqueID = _realmac.Replace(" ", "")
+        If realMac <> String.Empty Then
+            realMac = realMac.Replace(":", "")
+            _uniqueID = realMac.Replace(" ", "")
         End If
 
         Return Status
@@ -1342,8 +1342,8 @@ Public Class C_Produit
                                         unElementfonction.bIsolating = False
                                     Case 1
                                         UnSnmp.GetSnmp(host, C_Snmp.OID_G_WIFI_WIRELESS_MODE, VersionSnmp, SnmpTimeOut, SnmpRetry)
-                                        Dim nbClient As Integer = CInt((UnSnmp.Result(0).Value).ToString)
-                                        If nbClient = 2 Then
+                                        Dim wirelessMode As Integer = CInt((UnSnmp.Result(0).Value).ToString)
+                                        If wirelessMode = 2 Then
                                             unElementfonction.Role = 7
                                         End If
                                     Case 8
@@ -2167,7 +2167,7 @@ Public Class C_Produit
         Dim Username() As Byte
         Dim bytes() As Byte
         Dim hashPwd() As Byte
-        Dim indexMD5 As System.Security.Cryptography.MD5
+        Dim unMd5 As System.Security.Cryptography.MD5
 
 
         idTraite = _Buffer.Length
@@ -2241,9 +2241,9 @@ Public Class C_Produit
                     For i = 0 To _hashCode.Length - 1
                         bytes(_password.Length + i) = _hashCode(i)
                     Next
-                    indexMD5 = New System.Security.Cryptography.MD5CryptoServiceProvider
+                    unMd5 = New System.Security.Cryptography.MD5CryptoServiceProvider
 
-                    hashPwd = indexMD5.ComputeHash(bytes)
+                    hashPwd = unMd5.ComputeHash(bytes)
 
                     ReDim Preserve _Buffer(0 To idTraite + 1)
                     _Buffer(idTraite) = 14 : idTraite = idTraite + 1

@@ -329,11 +329,11 @@ Public Class C_Reseaux
                 Case "g"
                     ' The "g" range always exposes exactly one fixed LAN network on ifIndex 2. It
                     ' is added even when every read below fails.
-                    Dim Reseaux As New C_Reseau
-                    Reseaux.Index = 1
-                    Reseaux.Nom = "ethernet"
-                    Reseaux.Libelle = "LAN"
-                    Reseaux.IfIndex = 2
+                    Dim unReseau As New C_Reseau
+                    unReseau.Index = 1
+                    unReseau.Nom = "ethernet"
+                    unReseau.Libelle = "LAN"
+                    unReseau.IfIndex = 2
                     Try
                         If UnSnmp.GetSnmp(host,
                                           C_Snmp.OID_G_ADDR_MODE,
@@ -343,34 +343,34 @@ Public Class C_Reseaux
                             ' Address, mask and gateway are requested only after the mode read
                             ' succeeds, and each failed read leaves its field as an empty string.
                             ' A non-numeric mode throws and skips the remaining reads.
-                            Reseaux.Mode = (UnSnmp.Result(0).Value.ToString())
+                            unReseau.Mode = (UnSnmp.Result(0).Value.ToString())
                             If UnSnmp.GetSnmp(host,
                                           C_Snmp.OID_G_IP_ADDRESS,
                                           VersionSnmp,
                                           SnmpTimeOut,
                                           SnmpRetry) Then
-                                Reseaux.AdresseIP = UnSnmp.Result(0).Value.ToString()
+                                unReseau.AdresseIP = UnSnmp.Result(0).Value.ToString()
                             End If
                             If UnSnmp.GetSnmp(host,
                                           C_Snmp.OID_G_SUBNET_MASK,
                                           VersionSnmp,
                                           SnmpTimeOut,
                                           SnmpRetry) Then
-                                Reseaux.Masque = UnSnmp.Result(0).Value.ToString()
+                                unReseau.Masque = UnSnmp.Result(0).Value.ToString()
                             End If
                             If UnSnmp.GetSnmp(host,
                                           C_Snmp.OID_G_GATEWAY,
                                           VersionSnmp,
                                           SnmpTimeOut,
                                           SnmpRetry) Then
-                                Reseaux.Passerelle = UnSnmp.Result(0).Value.ToString()
+                                unReseau.Passerelle = UnSnmp.Result(0).Value.ToString()
                             End If
                         End If
                     Catch
 
                     End Try
 
-                    Me.Add(Reseaux)
+                    Me.Add(unReseau)
                 Case "n"
                     Try
                         If UnSnmp.GetQuickTable(host,

@@ -427,7 +427,7 @@ Public Class C_Produits
         _s.Close()
     End Sub
     Private Sub Receiver()
-        Dim bUdap(1500) As Byte
+        Dim DataReceive(1500) As Byte
         Dim Ret As Integer
         Dim callback As MyMsg
 
@@ -436,10 +436,10 @@ Public Class C_Produits
             Try
                 ' Errors are written to the console and the loop continues; it ends only when
                 ' StopReceive aborts the thread.
-                Ret = _s.Receive(bUdap)
+                Ret = _s.Receive(DataReceive)
                 ' The whole 1501-byte buffer is passed whatever Ret says, and the same buffer
                 ' is reused for every datagram.
-                callback.Invoke(bUdap)
+                callback.Invoke(DataReceive)
 
             Catch ex As Exception
                 Console.WriteLine(ex.Message)
