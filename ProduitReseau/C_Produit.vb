@@ -1902,7 +1902,6 @@ Public Class C_Produit
 
     Public Sub DetecteAsync(ByVal UnSnmp As C_Snmp, ByVal VersionSnmp As Integer, ByVal SnmpTimeOut As Integer, ByVal SnmpRetry As Integer)
         Dim OidId As String = ""
-        Dim ipAdress As System.Net.IPAddress
 
         Select Case _gamme
             Case "n"
@@ -1920,8 +1919,7 @@ Public Class C_Produit
 
             Dim unOctStr As New OctetString(UnSnmp.Comunity_Read)
             Dim unAgent As New AgentParameters(unOctStr) With {.Version = SnmpVersion.Ver2}
-            ipAdress = _ipAddress
-            _target = New UdpTarget(ipAdress) With {.Timeout = 2000, .Retry = SnmpRetry}
+            _target = New UdpTarget(_ipAddress) With {.Timeout = 2000, .Retry = SnmpRetry}
 
             Dim pdu As Pdu = New Pdu(PduType.Get)
             pdu.VbList.Add(OidId)
