@@ -225,10 +225,10 @@ Public Class C_Reseau
             Select Case Gamme
                 Case "g"
                     If UnSnmp.GetQuickTable(host,
-                                            "1.3.6.1.2.1.2.2.1",
+                                            C_Snmp.OID_INTERFACE_TABLE,
                                             VarBind,
                                             nbIf,
-                                            8,
+                                            C_Snmp.CPT_INTERFACE_TABLE_TAILLE,
                                             SnmpTimeOut,
                                             SnmpRetry,
                                             "1") Then
@@ -248,10 +248,10 @@ Public Class C_Reseau
                 Case "n"
                     Try
                         If UnSnmp.GetQuickTable(host,
-                                                "1.3.6.1.2.1.2.2.1",
+                                                C_Snmp.OID_INTERFACE_TABLE,
                                                 VarBind,
                                                 nbIf,
-                                                8,
+                                                C_Snmp.CPT_INTERFACE_TABLE_TAILLE,
                                                 SnmpTimeOut,
                                                 SnmpRetry,
                                                 "1") Then
@@ -329,55 +329,55 @@ Public Class C_Reseaux
                 Case "g"
                     ' The "g" range always exposes exactly one fixed LAN network on ifIndex 2. It
                     ' is added even when every read below fails.
-                    Dim Reseaux As New C_Reseau
-                    Reseaux.Index = 1
-                    Reseaux.Nom = "ethernet"
-                    Reseaux.Libelle = "LAN"
-                    Reseaux.IfIndex = 2
+                    Dim unReseau As New C_Reseau
+                    unReseau.Index = 1
+                    unReseau.Nom = "ethernet"
+                    unReseau.Libelle = "LAN"
+                    unReseau.IfIndex = 2
                     Try
                         If UnSnmp.GetSnmp(host,
-                                          "1.3.6.1.4.1.28097.1.5.1.0",
+                                          C_Snmp.OID_G_ADDR_MODE,
                                           VersionSnmp,
                                           SnmpTimeOut,
                                           SnmpRetry) Then
                             ' Address, mask and gateway are requested only after the mode read
                             ' succeeds, and each failed read leaves its field as an empty string.
                             ' A non-numeric mode throws and skips the remaining reads.
-                            Reseaux.Mode = (UnSnmp.Result(0).Value.ToString())
+                            unReseau.Mode = (UnSnmp.Result(0).Value.ToString())
                             If UnSnmp.GetSnmp(host,
-                                          "1.3.6.1.4.1.28097.1.5.2.0",
+                                          C_Snmp.OID_G_IP_ADDRESS,
                                           VersionSnmp,
                                           SnmpTimeOut,
                                           SnmpRetry) Then
-                                Reseaux.AdresseIP = UnSnmp.Result(0).Value.ToString()
+                                unReseau.AdresseIP = UnSnmp.Result(0).Value.ToString()
                             End If
                             If UnSnmp.GetSnmp(host,
-                                          "1.3.6.1.4.1.28097.1.5.3.0",
+                                          C_Snmp.OID_G_SUBNET_MASK,
                                           VersionSnmp,
                                           SnmpTimeOut,
                                           SnmpRetry) Then
-                                Reseaux.Masque = UnSnmp.Result(0).Value.ToString()
+                                unReseau.Masque = UnSnmp.Result(0).Value.ToString()
                             End If
                             If UnSnmp.GetSnmp(host,
-                                          "1.3.6.1.4.1.28097.1.5.4.0",
+                                          C_Snmp.OID_G_GATEWAY,
                                           VersionSnmp,
                                           SnmpTimeOut,
                                           SnmpRetry) Then
-                                Reseaux.Passerelle = UnSnmp.Result(0).Value.ToString()
+                                unReseau.Passerelle = UnSnmp.Result(0).Value.ToString()
                             End If
                         End If
                     Catch
 
                     End Try
 
-                    Me.Add(Reseaux)
+                    Me.Add(unReseau)
                 Case "n"
                     Try
                         If UnSnmp.GetQuickTable(host,
-                                                "1.3.6.1.4.1.28097.7.1.1",
+                                                C_Snmp.OID_STATUS_IP_SUBNET_TABLE,
                                                 VarBind,
                                                 nb,
-                                                10,
+                                                C_Snmp.CPT_STATUS_IP_SUBNET_TABLE_TAILLE,
                                                 SnmpTimeOut,
                                                 SnmpRetry,
                                                 "1") Then
@@ -451,10 +451,10 @@ Public Class C_Reseaux
         Try
             For Each unRes As C_Reseau In Me
                 If UnSnmp.GetQuickTable(host,
-                                        "1.3.6.1.2.1.2.2.1",
+                                        C_Snmp.OID_INTERFACE_TABLE,
                                         VarBind,
                                         nbIf,
-                                        8,
+                                        C_Snmp.CPT_INTERFACE_TABLE_TAILLE,
                                         SnmpTimeOut,
                                         SnmpRetry,
                                         "1") Then

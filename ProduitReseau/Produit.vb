@@ -333,18 +333,18 @@ Public Class C_Produits
     ''' reads back from it.
     ''' </summary>
     Public Sub SetBytes(ByVal Buffer As Byte())
-        Dim Buff1(19) As Byte
-        ' Buff2 gets Length - 20 elements (its upper bound is Length - 21). A 64-byte buffer
+        Dim BuffUdap(19) As Byte
+        ' BuffUcp gets Length - 20 elements (its upper bound is Length - 21). A 64-byte buffer
         ' splits into a 20-byte UDAP header and a 44-byte UCP part. A buffer shorter than 20
         ' bytes throws.
-        Dim Buff2(Buffer.Length - 21) As Byte
+        Dim BuffUcp(Buffer.Length - 21) As Byte
         Dim Count As Integer = Buffer.Length
 
-        Array.Copy(Buffer, 0, Buff1, 0, 20)
-        _FrameBuilder.UdapDatagram.SetBytes(Buff1)
+        Array.Copy(Buffer, 0, BuffUdap, 0, 20)
+        _FrameBuilder.UdapDatagram.SetBytes(BuffUdap)
 
-        Array.Copy(Buffer, 20, Buff2, 0, Count - 20)
-        _FrameBuilder.UcpDatagram.SetBytes(Buff2)
+        Array.Copy(Buffer, 20, BuffUcp, 0, Count - 20)
+        _FrameBuilder.UcpDatagram.SetBytes(BuffUcp)
     End Sub
     ''' <summary>
     ''' Returns the method number from the last SetBytes, or 1 after a Discover.
@@ -359,35 +359,35 @@ Public Class C_Produits
     Private Function _Discover() As Integer
         Dim Dest As IPEndPoint
         Dim Buffer() As Byte
-        Dim bpt As Boolean
+        Dim bPortAvailable As Boolean
         '--------------------------------------------------
         ' constitution trame udap
         '--------------------------------------------------
 
         Try
             _s = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
-            _localPort = _FrameBuilder.GetFreePort(_s, _localIP, 11000, bpt)       'Affectation automatique du premier port libre
+            _localPort = _FrameBuilder.GetFreePort(_s, _localIP, C_Udap.listenPort, bPortAvailable)       'Affectation automatique du premier port libre
             ' Broadcast must be enabled before SendTo to AdresseBroadcast, or the send
             ' fails with a SocketException.
             _s.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.Broadcast, True)        'Socket en mode broadcast
 
-            _FrameBuilder.UdapDatagram.setDestinationAddress(0, "", 0, True)
+            _FrameBuilder.UdapDatagram.setDestinationAddress(UdapDatagram.AdrEncoding.RAW, "", 0, True)
             ' Replies come back to this address and port, so GetFreePort must run first and
             ' set _localPort.
-            _FrameBuilder.UdapDatagram.setSourceAddress(2, _localIP.ToString, _localPort)
+            _FrameBuilder.UdapDatagram.setSourceAddress(UdapDatagram.AdrEncoding.UDP, _localIP.ToString, _localPort)
             _FrameBuilder.UdapDatagram.setSequenceNumber(0)
-            _FrameBuilder.UdapDatagram.setType(&HC001US)
+            _FrameBuilder.UdapDatagram.setType(C_Udap.UDAP_TYPE_UCP)
             _FrameBuilder.UcpDatagram.Flags = 255
             _FrameBuilder.UcpDatagram.InterfaceClassNumber = &H10001UI
             ' MessageReceived keeps only replies with method 1, so this value and that check
             ' must change together.
-            _FrameBuilder.UcpDatagram.MethodeNumber = 1
+            _FrameBuilder.UcpDatagram.MethodeNumber = C_Udap.UCP_METHOD_DISCOVER
             Buffer = _FrameBuilder.getBytes
             '-------------------------------------------------------------
             'Cree l'objet IPEndpoint (mode broadcast pour emission)
             '-------------------------------------------------------------
             Try
-                Dest = New IPEndPoint(_adresseBroadcast, 17784)
+                Dest = New IPEndPoint(_adresseBroadcast, C_Udap.UDAP_DEFAULT_PORT)
                 _s.SendTo(Buffer, Dest)   'Emission broadcast udap
 
                 InitReceive()
@@ -427,7 +427,7 @@ Public Class C_Produits
         _s.Close()
     End Sub
     Private Sub Receiver()
-        Dim bUdap(1500) As Byte
+        Dim DataReceive(1500) As Byte
         Dim Ret As Integer
         Dim callback As MyMsg
 
@@ -436,10 +436,10 @@ Public Class C_Produits
             Try
                 ' Errors are written to the console and the loop continues; it ends only when
                 ' StopReceive aborts the thread.
-                Ret = _s.Receive(bUdap)
+                Ret = _s.Receive(DataReceive)
                 ' The whole 1501-byte buffer is passed whatever Ret says, and the same buffer
                 ' is reused for every datagram.
-                callback.Invoke(bUdap)
+                callback.Invoke(DataReceive)
 
             Catch ex As Exception
                 Console.WriteLine(ex.Message)
@@ -461,7 +461,7 @@ Public Class C_Produits
 
         FrameUdap.setBytes(DataReceive)
 
-        If FrameUdap.UcpDatagram.MethodeNumber = 1 AndAlso _
+        If FrameUdap.UcpDatagram.MethodeNumber = C_Udap.UCP_METHOD_DISCOVER AndAlso _
            ((FrameUdap.UdapDatagram.AdresseDestination = _localIP.ToString Or FrameUdap.UdapDatagram.AdresseDestination = "127.0.1.1") _
            And FrameUdap.UdapDatagram.MACAdresseSource <> "") Then
             p = New C_Produit
