@@ -109,21 +109,21 @@ Public Class C_ElementPhys
         Get
             ' Decodes Mode; unknown codes, including the default 0, give "".
             Select Case _mode
-                Case 1
+                Case TypeWifiBand.b_only
                     Return "b-only"
-                Case 2
+                Case TypeWifiBand.g_only
                     Return "g-only"
-                Case 3
+                Case TypeWifiBand.mixed_b_g
                     Return "mixed-b-g"
-                Case 4
+                Case TypeWifiBand.a_only
                     Return "a-only"
-                Case 10
+                Case TypeWifiBand.n_g
                     Return "n-g"
-                Case 11
+                Case TypeWifiBand.n_bg
                     Return "n-bg"
-                Case 12
+                Case TypeWifiBand.n_a
                     Return "n-a"
-                Case 16
+                Case TypeWifiBand.ac
                     Return "ac"
                 Case Else
                     Return ""
@@ -252,9 +252,9 @@ Public Class C_ElementPhys
                                     If Retour Then
                                         uneFonctionwlan.Role = CInt(UnSnmp.Result(0).Value.ToString)
                                         Select Case uneFonctionwlan.Role
-                                            Case 2 ' Role 2 = AP.
+                                            Case TypeRole.AccessPoint ' Role 2 = AP.
                                                 uneFonctionwlan.bIsolating = False
-                                            Case 1 'Role = InfraClient
+                                            Case TypeRole.InfraClient 'Role = InfraClient
                                                 Dim wirelessMode As Integer
                                                 ' Role 1 is refined by a second scalar: value 2
                                                 ' turns the entry into role 7 (repeater), and any
@@ -262,13 +262,13 @@ Public Class C_ElementPhys
                                                 Retour = UnSnmp.GetSnmp(host, Snmp.C_Snmp.OID_G_WIFI_WIRELESS_MODE, VersionSnmp, SnmpTimeOut, SnmpRetry)
                                                 wirelessMode = CInt(UnSnmp.Result(0).Value.ToString)
                                                 If (wirelessMode = 2) Then 'Sinon role = InfraClient
-                                                    uneFonctionwlan.Role = 7 'Role 7 = Repeteur
+                                                    uneFonctionwlan.Role = TypeRole.Repeater 'Role 7 = Repeteur
                                                 End If
                                             ' Role 8 is stored as 2 with bIsolating set, so later
                                             ' code and LibelleRole see an isolated access point as
                                             ' role 2. The "n" branch does the same folding.
-                                            Case 8 'Role 8 = AP Isole.
-                                                uneFonctionwlan.Role = 2
+                                            Case TypeRole.AccessPointIsolated 'Role 8 = AP Isole.
+                                                uneFonctionwlan.Role = TypeRole.AccessPoint
                                                 uneFonctionwlan.bIsolating = True
                                         End Select
                                     End If
@@ -293,7 +293,7 @@ Public Class C_ElementPhys
                                         uneFonctionwlan.SecurityMode = CInt(UnSnmp.Result(0).Value.ToString)
                                     End If
                                     'Association et cMe
-                                    If uneFonctionwlan.Role = 2 Or uneFonctionwlan.Role = 8 Or uneFonctionwlan.Role = 6 Then
+                                    If uneFonctionwlan.Role = TypeRole.AccessPoint Or uneFonctionwlan.Role = TypeRole.AccessPointIsolated Or uneFonctionwlan.Role = TypeRole.Mesh Then
                                         Retour = UnSnmp.GetSnmp(host, Snmp.C_Snmp.OID_G_WIFI_CLIENT_COUNT, VersionSnmp, SnmpTimeOut, SnmpRetry)
                                         If Retour Then
                                             uneFonctionwlan.Association = CInt(UnSnmp.Result(0).Value.ToString)
@@ -306,7 +306,7 @@ Public Class C_ElementPhys
                                     ' Client-side roles read their own link signal in dBm and
                                     ' percent and the BSSID they are attached to. They always
                                     ' report Association 0.
-                                    If uneFonctionwlan.Role = 1 Or uneFonctionwlan.Role = 3 Or uneFonctionwlan.Role = 7 Then
+                                    If uneFonctionwlan.Role = TypeRole.InfraClient Or uneFonctionwlan.Role = TypeRole.AdHoc Or uneFonctionwlan.Role = TypeRole.Repeater Then
 
                                         'cMe
                                         Retour = UnSnmp.GetSnmp(host, Snmp.C_Snmp.OID_G_WIFI_SIGNAL_DBM, VersionSnmp, SnmpTimeOut, SnmpRetry)
@@ -404,10 +404,10 @@ Public Class C_ElementPhys
                                         uneFonctionwlan.SSID = tab(2, i)
                                         uneFonctionwlan.Role = CInt(tab(3, i))
                                         Select Case uneFonctionwlan.Role
-                                            Case 2 ' Role 2 = AP.
+                                            Case TypeRole.AccessPoint ' Role 2 = AP.
                                                 uneFonctionwlan.bIsolating = False
-                                            Case 8 'Role 8 = AP Isole.
-                                                uneFonctionwlan.Role = 2
+                                            Case TypeRole.AccessPointIsolated 'Role 8 = AP Isole.
+                                                uneFonctionwlan.Role = TypeRole.AccessPoint
                                                 uneFonctionwlan.bIsolating = True
                                         End Select
                                         uneFonctionwlan.Band = CInt(tab(4, i))
@@ -841,21 +841,21 @@ Public Class C_Fonction
             ' but some labels are worded differently; code 3 gives "mixed b+g" here and
             ' "mixed-b-g" there.
             Select Case _band
-                Case 4
+                Case TypeWifiBand.a_only
                     Return "a-only"
-                Case 1
+                Case TypeWifiBand.b_only
                     Return "b-only"
-                Case 2
+                Case TypeWifiBand.g_only
                     Return "g-only"
-                Case 3
+                Case TypeWifiBand.mixed_b_g
                     Return "mixed b+g"
-                Case 12
+                Case TypeWifiBand.n_a
                     Return "mixed a+n"
-                Case 11
+                Case TypeWifiBand.n_bg
                     Return "mixed b+g+n"
-                Case 10
+                Case TypeWifiBand.n_g
                     Return "mixed g+n"
-                Case 16
+                Case TypeWifiBand.ac
                     Return "ac"
                 Case Else
                     Return ""
@@ -870,9 +870,9 @@ Public Class C_Fonction
 
         Get
             Select Case _role
-                Case 1
+                Case TypeRole.InfraClient
                     Return LocRM.GetString("Role_Infraclient")
-                Case 2
+                Case TypeRole.AccessPoint
                     ' GetFonctions stores an isolated access point as role 2 with bIsolating set,
                     ' so this branch is what shows it. Case 8 covers a value set directly.
                     If _bIsolating = True Then
@@ -880,13 +880,13 @@ Public Class C_Fonction
                     Else
                         Return LocRM.GetString("Role_AccessPoint")
                     End If
-                Case 8 'Mode 8 = Access poin isolateur.
+                Case TypeRole.AccessPointIsolated 'Mode 8 = Access poin isolateur.
                     Return LocRM.GetString("Role_AccessPointIsolated")
-                Case 3
+                Case TypeRole.AdHoc
                     Return LocRM.GetString("Role_Adhoc")
-                Case 7
+                Case TypeRole.Repeater
                     Return LocRM.GetString("Role_Repeater")
-                Case 6
+                Case TypeRole.Mesh
                     Return LocRM.GetString("Role_Mesh")
                 Case Else
                     Return ""
@@ -901,15 +901,15 @@ Public Class C_Fonction
 
         Get
             Select Case _securityMode
-                Case 1
+                Case TypeSecurity.None
                     Return LocRM.GetString("Security_none")
-                Case 5
+                Case TypeSecurity.sae
                     Return "SAE"
-                Case 2
+                Case TypeSecurity.Wep
                     Return "WEP"
-                Case 4
+                Case TypeSecurity.wpa_wpa2
                     Return " WPA/WPA2"
-                Case 3
+                Case TypeSecurity.wpa_wpa2_psk
                     Return "WPA/WPA2-PSK"
                 Case Else
                     Return ""
@@ -926,9 +926,9 @@ Public Class C_Fonction
         Get
             ' 1 means disabled and 2 enabled. Any other value, including the default 0, gives "".
             Select Case _enable
-                Case 1
+                Case TypeEnable.Disable
                     Return LocRM.GetString("Enable_Disable")
-                Case 2
+                Case TypeEnable.Enable
                     Return LocRM.GetString("Enable_Enable")
                 Case Else
                     Return ""
@@ -946,7 +946,7 @@ Public Class C_Fonction
             ' nothing, 1 uses the singular label, and any other value, negatives included, uses
             ' the plural; 3 gives "3 " followed by the plural label.
             Select Case _role
-                Case 2, 8 ' Point d'accﾃｨs & point d'accﾃｨs isolateur.
+                Case TypeRole.AccessPoint, TypeRole.AccessPointIsolated ' Point d'accﾃｨs & point d'accﾃｨs isolateur.
                     Select Case _association
                         Case 0
                             Return ""
@@ -955,7 +955,7 @@ Public Class C_Fonction
                         Case Else
                             Return _association.ToString & " " & LocRM.GetString("Clients")
                     End Select
-                Case 6
+                Case TypeRole.Mesh
                     Select Case _association
                         Case 0
                             Return ""

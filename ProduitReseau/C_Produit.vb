@@ -1338,16 +1338,16 @@ Public Class C_Produit
 
                                 unElementfonction.Role = CInt((UnSnmp.Result(0).Value).ToString)
                                 Select Case unElementfonction.Role
-                                    Case 2
+                                    Case TypeRole.AccessPoint
                                         unElementfonction.bIsolating = False
-                                    Case 1
+                                    Case TypeRole.InfraClient
                                         UnSnmp.GetSnmp(host, C_Snmp.OID_G_WIFI_WIRELESS_MODE, VersionSnmp, SnmpTimeOut, SnmpRetry)
                                         Dim wirelessMode As Integer = CInt((UnSnmp.Result(0).Value).ToString)
                                         If wirelessMode = 2 Then
-                                            unElementfonction.Role = 7
+                                            unElementfonction.Role = TypeRole.Repeater
                                         End If
-                                    Case 8
-                                        unElementfonction.Role = 2
+                                    Case TypeRole.AccessPointIsolated
+                                        unElementfonction.Role = TypeRole.AccessPoint
                                         unElementfonction.bIsolating = True
                                 End Select
                             End If
@@ -1369,7 +1369,7 @@ Public Class C_Produit
                             If UnSnmp.GetSnmp(host, C_Snmp.OID_G_WIFI_SECURITY, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                 unElementfonction.SecurityMode = CInt((UnSnmp.Result(0).Value).ToString)
                             End If
-                            If unElementfonction.Role = 2 Or unElementfonction.Role = 8 Or unElementfonction.Role = 6 Then
+                            If unElementfonction.Role = TypeRole.AccessPoint Or unElementfonction.Role = TypeRole.AccessPointIsolated Or unElementfonction.Role = TypeRole.Mesh Then
 
 
                                 If UnSnmp.GetSnmp(host, C_Snmp.OID_G_WIFI_CLIENT_COUNT, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
@@ -1378,7 +1378,7 @@ Public Class C_Produit
                                     unElementfonction.SignalPrct = 0
                                 End If
                             End If
-                            If unElementfonction.Role = 1 Or unElementfonction.Role = 3 Or unElementfonction.Role = 7 Then
+                            If unElementfonction.Role = TypeRole.InfraClient Or unElementfonction.Role = TypeRole.AdHoc Or unElementfonction.Role = TypeRole.Repeater Then
 
                                 If UnSnmp.GetSnmp(host, C_Snmp.OID_G_WIFI_SIGNAL_DBM, VersionSnmp, SnmpTimeOut, SnmpRetry) Then
                                     unElementfonction.SignaldBm = CInt((UnSnmp.Result(0).Value).ToString)
@@ -1449,10 +1449,10 @@ Public Class C_Produit
                             unElementfonction.SSID = (Tab2D(2, i))
                             unElementfonction.Role = CInt((Tab2D(3, i)))
                             Select Case unElementfonction.Role
-                                Case 2
+                                Case TypeRole.AccessPoint
                                     unElementfonction.bIsolating = False
-                                Case 8
-                                    unElementfonction.Role = 2
+                                Case TypeRole.AccessPointIsolated
+                                    unElementfonction.Role = TypeRole.AccessPoint
                                     unElementfonction.bIsolating = True
 
                             End Select
