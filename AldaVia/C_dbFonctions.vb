@@ -541,9 +541,9 @@ Public Class C_dbFonctions
                     ' are left as they are. An empty list throws here and ends the call.
                     dbFonction = Me(0)
                     Select Case dbFonction.Role
-                        Case ProduitReseau.ProduitReseauGlobal.TypeRole.borne, ProduitReseau.ProduitReseauGlobal.TypeRole.bornestation, ProduitReseau.ProduitReseauGlobal.TypeRole.repeteur
+                        Case ProduitReseau.ProduitReseauGlobal.TypeRole.AccessPoint, ProduitReseau.ProduitReseauGlobal.TypeRole.AccessPointIsolated, ProduitReseau.ProduitReseauGlobal.TypeRole.Mesh
                             UnPdu.VbList.Add(Snmp.C_Snmp.OID_G_WIFI_CLIENT_COUNT) ' Number of stations
-                        Case ProduitReseau.ProduitReseauGlobal.TypeRole.cpl, ProduitReseau.ProduitReseauGlobal.TypeRole.extender, ProduitReseau.ProduitReseauGlobal.TypeRole.station
+                        Case ProduitReseau.ProduitReseauGlobal.TypeRole.AdHoc, ProduitReseau.ProduitReseauGlobal.TypeRole.Repeater, ProduitReseau.ProduitReseauGlobal.TypeRole.InfraClient
                             UnPdu.VbList.Add(Snmp.C_Snmp.OID_G_WIFI_WLAN_STATE) ' Read state
                             UnPdu.VbList.Add(Snmp.C_Snmp.OID_G_WIFI_SIGNAL_DBM) ' Signal dBm
                             UnPdu.VbList.Add(Snmp.C_Snmp.OID_G_WIFI_SIGNAL_POURCENT) ' Quality
@@ -554,11 +554,11 @@ Public Class C_dbFonctions
                     ' after the request. Keep this loop in step with the parsing loop.
                     For Each dbFonction In Me
                         Select Case dbFonction.Role
-                            Case ProduitReseau.ProduitReseauGlobal.TypeRole.borne, ProduitReseau.ProduitReseauGlobal.TypeRole.bornestation, ProduitReseau.ProduitReseauGlobal.TypeRole.repeteur
+                            Case ProduitReseau.ProduitReseauGlobal.TypeRole.AccessPoint, ProduitReseau.ProduitReseauGlobal.TypeRole.AccessPointIsolated, ProduitReseau.ProduitReseauGlobal.TypeRole.Mesh
                                 UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_CHANNEL & "." & dbFonction.Index.ToString) ' Canal
                                 UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_NPEERS & "." & dbFonction.Index.ToString) ' Number of stations
                                 UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_BSSID & "." & dbFonction.Index.ToString) ' MAC address
-                            Case ProduitReseau.ProduitReseauGlobal.TypeRole.cpl, ProduitReseau.ProduitReseauGlobal.TypeRole.extender, ProduitReseau.ProduitReseauGlobal.TypeRole.station
+                            Case ProduitReseau.ProduitReseauGlobal.TypeRole.AdHoc, ProduitReseau.ProduitReseauGlobal.TypeRole.Repeater, ProduitReseau.ProduitReseauGlobal.TypeRole.InfraClient
                                 UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_SSID & "." & dbFonction.Index.ToString) ' SSID
                                 UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_CHANNEL & "." & dbFonction.Index.ToString) ' Canal
                                 UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_SECURITY & "." & dbFonction.Index.ToString) ' Sécurité
@@ -587,7 +587,7 @@ Public Class C_dbFonctions
                         Case "g"
                             dbFonction = Me(0)
                             Select Case dbFonction.Role
-                                Case ProduitReseau.ProduitReseauGlobal.TypeRole.borne, ProduitReseau.ProduitReseauGlobal.TypeRole.bornestation, ProduitReseau.ProduitReseauGlobal.TypeRole.repeteur
+                                Case ProduitReseau.ProduitReseauGlobal.TypeRole.AccessPoint, ProduitReseau.ProduitReseauGlobal.TypeRole.AccessPointIsolated, ProduitReseau.ProduitReseauGlobal.TypeRole.Mesh
                                     ' A value whose text contains "SNMP" is skipped, so the
                                     ' field keeps its previous value. The text is converted on
                                     ' assignment. Text that does not convert throws, and the
@@ -596,7 +596,7 @@ Public Class C_dbFonctions
                                     ' For access-point roles the BSSID comes from the
                                     ' product's own MAC address, not from the reply.
                                     dbFonction.BSSID = dbProduit.MacAddress ' MAC address
-                                Case ProduitReseau.ProduitReseauGlobal.TypeRole.cpl, ProduitReseau.ProduitReseauGlobal.TypeRole.extender, ProduitReseau.ProduitReseauGlobal.TypeRole.station
+                                Case ProduitReseau.ProduitReseauGlobal.TypeRole.AdHoc, ProduitReseau.ProduitReseauGlobal.TypeRole.Repeater, ProduitReseau.ProduitReseauGlobal.TypeRole.InfraClient
                                     If Reponse(0).Value.ToString.Contains("SNMP") = False Then
                                         ' In range "g" the read state counts as connected only
                                         ' when it is 1.
@@ -626,14 +626,14 @@ Public Class C_dbFonctions
                             ' the wrong values.
                             For Each dbFonction In Me
                                 Select Case dbFonction.Role
-                                    Case ProduitReseau.ProduitReseauGlobal.TypeRole.borne, ProduitReseau.ProduitReseauGlobal.TypeRole.bornestation, ProduitReseau.ProduitReseauGlobal.TypeRole.repeteur
+                                    Case ProduitReseau.ProduitReseauGlobal.TypeRole.AccessPoint, ProduitReseau.ProduitReseauGlobal.TypeRole.AccessPointIsolated, ProduitReseau.ProduitReseauGlobal.TypeRole.Mesh
                                         If Reponse(count2).Value.ToString.Contains("SNMP") = False Then dbFonction.Canal = Reponse(count2).Value.ToString ' Canal
                                         count2 = count2 + 1
                                         If Reponse(count2).Value.ToString.Contains("SNMP") = False Then dbFonction.Association = Reponse(count2).Value.ToString ' Number of stations
                                         count2 = count2 + 1
                                         If Reponse(count2).Value.ToString.Contains("SNMP") = False Then dbFonction.BSSID = Reponse(count2).Value.ToString.Replace(" ", ":") ' MAC address
                                         count2 = count2 + 1
-                                    Case ProduitReseau.ProduitReseauGlobal.TypeRole.cpl, ProduitReseau.ProduitReseauGlobal.TypeRole.extender, ProduitReseau.ProduitReseauGlobal.TypeRole.station
+                                    Case ProduitReseau.ProduitReseauGlobal.TypeRole.AdHoc, ProduitReseau.ProduitReseauGlobal.TypeRole.Repeater, ProduitReseau.ProduitReseauGlobal.TypeRole.InfraClient
                                         If Reponse(count2).Value.ToString.Contains("SNMP") = False Then dbFonction.SSID = Reponse(count2).Value.ToString ' SSID
                                         count2 = count2 + 1
                                         If Reponse(count2).Value.ToString.Contains("SNMP") = False Then dbFonction.Canal = Reponse(count2).Value.ToString ' Canal
@@ -715,9 +715,9 @@ Public Class C_dbFonctions
                 Case "g"
                     dbFonction = Me(0)
                     Select Case dbFonction.Role
-                        Case ProduitReseau.ProduitReseauGlobal.TypeRole.borne, ProduitReseau.ProduitReseauGlobal.TypeRole.bornestation, ProduitReseau.ProduitReseauGlobal.TypeRole.repeteur
+                        Case ProduitReseau.ProduitReseauGlobal.TypeRole.AccessPoint, ProduitReseau.ProduitReseauGlobal.TypeRole.AccessPointIsolated, ProduitReseau.ProduitReseauGlobal.TypeRole.Mesh
                             UnPdu.VbList.Add(Snmp.C_Snmp.OID_G_WIFI_CLIENT_COUNT) ' Number of stations
-                        Case ProduitReseau.ProduitReseauGlobal.TypeRole.cpl, ProduitReseau.ProduitReseauGlobal.TypeRole.extender, ProduitReseau.ProduitReseauGlobal.TypeRole.station
+                        Case ProduitReseau.ProduitReseauGlobal.TypeRole.AdHoc, ProduitReseau.ProduitReseauGlobal.TypeRole.Repeater, ProduitReseau.ProduitReseauGlobal.TypeRole.InfraClient
                             UnPdu.VbList.Add(Snmp.C_Snmp.OID_G_WIFI_WLAN_STATE) ' Read state
                             UnPdu.VbList.Add(Snmp.C_Snmp.OID_G_WIFI_SIGNAL_DBM) ' Signal dBm
                             UnPdu.VbList.Add(Snmp.C_Snmp.OID_G_WIFI_SIGNAL_POURCENT) ' Quality
@@ -728,11 +728,11 @@ Public Class C_dbFonctions
                     ' reads. Keep it in step with the parsing loop there.
                     For Each dbFonction In Me
                         Select Case dbFonction.Role
-                            Case ProduitReseau.ProduitReseauGlobal.TypeRole.borne, ProduitReseau.ProduitReseauGlobal.TypeRole.bornestation, ProduitReseau.ProduitReseauGlobal.TypeRole.repeteur
+                            Case ProduitReseau.ProduitReseauGlobal.TypeRole.AccessPoint, ProduitReseau.ProduitReseauGlobal.TypeRole.AccessPointIsolated, ProduitReseau.ProduitReseauGlobal.TypeRole.Mesh
                                 UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_CHANNEL & "." & dbFonction.Index.ToString) ' Canal
                                 UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_NPEERS & "." & dbFonction.Index.ToString) ' Number of stations
                                 UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_BSSID & "." & dbFonction.Index.ToString) ' MAC address
-                            Case ProduitReseau.ProduitReseauGlobal.TypeRole.cpl, ProduitReseau.ProduitReseauGlobal.TypeRole.extender, ProduitReseau.ProduitReseauGlobal.TypeRole.station
+                            Case ProduitReseau.ProduitReseauGlobal.TypeRole.AdHoc, ProduitReseau.ProduitReseauGlobal.TypeRole.Repeater, ProduitReseau.ProduitReseauGlobal.TypeRole.InfraClient
                                 UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_SSID & "." & dbFonction.Index.ToString) ' SSID
                                 UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_CHANNEL & "." & dbFonction.Index.ToString) ' Canal
                                 UnPdu.VbList.Add(Snmp.C_Snmp.OID_WLAN_TABLE_SECURITY & "." & dbFonction.Index.ToString) ' Sécurité
@@ -788,10 +788,10 @@ Public Class C_dbFonctions
                                     ' empty Description, and Status stays True.
                                     Dim maFct As C_dbFonction = Me(0)
                                     Select Case maFct.Role
-                                        Case ProduitReseau.ProduitReseauGlobal.TypeRole.borne, ProduitReseau.ProduitReseauGlobal.TypeRole.bornestation, ProduitReseau.ProduitReseauGlobal.TypeRole.repeteur
+                                        Case ProduitReseau.ProduitReseauGlobal.TypeRole.AccessPoint, ProduitReseau.ProduitReseauGlobal.TypeRole.AccessPointIsolated, ProduitReseau.ProduitReseauGlobal.TypeRole.Mesh
                                             If _result(0).Value.ToString.Contains("SNMP") = False Then maFct.Association = _result(0).Value.ToString ' Number of stations
                                             maFct.BSSID = _dbProduit.MacAddress ' MAC address
-                                        Case ProduitReseau.ProduitReseauGlobal.TypeRole.cpl, ProduitReseau.ProduitReseauGlobal.TypeRole.extender, ProduitReseau.ProduitReseauGlobal.TypeRole.station
+                                        Case ProduitReseau.ProduitReseauGlobal.TypeRole.AdHoc, ProduitReseau.ProduitReseauGlobal.TypeRole.Repeater, ProduitReseau.ProduitReseauGlobal.TypeRole.InfraClient
                                             If _result(0).Value.ToString.Contains("SNMP") = False Then ' Read state
                                                 If CInt(_result(0).Value.ToString) = 1 Then
                                                     maFct.StateConnected = True
@@ -812,14 +812,14 @@ Public Class C_dbFonctions
                                     ' added, in the same order and for the same roles.
                                     For Each maFct As C_dbFonction In Me
                                         Select Case maFct.Role
-                                            Case ProduitReseau.ProduitReseauGlobal.TypeRole.borne, ProduitReseau.ProduitReseauGlobal.TypeRole.bornestation, ProduitReseau.ProduitReseauGlobal.TypeRole.repeteur
+                                            Case ProduitReseau.ProduitReseauGlobal.TypeRole.AccessPoint, ProduitReseau.ProduitReseauGlobal.TypeRole.AccessPointIsolated, ProduitReseau.ProduitReseauGlobal.TypeRole.Mesh
                                                 If _result(count2).Value.ToString.Contains("SNMP") = False Then maFct.Canal = _result(count2).Value.ToString ' Canal
                                                 count2 = count2 + 1
                                                 If _result(count2).Value.ToString.Contains("SNMP") = False Then maFct.Association = _result(count2).Value.ToString ' Number of stations
                                                 count2 = count2 + 1
                                                 If _result(count2).Value.ToString.Contains("SNMP") = False Then maFct.BSSID = _result(count2).Value.ToString.Replace(" ", ":") ' MAC address
                                                 count2 = count2 + 1
-                                            Case ProduitReseau.ProduitReseauGlobal.TypeRole.cpl, ProduitReseau.ProduitReseauGlobal.TypeRole.extender, ProduitReseau.ProduitReseauGlobal.TypeRole.station
+                                            Case ProduitReseau.ProduitReseauGlobal.TypeRole.AdHoc, ProduitReseau.ProduitReseauGlobal.TypeRole.Repeater, ProduitReseau.ProduitReseauGlobal.TypeRole.InfraClient
                                                 If _result(count2).Value.ToString.Contains("SNMP") = False Then maFct.SSID = _result(count2).Value.ToString ' SSID
                                                 count2 = count2 + 1
                                                 If _result(count2).Value.ToString.Contains("SNMP") = False Then maFct.Canal = _result(count2).Value.ToString ' Canal

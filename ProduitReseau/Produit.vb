@@ -209,13 +209,6 @@ Public Module ProduitReseauGlobal
         Mesh = 6       '   propre au firmwre WLg-DG Cube 11
         Repeater = 7   '  "   "
         AccessPointIsolated = 8  ' propre au Firmware WlN v1.02 
-        ' memes roles sous les noms de C_dbFonctions : cote borne, puis cote client
-        borne = AccessPoint
-        bornestation = AccessPointIsolated
-        repeteur = Mesh
-        station = InfraClient
-        cpl = AdHoc
-        extender = Repeater
     End Enum
 
     ''' <summary>
