@@ -1020,7 +1020,7 @@ Public Class C_dbFonction
                     Select Case dbElement.Type
                         Case TypeElement.Radio
                             Select Case _role
-                                Case ProduitReseau.TypeRole.AccessPoint, ProduitReseau.TypeRole.AccessPointIsolated, ProduitReseau.TypeRole.mesh
+                                Case ProduitReseau.TypeRole.AccessPoint, ProduitReseau.TypeRole.AccessPointIsolated, ProduitReseau.TypeRole.Mesh
 
                                     ' Access-point style roles read only the association count.
                                     ' Their BSSID is taken from the product MAC address.
@@ -1032,7 +1032,7 @@ Public Class C_dbFonction
                                         _BSSID = dbProduit.MacAddress
                                     End If
 
-                                Case ProduitReseau.TypeRole.Infraclient, ProduitReseau.TypeRole.adHoc, ProduitReseau.TypeRole.Repeater
+                                Case ProduitReseau.TypeRole.InfraClient, ProduitReseau.TypeRole.AdHoc, ProduitReseau.TypeRole.Repeater
 
                                     ' The three reads are separate requests. An exception in one
                                     ' skips the reads after it but keeps the values already read.
@@ -1079,14 +1079,14 @@ Public Class C_dbFonction
                                         ' set so far.
                                         If _index = CInt(Maliste(8, I)) Then
                                             Select Case _role
-                                                Case ProduitReseau.TypeRole.AccessPoint, ProduitReseau.TypeRole.AccessPointIsolated, ProduitReseau.TypeRole.mesh
+                                                Case ProduitReseau.TypeRole.AccessPoint, ProduitReseau.TypeRole.AccessPointIsolated, ProduitReseau.TypeRole.Mesh
 
                                                     ' Columns 11 and 13 give the association count and
                                                     ' the BSSID. Spaces in the address become colons.
                                                     _association = CInt(Maliste(11, I))
                                                     _BSSID = Maliste(13, I).Replace(" "c, ":"c)
 
-                                                Case ProduitReseau.TypeRole.Infraclient, ProduitReseau.TypeRole.adHoc, ProduitReseau.TypeRole.Repeater
+                                                Case ProduitReseau.TypeRole.InfraClient, ProduitReseau.TypeRole.AdHoc, ProduitReseau.TypeRole.Repeater
                                                     _BSSID = Maliste(13, I).Replace(" "c, ":"c)
                                                     ' Column 16 is the dBm value and column 12 the
                                                     ' percentage, the same columns GetQuickSignal reads
@@ -1157,11 +1157,11 @@ Public Class C_dbFonction
                 Select Case dbElement.Type
                     Case TypeElement.Radio
                         Select Case _role
-                            Case TypeRole.AccessPoint, TypeRole.AccessPointIsolated, TypeRole.mesh
+                            Case TypeRole.AccessPoint, TypeRole.AccessPointIsolated, TypeRole.Mesh
 
                                 tmpPdu.VbList.Add(C_Snmp.OID_G_WIFI_CLIENT_COUNT)
 
-                            Case TypeRole.Infraclient, TypeRole.adHoc, TypeRole.Repeater
+                            Case TypeRole.InfraClient, TypeRole.AdHoc, TypeRole.Repeater
                                 ' Order matters: the reply is read back by position as state, dBm,
                                 ' percentage, then BSSID.
                                 tmpPdu.VbList.Add(C_Snmp.OID_G_WIFI_WLAN_STATE)
@@ -1181,14 +1181,14 @@ Public Class C_dbFonction
 
                         Select Case _role
 
-                            Case TypeRole.AccessPoint, TypeRole.AccessPointIsolated, TypeRole.mesh
+                            Case TypeRole.AccessPoint, TypeRole.AccessPointIsolated, TypeRole.Mesh
                                 ' Each column OID is suffixed with _index, so Index must hold the
                                 ' function's network index for the row to match. For example,
                                 ' index 2 reads column 11 at ".11.2".
                                 tmpPdu.VbList.Add(C_Snmp.OID_WLAN_TABLE_NPEERS & "." & _index.ToString)
                                 tmpPdu.VbList.Add(C_Snmp.OID_WLAN_TABLE_BSSID & "." & _index.ToString)
 
-                            Case TypeRole.Infraclient, TypeRole.adHoc, TypeRole.Repeater
+                            Case TypeRole.InfraClient, TypeRole.AdHoc, TypeRole.Repeater
 
                                 ' Order matters: the reply is read back by position as column 12,
                                 ' 13, 14, then 16.
@@ -1238,7 +1238,7 @@ Public Class C_dbFonction
                             Select Case dbElement.Type
                                 Case TypeElement.Radio
                                     Select Case _role
-                                        Case ProduitReseau.TypeRole.AccessPoint, ProduitReseau.TypeRole.AccessPointIsolated, ProduitReseau.TypeRole.mesh
+                                        Case ProduitReseau.TypeRole.AccessPoint, ProduitReseau.TypeRole.AccessPointIsolated, ProduitReseau.TypeRole.Mesh
                                             ' A value whose text contains "SNMP" is skipped, so
                                             ' the field keeps its previous value. The association
                                             ' is converted implicitly from the reply text. For
@@ -1247,7 +1247,7 @@ Public Class C_dbFonction
                                             If Not tmpVbCollection.Item(0).Value.ToString.Contains("SNMP") Then _association = tmpVbCollection.Item(0).Value.ToString
                                             _BSSID = dbProduit.MacAddress
 
-                                        Case ProduitReseau.TypeRole.Infraclient, ProduitReseau.TypeRole.adHoc, ProduitReseau.TypeRole.Repeater
+                                        Case ProduitReseau.TypeRole.InfraClient, ProduitReseau.TypeRole.AdHoc, ProduitReseau.TypeRole.Repeater
 
                                             If Not tmpVbCollection.Item(0).Value.ToString.Contains("SNMP") Then
                                                 ' For gamme "g" clients, only the value 1 counts as
@@ -1274,13 +1274,13 @@ Public Class C_dbFonction
                             Select Case dbElement.Type
                                 Case TypeElement.Radio
                                     Select Case _role
-                                        Case TypeRole.AccessPoint, TypeRole.AccessPointIsolated, TypeRole.mesh
+                                        Case TypeRole.AccessPoint, TypeRole.AccessPointIsolated, TypeRole.Mesh
                                             ' Items 0 and 1 are columns 11 and 13 of the row for
                                             ' this index: the association count and the BSSID.
                                             If Not tmpVbCollection.Item(0).Value.ToString.Contains("SNMP") Then _association = tmpVbCollection.Item(0).Value.ToString
                                             If Not tmpVbCollection.Item(1).Value.ToString.Contains("SNMP") Then _BSSID = tmpVbCollection.Item(1).Value.ToString.Replace(" "c, ":"c)
 
-                                        Case TypeRole.Infraclient, TypeRole.adHoc, TypeRole.Repeater
+                                        Case TypeRole.InfraClient, TypeRole.AdHoc, TypeRole.Repeater
                                             ' Items 0 to 3 are columns 12, 13, 14 and 16:
                                             ' percentage, BSSID, state, then dBm.
                                             If Not tmpVbCollection.Item(0).Value.ToString.Contains("SNMP") Then _signalPrct = tmpVbCollection.Item(0).Value.ToString
